@@ -1,0 +1,68 @@
+using System;
+using NLog;
+
+namespace Bravovo.Framework.LoggingLayer
+{
+    public class LoggingHelper
+    {
+        private LoggingHelper()
+        {
+        }
+
+        public static void LogException(Exception exception_, int id_ = 0)
+        {
+            var logger = LogManager.GetLogger("Bravovo");
+            CreateSource("Bravovo");
+            try
+            {
+                var exceptionMessage = "";
+                exceptionMessage = "MESSAGE: " + exception_.Message;
+                Exception innerException = exception_.InnerException;
+                for (int i = 0; innerException != null & i < 10; i++)
+                {
+                    exceptionMessage = exceptionMessage + "INNER MESSAGE: " + innerException.Message;
+                    innerException = innerException.InnerException;
+                }
+
+                exceptionMessage = exceptionMessage + "STACK: " + exception_.StackTrace;
+
+                var event1 = new LogEventInfo(LogLevel.Error, logger.Name, exceptionMessage);
+                event1.Properties.Add("EventID", id_);
+                logger.Log(event1);
+            }
+            catch (Exception)
+            {
+            }
+        }
+
+        public static void LogDebug(string message_, int id_ = 0)
+        {
+            var logger = LogManager.GetLogger("Bravovo");
+            CreateSource("Bravovo");
+            var event1 = new LogEventInfo(LogLevel.Debug, logger.Name, message_);
+            event1.Properties.Add("EventID", id_);
+            logger.Log(event1);
+        }
+
+        public static void LogMessage(string message_, int id_ = 0)
+        {
+            var logger = LogManager.GetLogger("Bravovo");
+            CreateSource("Bravovo");
+            var event1 = new LogEventInfo(LogLevel.Info, logger.Name, message_);
+            event1.Properties.Add("EventID", id_);
+            logger.Log(event1);
+        }
+
+        public static void CreateSource(string source_)
+        {
+            try
+            {
+                if (!System.Diagnostics.EventLog.SourceExists(source_))
+                    System.Diagnostics.EventLog.CreateEventSource(source_, "Application");
+            }
+            catch (Exception)
+            {
+            }
+        }
+    }
+}
