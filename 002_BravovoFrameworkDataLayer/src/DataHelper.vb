@@ -18,7 +18,7 @@ Public Class DataHelper
                             InfoHelper.CheckSQLFilterValue(Col, recFl.Value)
                         Catch ex As Exception
                             LoggingHelper.LogException(ex, 5007)
-                            Throw New Exception(String.Format("ERR_RECORDBADFILTER", Col.Name))
+                            Throw New Exception(String.Format(Globals.GlobalLanguage("ERR_RECORDBADFILTER"), Col.Name))
                         End Try
                     End If
                 Next

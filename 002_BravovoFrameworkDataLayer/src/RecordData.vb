@@ -133,7 +133,7 @@ Public Class RecordData
 
     End Function
 
-    Public Sub Insert(ByRef rec_ As Bravovo.Framework.InfoLayer.RecordSetInfo, table_ As Bravovo.Framework.InfoLayer.TableInfo, Optional ignoreExisting_ As Boolean = False, Optional ignoreError_ As Boolean = False, Optional refresh_ As Boolean = True)
+    Public Sub Insert(Of T As Bravovo.Framework.InfoLayer.TableInfo)(ByRef rec_ As Bravovo.Framework.InfoLayer.RecordSetInfo, table_ As T, Optional ignoreExisting_ As Boolean = False, Optional ignoreError_ As Boolean = False, Optional refresh_ As Boolean = True)
         Dim sql As String = "INSERT INTO [" & rec_.FriendlyTableName & "] ("
         Dim suffix As String = ""
         Dim identity As Boolean = False
@@ -452,7 +452,7 @@ Public Class RecordData
         End Try
     End Function
 
-    Public Function Delete(ByRef rec_ As Bravovo.Framework.InfoLayer.RecordSetInfo, table_ As Bravovo.Framework.InfoLayer.TableInfo) As Boolean
+    Public Function Delete(Of T As Bravovo.Framework.InfoLayer.TableInfo)(ByRef rec_ As Bravovo.Framework.InfoLayer.RecordSetInfo, table_ As T) As Boolean
         Dim sql As String = "DELETE FROM [" & rec_.FriendlyTableName & "] WHERE "
 
         Try
@@ -508,7 +508,7 @@ Public Class RecordData
         End Try
     End Function
 
-    Public Function DeleteAll(ByRef rec_ As Bravovo.Framework.InfoLayer.RecordSetInfo, table_ As Bravovo.Framework.InfoLayer.TableInfo) As Boolean
+    Public Function DeleteAll(Of T As Bravovo.Framework.InfoLayer.TableInfo)(ByRef rec_ As Bravovo.Framework.InfoLayer.RecordSetInfo, table_ As T) As Boolean
         Dim sql As String = "DELETE FROM [" & rec_.FriendlyTableName & "]"
 
         Try

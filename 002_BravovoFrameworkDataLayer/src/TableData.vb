@@ -1823,16 +1823,19 @@ Public Class TableData
         If super_ Then
 
             If l_db.Roles("db_owner").EnumMembers().Contains(user_) = False Then
+                Disconnect(l_server, True)
                 Return False
             End If
 
         Else
 
             If l_db.Roles("db_owner").EnumMembers().Contains(user_) Then
+                Disconnect(l_server, True)
                 Return False
             End If
 
             If l_db.Roles("db_datareader").EnumMembers().Contains(user_) = False Then
+                Disconnect(l_server, True)
                 Return False
             End If
 

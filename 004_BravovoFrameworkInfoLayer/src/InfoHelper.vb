@@ -43,6 +43,9 @@ Public NotInheritable Class InfoHelper
 
 #End Region
 
+    'The AuthInfo that Virtual.Tables.VirtualTableCollection hands to the virtual tables it builds
+    Public Shared Property VirtualTableAuth As AuthInfo
+
 #Region "Private Members"
 
     'Placeholder key material (32 byte key, 16 byte IV); supply the real values before use
@@ -246,7 +249,7 @@ Public NotInheritable Class InfoHelper
     End Function
 
     'Extracts the user from the connection string
-    Public Shared Function GetUserFromConnection(ByVal conn_ As String, ByVal user_ As String) As String
+    Public Shared Function GetUserFromConnection(ByVal conn_ As String, Optional ByVal user_ As String = "") As String
 
         Dim userName As String = ""
 
