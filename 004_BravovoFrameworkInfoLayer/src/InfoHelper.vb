@@ -1058,9 +1058,9 @@ Public NotInheritable Class InfoHelper
 
         'Define format
         Dim strFilter As String = "{0}=FILTER({1})"
-        strFilter = String.Format(strFilter, field_, filter_)
-
         filter_ = filter_.Replace("(", "LB;").Replace(")", "RB;")
+
+        strFilter = String.Format(strFilter, field_, filter_)
 
         Dim doClear As Boolean = (filter_ = "")
         Dim format As String = "{5}{4}{0}{1}{2}{3}"
