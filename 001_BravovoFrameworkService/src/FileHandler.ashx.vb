@@ -261,7 +261,7 @@ Public Class FileHandler
 
             Else
                 ' The exception is caught below, logged, and answered with a 404.
-                Globals.ThrowError("ERR_INVFILE", "", "", "", "")
+                InfoLayer.Globals.ThrowError("ERR_INVFILE", "", "", "", "")
             End If
 
             ApplicationHelper.SendResponse(context_, buffer, zip, False)

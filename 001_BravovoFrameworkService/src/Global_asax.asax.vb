@@ -45,6 +45,13 @@ Public Class Global_asax
 
     GlobalWebSession(WebSessionItem.SESSIONTYPES_CACHED) = False
     GlobalWebSession(WebSessionItem.HOMESCREEN) = Nothing
+    GlobalWebSession(S_OBJECTS.G_FAILEDLOGINS) = New Collection()
+    GlobalWebSession(S_OBJECTS.G_FILES) = New Collection()
+    GlobalWebSession(S_OBJECTS.G_EXTEND) = New Collection()
+    GlobalWebSession(S_OBJECTS.G_PROFILEIMGS) = New ArrayList()
+    GlobalWebSession(S_OBJECTS.G_LASTUPDATE) = New Collection()
+    GlobalWebSession(S_OBJECTS.G_USERLICENSECACHE) = New Collection()
+    GlobalWebSession(S_OBJECTS.G_NOTIFICATIONS) = New ArrayList()
 
     Dim _directoryInfo As DirectoryInfo
     Dim _fileInfo As FileInfo

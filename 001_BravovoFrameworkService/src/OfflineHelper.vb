@@ -163,7 +163,7 @@ Public Class OfflineHelper
         ' The file's lines are joined with no separator, so the JSON must not depend on line
         ' breaks.
         Dim l_Result As String = String.Join("", l_Name)
-        LogDebug("Uploading data pack: " & l_Result, 0)
+        LoggingHelper.LogDebug("Uploading data pack: " & l_Result, 0)
 
         Dim l_SerialObj As Object() = FromJSON(Of Object())(l_Result)
 
@@ -188,7 +188,7 @@ Public Class OfflineHelper
         Next
 
         r = BatchProcess(processes, e, True, (Not e.TransactionStarted)) 'Checks to see if the transaction is started if not it will start it and commit it.
-        LogDebug("Upload done", 0)
+        LoggingHelper.LogDebug("Upload done", 0)
         UpdateDataPackStatus(name_, e, "Applied")
         e.WebSession(Globals.S_OBJECTS.PROCESSING) = False
         ' A disconnect requested during processing is carried out only now that processing has

@@ -236,7 +236,7 @@ Public Class SolutionHelper
     Public Shared Function ExportObjects(ByRef service_ As WebService, ByVal view_ As String, ByVal src_ As Boolean, Optional individual_ As Boolean = False) As String
 
         If individual_ Then
-            CType(Globals.GlobalWebSession.Item(6), Collection).Clear()
+            CType(Globals.GlobalWebSession(S_OBJECTS.G_FILES), Collection).Clear()
             Dim objects_ As List(Of RecordInfo) = DataHelper.FindSet("Xpress Object", view_, service_.GetTransaction, service_.GetLicense, Nothing)
             For Each obj_ As RecordInfo In objects_
                 Dim objs_ As ObjectsInfo = DataHelper.ExportObjects("WHERE(Type=CONST(" + obj_.GetValue("Type") + "),Name=CONST(" + obj_.GetValue("Name") + "))", src_, service_.GetTransaction, service_.GetLicense)
@@ -412,7 +412,7 @@ Public Class SolutionHelper
 
         ' Clears every file held in the session list, not just earlier splits. Names must be
         ' unique per type or Collection.Add throws.
-        CType(Globals.GlobalWebSession.Item(6), Collection).Clear()
+        CType(Globals.GlobalWebSession(S_OBJECTS.G_FILES), Collection).Clear()
         For Each tbl_ As TableInfo In obj_.Tables
             Dim sw_ As Utf8StringWriter = New Utf8StringWriter()
             Dim xs_ As System.Xml.Serialization.XmlSerializer = New System.Xml.Serialization.XmlSerializer(GetType(ObjectsInfo))
@@ -910,7 +910,7 @@ Public Class SolutionHelper
         Next
 
         Dim base64_ As String = Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(str_))
-        Dim files_ = CType(Globals.GlobalWebSession.Item(6), Collection)
+        Dim files_ = CType(Globals.GlobalWebSession(S_OBJECTS.G_FILES), Collection)
         Dim name_ = DateAndTime.Now.Ticks.ToString + ".txt"
         Dim info_ As ApplicationFileInfo = New ApplicationFileInfo(name_, base64_.Length)
         info_.Expires = Now.AddMinutes(5)
@@ -1010,7 +1010,7 @@ Public Class SolutionHelper
             End If
         End If
         Dim base64_ As String = Convert.ToBase64String(bytes_)
-        Dim files_ = CType(Globals.GlobalWebSession.Item(6), Collection)
+        Dim files_ = CType(Globals.GlobalWebSession(S_OBJECTS.G_FILES), Collection)
         Dim info_ As ApplicationFileInfo = New ApplicationFileInfo(name_ + ".XML", base64_.Length)
         info_.Expires = Now.AddMinutes(expires_)
         info_.MimeType = "application/xml"

@@ -11,7 +11,7 @@ Public Class TokenHelper
     End Sub
 
     Public Shared Function CreateToken(ByVal username_ As String, Optional ByVal expires_ As TimeSpan = Nothing, Optional ByVal security_ As ArrayList = Nothing) As String
-        Dim Tokens As Collection = GlobalWebSession.Item(GlobalSessionKey.Tokens)
+        Dim Tokens As Collection = GlobalWebSession(S_OBJECTS.G_TOKENS)
         Dim TokenUid As String = ApplicationHelper.GetUID()
         Dim NewFile As IO.FileInfo = New IO.FileInfo(HttpContext.Current.Request.PhysicalApplicationPath & "Tokens/" & TokenUid)
         ' Draws new ids until no file in Tokens has that name, so an existing token file is never
@@ -38,7 +38,7 @@ Public Class TokenHelper
     Public Shared Function ProcessToken(ByVal token_ As String) As TokenInfo
         ' Runs first so an expired token is already gone and counts as unknown.
         ClearOldTokens()
-        Dim Tokens As Collection = GlobalWebSession.Item(GlobalSessionKey.Tokens)
+        Dim Tokens As Collection = GlobalWebSession(S_OBJECTS.G_TOKENS)
         If Not Tokens.Contains(token_) Then
             InfoLayer.Globals.ThrowError("ERR_INVREQ", "","","","")
         End If
@@ -52,7 +52,7 @@ Public Class TokenHelper
     End Function
 
     Public Shared Sub ClearOldTokens()
-        Dim Tokens As Collection = GlobalWebSession.Item(GlobalSessionKey.Tokens)
+        Dim Tokens As Collection = GlobalWebSession(S_OBJECTS.G_TOKENS)
         Dim i As Integer = 0
         While i < Tokens.Count
             ' Collection is 1-based, hence i + 1.

@@ -10,8 +10,8 @@ Public Class URLShortenerHelper
 
     Public Shared Function ShortenURL(ByVal url_ As String) As String
         Dim URL As String
-        If GlobalWebSession.Item(GlobalSessionKey.URLList).Contains(url_)
-            URL = InfoHelper.DecryptString(GlobalWebSession.Item(GlobalSessionKey.URLList)(url_).Replace("$", "/"),Globals.URL_KEY)
+        If GlobalWebSession(S_OBJECTS.G_URLS).Contains(url_)
+            URL = InfoHelper.DecryptString(GlobalWebSession(S_OBJECTS.G_URLS)(url_).Replace("$", "/"),Globals.URL_KEY)
             URL = ApplicationHelper.GetURL() + URL
         Else
             Dim NewCode As String = ApplicationHelper.GetUID()
@@ -23,8 +23,8 @@ Public Class URLShortenerHelper
                 NewFile = New IO.FileInfo(HttpContext.Current.Request.PhysicalApplicationPath + "URLS/" + InfoHelper.EncryptString(NewCode,Globals.URL_KEY).Replace("/", "$"))
             End While
             FileHelper.SaveTextFile(NewFile.FullName, url_, System.Text.Encoding.ASCII)
-            GlobalWebSession.Item(GlobalSessionKey.URLList).Add(NewFile.Name, url_)
-            GlobalWebSession.Item(GlobalSessionKey.URLToToken).Add(url_, NewFile.Name)
+            GlobalWebSession(S_OBJECTS.G_URLS).Add(NewFile.Name, url_)
+            GlobalWebSession(S_OBJECTS.G_SHORTENEDURLS).Add(url_, NewFile.Name)
             ' The returned link carries the plain code; the encrypted form only names the file.
             URL = ApplicationHelper.GetURL() + NewCode
         End If
@@ -35,11 +35,11 @@ Public Class URLShortenerHelper
         ' Same transform as the file name in ShortenURL, so a code maps back only if EncryptString
         ' gives the same text for the same code and key.
         Dim URLToken As String = InfoHelper.EncryptString(uid_, Globals.URL_KEY).Replace("/", "$")
-        If Not GlobalWebSession.Item(GlobalSessionKey.URLToToken).Contains(URLToken)
+        If Not GlobalWebSession(S_OBJECTS.G_SHORTENEDURLS).Contains(URLToken)
             ' An unknown code gives Nothing rather than an error.
             Return Nothing
         End If
-        Dim URL As String = GlobalWebSession.Item(GlobalSessionKey.URLToToken)(URLToken)
+        Dim URL As String = GlobalWebSession(S_OBJECTS.G_SHORTENEDURLS)(URLToken)
         Return URL
     End Function
 

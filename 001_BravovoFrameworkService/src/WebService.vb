@@ -419,8 +419,6 @@ Public Class WebService
             WebSession(S_OBJECTS.KILLED) = False
             WebSession(S_OBJECTS.PING) = Now
             WebSession(S_OBJECTS.SCREENTYPE) = Auth.ScreenType
-            WebSession(S_OBJECTS.FILTERS) = Nothing
-            WebSession(S_OBJECTS.THEME) = Nothing
 
             'Generate the AES IV 
             Dim newKey As New RijndaelManaged()
@@ -468,7 +466,7 @@ Public Class WebService
             MyUsername = Auth.Username
             Dim un As String = Auth.Username
             If un.Contains("\") Then un = un.Substring(un.IndexOf("\") + 1)
-            WebSession(S_OBJECTS.CHECKUSERNAME) = CompilationHelper.HashString(un.ToLower() + Auth.Password)
+            WebSession(S_OBJECTS.CHECKUSERNAME) = SecurityHelper.HashString(un.ToLower() + Auth.Password)
             WebSession(S_OBJECTS.CONNSTRING) = String.Format(instance.ConnectionString, Auth.Username, Auth.Password)
 
             'Check if user is db_owner;
@@ -656,9 +654,6 @@ Public Class WebService
                 End Try
             End Try
 
-
-            'Record level updates
-            WebSession(S_OBJECTS.UPDATEDRECORDS) = New List(Of String)
 
             'Activity check
             DebugInfo("Generating check string.")
@@ -949,7 +944,7 @@ Public Class WebService
             Dim zip As ZipFile = ZipFile.Read(HttpContext.Current.Request.PhysicalApplicationPath + "Update.zip")
             Dim e As ZipEntry
             For Each e In zip
-                If e.FileName.ToLower() <> "bin/xpress.framework.service.dll" Then
+                If e.FileName.ToLower() <> "bin/bravovo.framework.service.dll" Then
                     e.Extract(HttpContext.Current.Request.PhysicalApplicationPath, ExtractExistingFileAction.OverwriteSilently)
                 End If
             Next
@@ -957,7 +952,7 @@ Public Class WebService
             DisconnectAllSessions()
 
             For Each e In zip
-                If e.FileName.ToLower() = "bin/xpress.framework.service.dll" Then
+                If e.FileName.ToLower() = "bin/bravovo.framework.service.dll" Then
                     e.Extract(HttpContext.Current.Request.PhysicalApplicationPath, ExtractExistingFileAction.OverwriteSilently)
                 End If
             Next
@@ -1537,6 +1532,7 @@ Public Class WebService
         Catch ex As Exception
 
         End Try
+        GlobalWebSession(G_OBJECTS.GLOBALUPDATECHECK).Add(Now, Auth.Instance)
 
         Dim solution As RecordInfo
         Dim record As RecordSetInfo

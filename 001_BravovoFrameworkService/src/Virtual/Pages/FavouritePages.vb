@@ -101,7 +101,7 @@ Public Class RoleCenterPage
     Private Function PageFetch() As PageInfo
         Dim l_page As New PageInfo
         l_page.Name = "VP$RoleCenterPage"
-        l_page.Caption = Globals.GlobalLanguage("S_HOME")
+        l_page.Caption = InfoLayer.Globals.GlobalLanguage("S_HOME")
         l_page.SourceID = "VT$RoleCenter"
 
         l_page.Type = "Card"

@@ -118,7 +118,7 @@ Namespace Virtual.Pages
                 Dim pginfo_ As PageInfo = New Tables.Page(Me.m_auth).GetRecord(rec_.GetValue("Name"))
                 ' The cached copy is dropped before recompiling, so later fetches rebuild from the
                 ' new source rather than serving the old definition.
-                CacheHelper.RemovePageFromCache(Me.m_auth.Instance, pginfo_.Name, Me.m_service.GetTableCache)
+                CacheHelper.RemovePageFromCache(Me.m_auth.Instance, pginfo_.Name, Me.m_service.GetPageCache)
                 ' Compilation reads the page and its license; the result is the source stored
                 ' below, so a compile failure leaves the stored BLOB and the customized flags
                 ' untouched.

@@ -77,7 +77,7 @@ Public Class PageDesignerCustomizer
 
       ' The cached copy is dropped before the new version is written, so later fetches cannot keep
       ' serving the stale page.
-      CacheHelper.RemovePageFromCache(m_auth.Instance, page.Name, m_service.GetTableCache())
+      CacheHelper.RemovePageFromCache(m_auth.Instance, page.Name, m_service.GetPageCache())
 
       ' The page is compiled against the current license, and the compiled text is what gets
       ' stored.

@@ -198,9 +198,9 @@ Public Class Columns
         Dim S As String = rec.GetValue("Size")
         ' An empty Size is stored as 0.
         If S = "" Then S = "0"
-        ' Columns(4) picks a field definition by position, so reordering the fields in TableFetch
+        ' Columns(2) picks a field definition by position, so reordering the fields in TableFetch
         ' changes which definition is used here.
-        col.Size = BuiltinHelper.ProcessValue(TableColumns.Columns(4), S)
+        col.Size = BuiltinHelper.ProcessValue(TableColumns.Columns(2), S)
         col.DecimalPlaces = rec.GetValue("DecimalPlaces")
         col.PrimaryKey = rec.GetValue("PrimaryKey")
         col.Modified = rec.GetValue("Modified")

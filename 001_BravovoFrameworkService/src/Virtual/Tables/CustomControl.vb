@@ -64,7 +64,7 @@ Namespace Virtual.Tables
 
             Dim controlsDirectory As DirectoryInfo = New DirectoryInfo(HttpContext.Current.Request.PhysicalApplicationPath + "Scripts\UI\CustomControls")
             ' GetFiles returns every file whatever its extension, and its order is not guaranteed.
-            For Each l_file As FileInfo In controlsDirectory.GetFiles()
+            For Each l_file As IO.FileInfo In controlsDirectory.GetFiles()
                 ' Exact, case-sensitive comparison on the full file name, so only MOBILEWizard.js
                 ' is left out.
                 If Not l_file.Name = "MOBILEWizard.js" Then
