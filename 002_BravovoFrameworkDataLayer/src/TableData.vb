@@ -1068,7 +1068,7 @@ Public Class TableData
                 End If
 
                 Dim l_index As New Index(table_, l_keyName)
-                l_index.IndexKeyType = IndexKeyType.DriPrimaryKey
+                l_index.IndexKeyType = If(l_counter = 0, IndexKeyType.DriPrimaryKey, IndexKeyType.None)
                 ProcessKey(l_key, l_index)
                 table_.Indexes.Add(l_index)
 
