@@ -23,7 +23,7 @@ Public Class FileHandler
         ' The handler file name is stripped to get its folder, and "\f\" is then swapped for the
         ' asset folder. For example, C:\site\f\Bravovo.js gives C:\site\f\, and then
         ' C:\site\Scripts\ below.
-        Dim appPath As String = context_.Request.PhysicalPath.Replace("Bravovo.js", "").Replace("Bravovo.css", "")
+        Dim appPath As String = context_.Request.PhysicalPath.Replace("/", "\").Replace("Bravovo.js", "").Replace("Bravovo.css", "")
 
         Try
             Dim zip As String = GetParam(context_, "zip", "true").ToLower()

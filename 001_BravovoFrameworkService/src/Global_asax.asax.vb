@@ -56,12 +56,12 @@ Public Class Global_asax
     Dim _directoryInfo As DirectoryInfo
     Dim _fileInfo As FileInfo
 
-    _directoryInfo = New DirectoryInfo(Server.MapPath("~\") & "bin")
+    _directoryInfo = New DirectoryInfo(Server.MapPath("~/") & "bin")
 
 
     Dim _list As ArrayList = New ArrayList()
 
-    _directoryInfo = New DirectoryInfo(Server.MapPath("~\") & "Images\ActionIcons")
+    _directoryInfo = New DirectoryInfo(Server.MapPath("~/") & "Images\ActionIcons")
     For Each _fileInfo In _directoryInfo.GetFiles
       _list.Add(_fileInfo.Name)
     Next
@@ -71,7 +71,7 @@ Public Class Global_asax
 
     LogMessage("Loading extensions...")
 
-    ApplicationHelper.LoadExtensions(Server.MapPath("~\"))
+    ApplicationHelper.LoadExtensions(Server.MapPath("~/"))
 
 
     LogMessage("Loading URLS...")

@@ -356,10 +356,10 @@ Public Class SolutionHelper
             Dim x = String.Join("", bits_)
             Dim bytes_ As Byte() = Convert.FromBase64String(x.Substring(x.IndexOf("base64,") + 7))
             ' Merge.zip in the application root is overwritten on each call.
-            Dim fs_ As System.IO.FileStream = New System.IO.FileStream(HttpContext.Current.Server.MapPath("~\") + "Merge.zip", System.IO.FileMode.Create)
+            Dim fs_ As System.IO.FileStream = New System.IO.FileStream(HttpContext.Current.Server.MapPath("~/") + "Merge.zip", System.IO.FileMode.Create)
             fs_.Write(bytes_, 0, bytes_.Length)
             fs_.Close()
-            Dim zip_ As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(HttpContext.Current.Server.MapPath("~\") + "Merge.zip")
+            Dim zip_ As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(HttpContext.Current.Server.MapPath("~/") + "Merge.zip")
             For Each entry_ As Ionic.Zip.ZipEntry In zip_
                 If entry_.FileName.ToLower.EndsWith(".xml") Then
                     Using memst_ As System.IO.MemoryStream = New System.IO.MemoryStream()

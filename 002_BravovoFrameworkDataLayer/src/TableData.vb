@@ -1193,7 +1193,7 @@ Public Class TableData
         While l_c < table_.Columns.Count
             l_exists = False
             For Each l_col As ColumnInfo In tableInfo_.Columns
-                If l_col.FriendlyName = table_.Columns(l_c).Name Or l_col.XName = "" Then
+                If l_col.FriendlyName = table_.Columns(l_c).Name Then
                     l_exists = (l_col.FlowField = "") And (l_col.FlowFilter = False)
                     Exit For
                 End If

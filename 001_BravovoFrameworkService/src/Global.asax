@@ -1,0 +1,1 @@
+<%@ Application Inherits="Bravovo.Framework.Service.Global_asax" %>

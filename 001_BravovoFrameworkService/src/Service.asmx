@@ -1,0 +1,1 @@
+<%@ WebService Class="Bravovo.Framework.Service.Service" %>
