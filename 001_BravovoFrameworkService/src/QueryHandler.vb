@@ -26,7 +26,7 @@ Public Class QueryHandler
         'Get query params from context_
         Dim sparams As String = ""
         Try
-            sparams = HttpUtility.UrlDecode(context_.Request.Form.ToString)
+            sparams = HttpUtility.UrlDecode(context_.Request.Form.ToString).TrimEnd("="c)
         Catch ex As Exception
         End Try
 
