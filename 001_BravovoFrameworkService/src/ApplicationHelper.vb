@@ -611,10 +611,13 @@ Public Module ApplicationHelper
                             service_.RecordInsert(rec_, False)
                         Case "MOD"
                             p_.Record.NewRecord = False
-                            rec_.xRecord = New RecordInfo(p_.Record)
+                            Dim trans_ As Object = service_.GetTransaction()
+                            Dim view_ As String = New DataLayer.RecordData(trans_, service_.GetLicense()).GetRecFilter(p_.Record, DataLayer.DataHelper.GetTable(p_.Record.Table, service_.GetLicense(), trans_))
+                            rec_.xRecord = DataLayer.DataHelper.FindSet(p_.Record.Table, view_, trans_, service_.GetLicense())(0)
                             service_.RecordModify(rec_)
                         Case "DEL"
                             p_.Record.NewRecord = False
+                            rec_.xRecord = New RecordInfo(p_.Record)
                             service_.RecordDelete(rec_)
                         Case Else
                             Throw New Exception("Unknown batch type " & p_.Type)

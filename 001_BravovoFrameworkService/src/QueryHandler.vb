@@ -511,7 +511,7 @@ Public Class QueryHandler
             Return CType(ret.ToArray(GetType(Object)), Object())
 
         Catch ex As Exception
-            If ex.Message = "The given key was not present in the dictionary." Then
+            If TypeOf ex Is KeyNotFoundException Then
                 Throw New Exception("Parameter missing from method " & method_ & ": " & p.Name)
             Else
                 Throw ex

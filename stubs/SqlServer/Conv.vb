@@ -50,6 +50,7 @@ Public Module Conv
 
     Function ToWire(v As Object, c As ColInfo) As Object
         If v Is Nothing OrElse TypeOf v Is DBNull Then Return Nothing
+        If (TypeOf v Is Date AndAlso c.Type = "datetime") OrElse (TypeOf v Is Guid AndAlso c.Type = "uniqueidentifier") Then Return v
         Select Case c.Type
             Case "int", "tinyint", "smallint", "bigint"
                 If TypeOf v Is Long Then Return v

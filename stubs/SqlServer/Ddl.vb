@@ -394,7 +394,13 @@ Partial Public Class Session
                     For Each c In d.Cols : all.Add(Tuple.Create(d.Name, c)) : Next
                 Next
                 For Each v In Db.ViewNames()
-                    For Each row In Db.Query("SELECT name, type, ""notnull"" FROM pragma_table_info(@p0)", v)
+                    Dim info As List(Of Object())
+                    Try
+                        info = Db.Query("SELECT name, type, ""notnull"" FROM pragma_table_info(@p0)", v)
+                    Catch ex As SqliteException
+                        Continue For ' its base object is gone; SQL Server would still list the columns it recorded
+                    End Try
+                    For Each row In info
                         Dim c = New ColDef With {.Name = CStr(row(0)), .Type = "nvarchar", .Len = -1}
                         Dim p = CStr(row(1)).ToLowerInvariant().Split("_"c)
                         If Types.Contains(p(0)) Then

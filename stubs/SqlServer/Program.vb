@@ -1,6 +1,6 @@
 ' Stand-in for Microsoft SQL Server, not the product: a small TDS 7.4 listener on 127.0.0.1 that keeps each database in
 ' a SQLite file (Microsoft.Data.Sqlite) and translates the T-SQL subset the project sends. What it does NOT do:
-' - no TLS, no RPC requests (parameters), no MARS, no stored procedures but sp_rename, sp_msdependencies, sp_refreshview;
+' - no TLS, no RPC requests but sp_executesql, no MARS, no stored procedures but sp_rename, sp_msdependencies, sp_refreshview;
 ' - permissions: GRANT and role members are stored, never enforced; every login may open every database (made empty on first use);
 ' - isolation: every TDS transaction is a SAVEPOINT on the one SQLite connection of its database, so all sessions share one
 '   transaction scope (a commit or rollback of one session can carry writes of another); identity values are reused after a rollback;

@@ -7,6 +7,7 @@ Partial Public Class Session
     Private ReadOnly Saves As New List(Of String()) ' {user name, savepoint}
     Private SpSeq As Integer
     Private LastIdentity As Object
+    Private Vars As Dictionary(Of String, RpcParam) ' parameters of the running sp_executesql
 
     Class Hint
         Public Col As ColInfo
@@ -14,8 +15,10 @@ Partial Public Class Session
         Public AliasName As String
     End Class
 
-    Private Sub RunBatch(sql As String)
+    ' inProc: the statements of an RPC call (DONEINPROC); False when a statement failed
+    Private Function RunBatch(sql As String, Optional inProc As Boolean = False) As Boolean
         Dim stmts As New List(Of List(Of Tok))
+        Dim tok = If(inProc, &HFF, &HFD), ok = True
         Try
             Dim toks = Tsql.Tokenize(sql)
             Dim cur As New List(Of Tok)
@@ -32,26 +35,27 @@ Partial Public Class Session
             Next
             If cur.Count > 0 Then stmts.Add(cur)
         Catch e As SqlErr
-            SendError(e) : Done(2, 0, 0) : Return
+            SendError(e) : Done(2, 0, 0, tok) : Return False
         End Try
-        If stmts.Count = 0 Then Done(0, 0, 0) : Return
+        If stmts.Count = 0 Then Done(0, 0, 0, tok) : Return True
         For n = 0 To stmts.Count - 1
-            Dim more = If(n < stmts.Count - 1, 1, 0)
+            Dim more = If(inProc OrElse n < stmts.Count - 1, 1, 0)
             Dim mark = Out.Length
             Try
                 Dim cnt = Statement(stmts(n), sql)
                 Dim cmd = Array.IndexOf({"SELECT", "INSERT", "DELETE", "UPDATE"}, stmts(n)(0).Up())
-                Done(more Or If(cnt >= 0, &H10, 0), If(cmd < 0, 0, {&HC1, &HC3, &HC4, &HC5}(Math.Max(cmd, 0))), Math.Max(cnt, 0))
+                Done(more Or If(cnt >= 0, &H10, 0), If(cmd < 0, 0, {&HC1, &HC3, &HC4, &HC5}(Math.Max(cmd, 0))), Math.Max(cnt, 0), tok)
             Catch ex As Exception
                 Out.SetLength(mark) : Out.Position = mark
                 Dim e = If(TryCast(ex, SqlErr), MapError(ex, stmts(n)))
-                SendError(e)
+                SendError(e) : ok = False
                 If e.AbortBatch AndAlso TranCount > 0 Then EndTran(False) : EnvEnd(False, TranDesc)
-                Done(If(e.AbortBatch, 0, more) Or 2, &HC1, 0)
+                Done(If(e.AbortBatch, 0, more) Or 2, &HC1, 0, tok)
                 If e.AbortBatch Then Exit For
             End Try
         Next
-    End Sub
+        Return ok
+    End Function
 
     Private Shared Function IsViewDdl(t As List(Of Tok)) As Boolean
         Return t.Count >= 2 AndAlso (t(0).Up() = "CREATE" OrElse t(0).Up() = "ALTER") AndAlso t(1).Up() = "VIEW"
@@ -202,7 +206,57 @@ Partial Public Class Session
         Return If(i < st.Count, st(i).Up(), "")
     End Function
 
-    Private Function Statement(st As List(Of Tok), src As String) As Long
+    ' @@TRANCOUNT and the RPC parameters as literals
+    Private Function Bind(st As List(Of Tok)) As List(Of Tok)
+        Dim r As New List(Of Tok)
+        For Each t In st
+            Dim x As RpcParam = Nothing
+            If t.Kind = "V" AndAlso t.Text.Equals("@@TRANCOUNT", StringComparison.OrdinalIgnoreCase) Then
+                r.Add(New Tok With {.Kind = "N", .Text = CStr(TranCount), .Name = CStr(TranCount), .Pos = t.Pos, .EndPos = t.EndPos})
+            ElseIf t.Kind = "V" AndAlso Vars IsNot Nothing AndAlso Vars.TryGetValue(t.Text, x) Then
+                r.Add(LitTok(x.Value, t))
+            Else
+                r.Add(t)
+            End If
+        Next
+        Return r
+    End Function
+
+    Private Shared Function LitTok(v As Object, at As Tok) As Tok
+        Dim inv = CultureInfo.InvariantCulture
+        Dim s As String = Nothing, k As Tok
+        If TypeOf v Is String Then
+            s = CStr(v)
+        ElseIf TypeOf v Is Date Then
+            s = CDate(v).ToString(If(CDate(v).Millisecond = 0, "yyyy-MM-dd HH:mm:ss", "yyyy-MM-dd HH:mm:ss.fff"), inv)
+        ElseIf TypeOf v Is Guid Then
+            s = v.ToString().ToUpperInvariant()
+        End If
+        If s IsNot Nothing Then
+            k = Tok.Make("S", Tsql.Lit(s), True) : k.Name = s
+        ElseIf v Is Nothing Then
+            k = Tok.Make("W", "NULL")
+        ElseIf TypeOf v Is Byte() Then
+            k = Tok.Make("B", "X'" & System.Convert.ToHexString(CType(v, Byte())) & "'")
+        ElseIf TypeOf v Is Boolean Then
+            k = Tok.Make("N", If(CBool(v), "1", "0"))
+        ElseIf TypeOf v Is Double Then
+            k = Tok.Make("N", CDbl(v).ToString("R", inv))
+        Else
+            k = Tok.Make("N", System.Convert.ToString(v, inv))
+        End If
+        k.Pos = at.Pos : k.EndPos = at.EndPos
+        Return k
+    End Function
+
+    Private Function Statement(st0 As List(Of Tok), src As String) As Long
+        Dim target As RpcParam = Nothing
+        If W0(st0, 0) = "SET" AndAlso st0.Count > 3 AndAlso st0(1).Kind = "V" AndAlso st0(2).Text = "=" AndAlso Vars IsNot Nothing AndAlso Vars.TryGetValue(st0(1).Text, target) Then
+            Dim e = Bind(st0.GetRange(3, st0.Count - 3))
+            target.Value = Conv.ToWire(Db.Scalar("SELECT " & Tsql.Emit(Tsql.Translate(e, ScopeColumns(e)))), target.Col)
+            Return -1
+        End If
+        Dim st = Bind(st0)
         Select Case W0(st, 0)
             Case "BEGIN"
                 If W0(st, 1) = "TRAN" OrElse W0(st, 1) = "TRANSACTION" Then BeginTran(If(st.Count > 2, st(2).Name, "")) : Return -1

@@ -1,4 +1,4 @@
-' Stand-in (see Program.vb): the TDS 7.4 side of one client connection. No TLS, no RPC, no MARS.
+' Stand-in (see Program.vb): the TDS 7.4 side of one client connection. No TLS, no MARS; RPC only for sp_executesql.
 Imports System.IO
 Imports System.Numerics
 
@@ -45,6 +45,7 @@ Partial Public Class Session
                     Case 16 : If Not Login7(msg) Then Exit Do
                     Case 1 : Batch(msg)
                     Case 14 : TransMgr(msg)
+                    Case 3 : Rpc(msg)
                     Case 6 : Done(&H20, 0, 0) : Flush()
                     Case Else
                         SendError(New SqlErr(102, 15, 1, "Unsupported request type " & typ & "."))
@@ -266,6 +267,141 @@ Partial Public Class Session
         Flush()
     End Sub
 
+    Class RpcParam
+        Public Name As String
+        Public Output As Boolean
+        Public Col As ColInfo
+        Public Value As Object
+    End Class
+
+    ' RPC request: sp_executesql @stmt, @params, values... (one call per request)
+    Private Sub Rpc(m As Byte())
+        Dim p = SkipHeaders(m)
+        Dim nl = BitConverter.ToUInt16(m, p), name As String
+        If nl = &HFFFF Then
+            Dim id = BitConverter.ToUInt16(m, p + 2)
+            name = If(id = 10, "sp_executesql", "#" & id) : p += 4
+        Else
+            name = Encoding.Unicode.GetString(m, p + 2, nl * 2) : p += 2 + nl * 2
+        End If
+        p += 2
+        Dim ps As New List(Of RpcParam)
+        Try
+            If Not name.ToLowerInvariant().EndsWith("sp_executesql") Then Throw New SqlErr(2812, 16, 62, "Could not find stored procedure '" & name & "'.")
+            While p < m.Length AndAlso m(p) <> &H80 AndAlso m(p) <> &HFF
+                ps.Add(ReadParam(m, p))
+            End While
+            If ps.Count = 0 OrElse TypeOf ps(0).Value IsNot String Then Throw New SqlErr(214, 16, 2, "Procedure expects parameter '@statement' of type 'ntext/nchar/nvarchar'.")
+        Catch e As SqlErr
+            SendError(e) : Done(2, 0, 0, &HFE) : Flush()
+            Return
+        End Try
+        Vars = New Dictionary(Of String, RpcParam)(StringComparer.OrdinalIgnoreCase)
+        For Each x In ps.Skip(2) : Vars(x.Name) = x : Next
+        Dim ok As Boolean
+        Try
+            SyncLock Db.Lock
+                ok = RunBatch(CStr(ps(0).Value), True)
+            End SyncLock
+        Finally
+            Vars = Nothing
+        End Try
+        W(&H79) : W32(0)
+        For k = 2 To ps.Count - 1
+            If Not ps(k).Output Then Continue For
+            W(&HAC) : W16(k) : BVar(ps(k).Name) : W(1) : W32(0) : W16(1)
+            TypeInfo(ps(k).Col) : Value(ps(k).Col, Conv.ToWire(ps(k).Value, ps(k).Col))
+        Next
+        Done(If(ok, 0, 2), &HE0, 0, &HFE)
+        Flush()
+    End Sub
+
+    Private Shared Function ReadParam(m As Byte(), ByRef p As Integer) As RpcParam
+        Dim r As New RpcParam With {.Col = New ColInfo}
+        r.Name = Encoding.Unicode.GetString(m, p + 1, m(p) * 2) : p += 1 + m(p) * 2
+        r.Output = (m(p) And 1) = 1
+        Dim typ = m(p + 1) : p += 2
+        Dim max = 0, n = 0, plp = False
+        Select Case typ
+            Case &H26, &H68, &H6D, &H6F, &H24, &H6A, &H6C
+                max = m(p) : p += 1
+                If typ = &H6A OrElse typ = &H6C Then r.Col.Prec = m(p) : r.Col.Scale = m(p + 1) : p += 2
+                n = m(p) : p += 1
+            Case &H30, &H32, &H34, &H38, &H7F, &H3D, &H3E
+                n = {1, 1, 2, 4, 8, 8, 8}(Array.IndexOf({&H30, &H32, &H34, &H38, &H7F, &H3D, &H3E}, CInt(typ))) : max = n
+            Case &HA5, &HAD, &HE7, &HEF, &HA7, &HAF
+                max = BitConverter.ToUInt16(m, p) : p += 2
+                If typ <> &HA5 AndAlso typ <> &HAD Then p += 5
+                plp = max = &HFFFF
+                If Not plp Then
+                    n = BitConverter.ToUInt16(m, p) : p += 2
+                    If n = &HFFFF Then n = 0 : r.Value = DBNull.Value
+                End If
+            Case &H63, &H23, &H22
+                max = -1 : p += 4
+                If typ <> &H22 Then p += 5
+                n = BitConverter.ToInt32(m, p) : p += 4
+                If n = -1 Then n = 0 : r.Value = DBNull.Value
+            Case Else
+                Throw New SqlErr(8016, 16, 1, "The incoming RPC protocol stream is incorrect: parameter " & r.Name & " has data type 0x" & typ.ToString("X2") & ", which is not supported.")
+        End Select
+        Dim b As Byte()
+        If plp Then
+            Dim ms As New IO.MemoryStream
+            If BitConverter.ToInt64(m, p) = -1 Then r.Value = DBNull.Value
+            p += 8
+            Do While r.Value Is Nothing
+                Dim cl = BitConverter.ToInt32(m, p) : p += 4
+                If cl = 0 Then Exit Do
+                ms.Write(m, p, cl) : p += cl
+            Loop
+            b = ms.ToArray()
+        Else
+            b = New Byte(n - 1) {}
+            Array.Copy(m, p, b, 0, n) : p += n
+        End If
+        Dim c = r.Col
+        Select Case typ
+            Case &H26, &H30, &H34, &H38, &H7F
+                c.Type = {"tinyint", "smallint", "int", "bigint"}(Array.IndexOf({1, 2, 4, 8}, max))
+                Select Case n
+                    Case 1 : r.Value = CLng(b(0))
+                    Case 2 : r.Value = CLng(BitConverter.ToInt16(b, 0))
+                    Case 4 : r.Value = CLng(BitConverter.ToInt32(b, 0))
+                    Case 8 : r.Value = BitConverter.ToInt64(b, 0)
+                End Select
+            Case &H68, &H32
+                c.Type = "bit"
+                If n > 0 Then r.Value = b(0) <> 0
+            Case &H6D, &H3E
+                c.Type = "float"
+                If n > 0 Then r.Value = If(n = 4, CDbl(BitConverter.ToSingle(b, 0)), BitConverter.ToDouble(b, 0))
+            Case &H6A, &H6C
+                c.Type = "decimal"
+                If n > 0 Then
+                    Dim d(16) As Byte
+                    Array.Copy(b, d, n)
+                    r.Value = New Decimal(BitConverter.ToInt32(d, 1), BitConverter.ToInt32(d, 5), BitConverter.ToInt32(d, 9), d(0) = 0, CByte(c.Scale))
+                End If
+            Case &H6F, &H3D
+                c.Type = "datetime"
+                If n = 8 Then r.Value = New Date(1900, 1, 1).AddDays(BitConverter.ToInt32(b, 0)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(b, 4) * 10 / 3.0))
+                If n = 4 Then r.Value = New Date(1900, 1, 1).AddDays(BitConverter.ToUInt16(b, 0)).AddMinutes(BitConverter.ToUInt16(b, 2))
+            Case &H24
+                c.Type = "uniqueidentifier"
+                If n > 0 Then r.Value = New Guid(b)
+            Case &HA5, &HAD, &H22
+                c.Type = "varbinary" : c.Len = If(max > 0 AndAlso max <= 8000, max, -1)
+                If r.Value Is Nothing Then r.Value = b
+            Case Else
+                Dim wide = typ = &HE7 OrElse typ = &HEF OrElse typ = &H63
+                c.Type = "nvarchar" : c.Len = If(max > 0 AndAlso max < &HFFFF, If(wide, max \ 2, max), -1)
+                If r.Value Is Nothing Then r.Value = If(wide, Encoding.Unicode.GetString(b), Encoding.Latin1.GetString(b))
+        End Select
+        If TypeOf r.Value Is DBNull Then r.Value = Nothing
+        Return r
+    End Function
+
     ' --- transaction ENVCHANGEs ---
     Public Sub EnvBegin(desc As Long)
         EnvChange(8, BitConverter.GetBytes(desc), New Byte() {})
@@ -282,26 +418,30 @@ Partial Public Class Session
         W(&H81) : W16(cols.Count)
         For Each c In cols
             W32(0) : W16(1)
-            Select Case c.Type
-                Case "int" : W(&H26) : W(4)
-                Case "tinyint" : W(&H26) : W(1)
-                Case "smallint" : W(&H26) : W(2)
-                Case "bigint" : W(&H26) : W(8)
-                Case "bit" : W(&H68) : W(1)
-                Case "float" : W(&H6D) : W(8)
-                Case "decimal" : W(&H6A) : W(17) : W(c.Prec) : W(c.Scale)
-                Case "datetime" : W(&H6F) : W(8)
-                Case "uniqueidentifier" : W(&H24) : W(16)
-                Case "timestamp" : W(&HAD) : W16(8)
-                Case "varbinary"
-                    W(&HA5) : W16(If(c.Len > 0 AndAlso c.Len <= 8000, c.Len, &HFFFF))
-                Case Else
-                    W(If(c.Type = "nchar", &HEF, &HE7))
-                    W16(If(c.Len > 0 AndAlso c.Len <= 4000, c.Len * 2, &HFFFF))
-                    WB(Collation)
-            End Select
+            TypeInfo(c)
             BVar(c.Name)
         Next
+    End Sub
+
+    Private Sub TypeInfo(c As ColInfo)
+        Select Case c.Type
+            Case "int" : W(&H26) : W(4)
+            Case "tinyint" : W(&H26) : W(1)
+            Case "smallint" : W(&H26) : W(2)
+            Case "bigint" : W(&H26) : W(8)
+            Case "bit" : W(&H68) : W(1)
+            Case "float" : W(&H6D) : W(8)
+            Case "decimal" : W(&H6A) : W(17) : W(c.Prec) : W(c.Scale)
+            Case "datetime" : W(&H6F) : W(8)
+            Case "uniqueidentifier" : W(&H24) : W(16)
+            Case "timestamp" : W(&HAD) : W16(8)
+            Case "varbinary"
+                W(&HA5) : W16(If(c.Len > 0 AndAlso c.Len <= 8000, c.Len, &HFFFF))
+            Case Else
+                W(If(c.Type = "nchar", &HEF, &HE7))
+                W16(If(c.Len > 0 AndAlso c.Len <= 4000, c.Len * 2, &HFFFF))
+                WB(Collation)
+        End Select
     End Sub
 
     Private Function IsPlp(c As ColInfo) As Boolean
@@ -315,46 +455,48 @@ Partial Public Class Session
     Public Sub SendRow(cols As List(Of ColInfo), row As Object())
         W(&HD1)
         For i = 0 To cols.Count - 1
-            Dim c = cols(i)
-            Dim v = Conv.ToWire(row(i), c)
-            Dim isNull = v Is Nothing
-            Select Case c.Type
-                Case "int", "tinyint", "smallint", "bigint"
-                    Dim n = {4, 1, 2, 8}(Array.IndexOf({"int", "tinyint", "smallint", "bigint"}, c.Type))
-                    If isNull Then W(0) Else W(n) : WInt(CLng(v), n)
-                Case "bit"
-                    If isNull Then W(0) Else W(1) : W(If(CBool(v), 1, 0))
-                Case "float"
-                    If isNull Then W(0) Else W(8) : WB(BitConverter.GetBytes(CDbl(v)))
-                Case "decimal"
-                    If isNull Then W(0) Else W(17) : WriteDecimal(CDec(v), c.Scale)
-                Case "datetime"
-                    If isNull Then
-                        W(0)
-                    Else
-                        Dim d = CDate(v)
-                        Dim days = (d.Date - New Date(1900, 1, 1)).Days
-                        Dim ticks = CLng(Math.Round(d.TimeOfDay.TotalMilliseconds * 0.3))
-                        W(8) : W32(days) : W32(ticks)
-                    End If
-                Case "uniqueidentifier"
-                    If isNull Then W(0) Else W(16) : WB(CType(v, Guid).ToByteArray())
-                Case Else
-                    Dim b As Byte() = Nothing
-                    If Not isNull Then b = If(TypeOf v Is Byte(), CType(v, Byte()), Encoding.Unicode.GetBytes(CStr(v)))
-                    If IsPlp(c) Then
-                        If isNull Then
-                            W64(-1)
-                        Else
-                            W64(b.Length)
-                            If b.Length > 0 Then W32(b.Length) : WB(b)
-                            W32(0)
-                        End If
-                    Else
-                        If isNull Then W16(&HFFFF) Else W16(b.Length) : WB(b)
-                    End If
-            End Select
+            Value(cols(i), Conv.ToWire(row(i), cols(i)))
         Next
+    End Sub
+
+    Private Sub Value(c As ColInfo, v As Object)
+        Dim isNull = v Is Nothing
+        Select Case c.Type
+            Case "int", "tinyint", "smallint", "bigint"
+                Dim n = {4, 1, 2, 8}(Array.IndexOf({"int", "tinyint", "smallint", "bigint"}, c.Type))
+                If isNull Then W(0) Else W(n) : WInt(CLng(v), n)
+            Case "bit"
+                If isNull Then W(0) Else W(1) : W(If(CBool(v), 1, 0))
+            Case "float"
+                If isNull Then W(0) Else W(8) : WB(BitConverter.GetBytes(CDbl(v)))
+            Case "decimal"
+                If isNull Then W(0) Else W(17) : WriteDecimal(CDec(v), c.Scale)
+            Case "datetime"
+                If isNull Then
+                    W(0)
+                Else
+                    Dim d = CDate(v)
+                    Dim days = (d.Date - New Date(1900, 1, 1)).Days
+                    Dim ticks = CLng(Math.Round(d.TimeOfDay.TotalMilliseconds * 0.3))
+                    W(8) : W32(days) : W32(ticks)
+                End If
+            Case "uniqueidentifier"
+                If isNull Then W(0) Else W(16) : WB(CType(v, Guid).ToByteArray())
+            Case Else
+                Dim b As Byte() = Nothing
+                If Not isNull Then b = If(TypeOf v Is Byte(), CType(v, Byte()), Encoding.Unicode.GetBytes(CStr(v)))
+                If IsPlp(c) Then
+                    If isNull Then
+                        W64(-1)
+                    Else
+                        W64(b.Length)
+                        If b.Length > 0 Then W32(b.Length) : WB(b)
+                        W32(0)
+                    End If
+                Else
+                    If isNull Then W16(&HFFFF) Else W16(b.Length) : WB(b)
+                End If
+        End Select
     End Sub
 
     Private Sub WriteDecimal(d As Decimal, scale As Integer)

@@ -106,7 +106,7 @@ Module Generate
             Dim obj As New SolutionObjectInfo()
             obj.Type = "TABL"
             obj.Name = tbl.Name
-            obj.Version = sol.Version
+            obj.Version = tbl.LicensePart
             obj.Modified = stamp
             obj.MetaData = CompilationHelper.CompileTableInfo(tbl, lic)
             sol.Objects.Add(obj)
