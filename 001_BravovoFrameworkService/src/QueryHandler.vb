@@ -26,7 +26,9 @@ Public Class QueryHandler
         'Get query params from context_
         Dim sparams As String = ""
         Try
-            sparams = HttpUtility.UrlDecode(context_.Request.Form.ToString).TrimEnd("="c)
+            'The decoded form as key=value pairs (Mono's Form.ToString does not encode, so it cannot be decoded again).
+            Dim form As Specialized.NameValueCollection = context_.Request.Form
+            sparams = String.Join("&", form.AllKeys.Select(Function(k) If(k Is Nothing, "", k & "=") & form(k))).TrimEnd("="c)
         Catch ex As Exception
         End Try
 
