@@ -1801,8 +1801,26 @@ Public Class TableData
     ''' </summary>
     ''' <param name="user_">The username</param>
     Public Sub SyncSecurity(user_ As String)
-
-
+        Dim l_server As Server = Connect()
+        Dim l_db As Database = l_server.Databases(m_transaction.Connection.Database)
+        Try
+            ' The user's application role is named as DataHelper's SetAppRole names it.
+            Dim l_role As String = ""
+            Dim l_pass As String = ""
+            InfoHelper.GetUserRoleDetails(user_, l_role, l_pass)
+            Dim l_user As New RecordSetInfo("Xpress User")
+            l_user.Filter("Username", user_)
+            Dim l_list As List(Of RecordInfo) = New RecordData(m_transaction, m_license).FindSet(l_user)
+            If l_list.Count > 0 Then
+                l_user.Record = l_list(0)
+                SyncUser(l_user, New ApplicationRole With {.Name = l_role}, l_db)
+            End If
+        Catch ex As Exception
+            LoggingHelper.LogException(ex, 0)
+            Disconnect(l_server, False)
+            Throw ex
+        End Try
+        Disconnect(l_server, True)
     End Sub
 
     ''' <summary>
