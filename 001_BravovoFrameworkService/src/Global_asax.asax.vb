@@ -122,6 +122,8 @@ Public Class Global_asax
 
     Try
 
+      'Mono disposes no application instance before Application_End, so Application_Disposed has not run.
+      If APPLICATION_SESSION Is Nothing Then APPLICATION_SESSION = Application
       Dim _count As Integer = 0
       Do While _count < APPLICATION_SESSION.Count
         Try

@@ -44,14 +44,14 @@ Public Class RecordTests
     <Fact>
     Public Sub RecordSetReadsWithViewAndCounts()
         m_f.Insert("Xpress Hosts|ID=20|Host=a.view;Xpress Hosts|ID=21|Host=b.view;Xpress Hosts|ID=22|Host=c.view")
-        Dim view As String = """view_"":""TOP(2) SORTING(ID) ORDER(Descending) WHERE(ID=FILTER(>=20))"""
+        Dim view As String = """view_"":""TOP(2) SORTING(ID) ORDER(Descending) WHERE(ID=FILTER(20..22))"""
         Dim r As String = m_f.Query("RecordSet", "SA", """table_"":""Xpress Hosts""," & view & ",""reset_"":false,""calcfields_"":[],""groupFilters_"":[],""lookupCols_"":[],""group_"":false")
         Assert.Contains("""RecID"":""Xpress Hosts: 22""", r)
         Assert.Contains("c.view", r)
         Assert.Contains("b.view", r)
         Assert.DoesNotContain("a.view", r)
         Assert.True(r.IndexOf("c.view") < r.IndexOf("b.view"))
-        Assert.Equal("3", m_f.Query("RecordSet", "SA", """table_"":""Xpress Hosts"",""view_"":""WHERE(ID=FILTER(>=20))"",""reset_"":false,""calcfields_"":[],""groupFilters_"":[],""lookupCols_"":[],""group_"":true"))
+        Assert.Equal("3", m_f.Query("RecordSet", "SA", """table_"":""Xpress Hosts"",""view_"":""WHERE(ID=FILTER(20..22))"",""reset_"":false,""calcfields_"":[],""groupFilters_"":[],""lookupCols_"":[],""group_"":true"))
         Assert.Contains("""localhost""", m_f.Query("RecordGet", "SA", """table_"":""Xpress Hosts"",""filters_"":""1"""))
     End Sub
 

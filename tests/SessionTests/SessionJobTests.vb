@@ -73,7 +73,8 @@ Public Class SessionJobTests
         Assert.Equal("{""Message"":""Invalid Request""}", m_f.Site.Query("GetServerInfo", auth & "}", "http://elsewhere.example/"))
         Assert.Equal("{""Message"":""Invalid Request""}", m_f.Site.Query("GetServerInfo", "{""auth"":" & Installed.Auth(sid, "CLERK") & "}"))
         Assert.Contains("filters_", m_f.Site.Query("RecordGet", auth & ",""table_"":""Xpress Hosts""}"))
-        Assert.StartsWith("{""Message"":", m_f.Site.Query("NoSuchMethod", auth & "}"))
+        'No method of that name: GetArgs reads the parameters of Nothing (Mono's message has no full stop).
+        Assert.Equal("{""Message"":""Object reference not set to an instance of an object""}", m_f.Site.Query("NoSuchMethod", auth & "}"))
     End Sub
 
 End Class
