@@ -286,6 +286,8 @@ Public Module ApplicationHelper
                 End If
             Next
         End If
+        'The program's own endpoint q/?e=Server.
+        If Not col_.Contains(InfoHelper.STR_NAMESPACE_ENDPOINT & "Server.dll") Then col_.Add(GetType(EndPoint.Server.Main).Assembly, InfoHelper.STR_NAMESPACE_ENDPOINT & "Server.dll")
         GlobalWebSession(S_OBJECTS.G_EXTEND) = col_
     End Sub
 

@@ -1571,9 +1571,9 @@ Public Class WebService
         CheckSuper()
         Dim rtn As String = UpdateSolution(Me, url_, True)
 
-        GlobalTableCache = Nothing
-        GlobalPageCache = Nothing
-        GlobalCodeModuleCache = Nothing
+        GlobalTableCache = CreateCache()
+        GlobalPageCache = CreateCache()
+        GlobalCodeModuleCache = CreateCache()
         Return rtn
     End Function
 
@@ -1582,9 +1582,9 @@ Public Class WebService
         CheckSuper()
         Dim rtn As String = UpdateSolution(Me, url_, False)
 
-        GlobalTableCache = Nothing
-        GlobalPageCache = Nothing
-        GlobalCodeModuleCache = Nothing
+        GlobalTableCache = CreateCache()
+        GlobalPageCache = CreateCache()
+        GlobalCodeModuleCache = CreateCache()
         Return rtn
     End Function
 
@@ -1699,6 +1699,7 @@ Public Class WebService
         Dim fileInfo As New FileInfo(filePath)
 
         If fileInfo.Exists Then fileInfo.Delete()
+        Directory.CreateDirectory(extensionsPath)
 
         Dim fs As New FileStream(filePath, FileMode.OpenOrCreate)
         fs.Write(bytes, 0, bytes.Length)
@@ -2951,7 +2952,7 @@ Public Class WebService
 
     'If the authcode is empty or not correct. The license will not execute.
     Public Function AuthCode(Optional ByVal instance_ As String = "") As String
-        Dim code As String = MyConnection.DataSource + New IO.DirectoryInfo(HttpContext.Current.Server.MapPath("~")).CreationTime.ToString("hhmm")
+        Dim code As String = GetTransaction().Connection.DataSource + New IO.DirectoryInfo(HttpContext.Current.Server.MapPath("~")).CreationTime.ToString("hhmm")
         code = InfoHelper.EncryptString(code, Nothing, Nothing).ToUpper()
         If code.Length > 25 Then
             code = code.Substring(0, 25)

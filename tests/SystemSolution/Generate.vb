@@ -46,6 +46,7 @@ Module Generate
         New String() {"Xpress Email Log", "ID", "ID=Integer+|To Address=Text|From Address=Text|CC=Text|BCC=Text|Subject=Text|Body=BigText~|Attachment Name=Text|Attachment=BigBlob~|Sent Date=Date|Sent Time=Time|Sent By=Code50|Status=Text30|Error Message=Text|Date to Send=Date|Time to Send=Time"},
         New String() {"Xpress Import Header", "ID", "ID=Integer|Import Table=Text128|Conflict Resolution=Text30"},
         New String() {"Xpress Import Line", "Header ID,From Field Name", "Header ID=Integer|Import Table=Text128|From Field Name=Text128|To Field Name=Text128|Validate on Import=Boolean|Record Match=Boolean"},
+        New String() {"Xpress External Access", "ID", "ID=Text100|Page ID=Text128|Username=Code50"},
         New String() {"Xpress Database Information", "Primary Key", "Primary Key=Integer|API Key=Text100"},
         New String() {"Xpress Views", "Name", "Name=Text128", "SELECT [name] AS [Name] FROM sys.views"},
         New String() {"Xpress Enabled Objects View", "Type,Name", "Type=Code10|Name=Text128|Enabled=Boolean",
