@@ -1,14 +1,11 @@
-''' <summary>The installed fixture plus the [Xpress Object] rows ValidatePage needs for the built-in pages and their tables, and a role centre for CLERK.</summary>
+''' <summary>The installed fixture plus the [Xpress Object] rows ValidatePage needs for the role centre's parts, and a role centre for CLERK.</summary>
 Public Class Builtins
     Inherits Installed
 
     Public Sub New()
         Dim rows As New List(Of String)
-        For Each p As String In {"VP$UserSessions", "VP$FailedLogins", "VP$Extensions", "VP$Files", "VP$InstanceEditor", "VP$LicenseViewer", "VP$LicenseViewerSubpage", "VP$RoleCenterPage", "VP$TestPage", "VP$TestSubPage", "Hosts Part", "Secret Part"}
+        For Each p As String In {"Hosts Part", "Secret Part"}
             rows.Add("Xpress Object|Type=PAGE|Name=" & p & "|Version=00002|Solution=System")
-        Next
-        For Each t As String In {"VT$UserSession", "VT$FailedLogin", "VT$Extension", "VT$FileInfo", "VT$Instance", "VT$License", "VT$LicensePartInfo", "VT$RoleCenter", "VT$TestTable"}
-            rows.Add("Xpress Object|Type=TABL|Name=" & t & "|Version=00002|Solution=System")
         Next
         'CLERK's role centre: two parts, of which CLERK may open only Hosts Part.
         rows.Add("Xpress Role|Code=HOME")

@@ -14,9 +14,6 @@ Public Class ObjectDesignerTests
 
     <Fact>
     Public Sub ObjectDesignerListsObjectsAndOpensTheCodeModuleDesigner()
-        'The rows the system solution holds for built-in objects, which PageFetch validates against.
-        m_f.Insert("Xpress Object|Type=PAGE|Name=VP$ObjectDesigner|Version=00002|Virtual=true;Xpress Object|Type=PAGE|Name=VP$ObjectDesignerCustomizer|Version=00002|Virtual=true;" &
-                   "Xpress Object|Type=PAGE|Name=VP$CodeModuleDesigner|Version=00002|Virtual=true;Xpress Object|Type=TABL|Name=VT$CodeModule|Version=00002|Virtual=true")
         Dim designer As String = Fetch("VP$ObjectDesigner")
         Assert.Contains("""SourceID"":""Xpress Object""", designer)
         Assert.Contains("VP$CodeModuleDesigner", designer)

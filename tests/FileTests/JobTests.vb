@@ -53,12 +53,13 @@ Public Class JobTests
     <Fact>
     Public Sub ImportFillsTheTemplateThenInserts()
         m_f.Insert("Xpress Import Header|ID=81|Import Table=Xpress Hosts|Conflict Resolution=Update")
-        'Rows map by position to the lines as FindSet returns them (by From Field Name, the key), so the columns are in that order.
-        Dim csv As String = "Host,ID,Nope" & vbLf & "h30.example,30,x" & vbLf & "h31.example,31,y" & vbLf
+        Dim csv As String = "ID,Host,Nope" & vbLf & "30,h30.example,x" & vbLf & "31,h31.example,y" & vbLf
         Assert.Equal("[""\u003cbr/\u003eInserted: 0\u003cbr/\u003eUpdated: 0\u003cbr/\u003eSkipped: 0\u003cbr/\u003eErrored: 0"",""[]""]", Import(81, True, csv))
         Dim lines As String = Q("RecordSet", """table_"":""Xpress Import Line"",""view_"":""WHERE(Header ID=CONST(81))"",""reset_"":false,""calcfields_"":[],""groupFilters_"":[],""lookupCols_"":[],""group_"":false")
-        Assert.Contains("""RecID"":""Xpress Import Line: 81, Host"",""NewRecord"":false,""Fields"":[{""Name"":""Header ID"",""Type"":""Integer"",""Value"":81,""FriendlyName"":""Header ID"",""Caption"":""Header ID""},{""Name"":""Import Table"",""Type"":""Text"",""Value"":""Xpress Hosts"",""FriendlyName"":""Import Table"",""Caption"":""Import Table""},{""Name"":""From Field Name"",""Type"":""Text"",""Value"":""Host"",""FriendlyName"":""From Field Name"",""Caption"":""From Field Name""},{""Name"":""To Field Name"",""Type"":""Text"",""Value"":""Host""", lines)
-        Assert.Contains("""Value"":""Nope"",""FriendlyName"":""From Field Name"",""Caption"":""From Field Name""},{""Name"":""To Field Name"",""Type"":""Text"",""Value"":null", lines)
+        Dim host As Integer = lines.IndexOf("{""Name"":""Import Table"",""Type"":""Text"",""Value"":""Xpress Hosts"",""FriendlyName"":""Import Table"",""Caption"":""Import Table""},{""Name"":""From Field Name"",""Type"":""Text"",""Value"":""Host"",""FriendlyName"":""From Field Name"",""Caption"":""From Field Name""},{""Name"":""To Field Name"",""Type"":""Text"",""Value"":""Host""")
+        Dim nope As Integer = lines.IndexOf("""Value"":""Nope"",""FriendlyName"":""From Field Name"",""Caption"":""From Field Name""},{""Name"":""To Field Name"",""Type"":""Text"",""Value"":null")
+        Dim id As Integer = lines.IndexOf("""Value"":""ID"",""FriendlyName"":""From Field Name""")
+        Assert.True(0 <= id AndAlso id < host AndAlso host < nope, lines)
         Assert.Contains("Inserted: 2\u003cbr/\u003eUpdated: 0", Import(81, False, csv))
         Assert.Contains("h31.example", Hosts("WHERE(ID=CONST(31))"))
     End Sub
@@ -72,9 +73,9 @@ Public Class JobTests
                 ";Xpress Import Line|Header ID=" & h(0) & "|Import Table=Xpress Hosts|From Field Name=Host|To Field Name=Host|Record Match=true"
         Next
         m_f.Insert("Xpress Hosts|ID=40|Host=h40.example" & lines)
-        Assert.Contains("Inserted: 0\u003cbr/\u003eUpdated: 1\u003cbr/\u003eSkipped: 0\u003cbr/\u003eErrored: 0", Import(82, False, "Host,ID" & vbLf & "h40.example,40" & vbLf))
-        Assert.Contains("Inserted: 1\u003cbr/\u003eUpdated: 0\u003cbr/\u003eSkipped: 0\u003cbr/\u003eErrored: 0", Import(83, False, "Host,ID" & vbLf & "h40.example,50" & vbLf))
-        Assert.Contains("Inserted: 0\u003cbr/\u003eUpdated: 0\u003cbr/\u003eSkipped: 1\u003cbr/\u003eErrored: 1", Import(84, False, "Host,ID" & vbLf & "h40.example,60" & vbLf & "other.example,40" & vbLf))
+        Assert.Contains("Inserted: 0\u003cbr/\u003eUpdated: 1\u003cbr/\u003eSkipped: 0\u003cbr/\u003eErrored: 0", Import(82, False, "ID,Host" & vbLf & "40,h40.example" & vbLf))
+        Assert.Contains("Inserted: 1\u003cbr/\u003eUpdated: 0\u003cbr/\u003eSkipped: 0\u003cbr/\u003eErrored: 0", Import(83, False, "ID,Host" & vbLf & "50,h40.example" & vbLf))
+        Assert.Contains("Inserted: 0\u003cbr/\u003eUpdated: 0\u003cbr/\u003eSkipped: 1\u003cbr/\u003eErrored: 1", Import(84, False, "ID,Host" & vbLf & "60,h40.example" & vbLf & "40,other.example" & vbLf))
         Dim h40 As String = Hosts("WHERE(Host=CONST(h40.example))")
         Assert.Contains("""RecID"":""Xpress Hosts: 40""", h40)
         Assert.Contains("""RecID"":""Xpress Hosts: 50""", h40)

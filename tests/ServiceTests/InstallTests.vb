@@ -76,7 +76,7 @@ Public Class InstallTests
         Assert.Equal("""""", m_inst.SetupInstance)
         Assert.Equal("""""", m_inst.SetupDatabase)
         Dim tables As Object() = CType(ApplicationHelper.FromJSON(Of Object)(File.ReadAllText(Path.Combine(m_inst.Web.Root, "System", "System.json")))("Objects"), IEnumerable).
-            Cast(Of Object).Where(Function(o) o("Type") = "TABL").ToArray()
+            Cast(Of Object).Where(Function(o) o("Type") = "TABL" AndAlso Not o("Virtual")).ToArray()
         Assert.NotEmpty(tables)
         Dim made As New List(Of String)
         Using c As New SqlConnection(m_inst.Sql.ConnectionString("demo"))

@@ -45,7 +45,7 @@ Module Generate
         New String() {"Xpress User Email Setup", "Username", "Username=Code50|Email=Text100|Password=Text!"},
         New String() {"Xpress Email Log", "ID", "ID=Integer+|To Address=Text|From Address=Text|CC=Text|BCC=Text|Subject=Text|Body=BigText~|Attachment Name=Text|Attachment=BigBlob~|Sent Date=Date|Sent Time=Time|Sent By=Code50|Status=Text30|Error Message=Text|Date to Send=Date|Time to Send=Time"},
         New String() {"Xpress Import Header", "ID", "ID=Integer|Import Table=Text128|Conflict Resolution=Text30"},
-        New String() {"Xpress Import Line", "Header ID,From Field Name", "Header ID=Integer|Import Table=Text128|From Field Name=Text128|To Field Name=Text128|Validate on Import=Boolean|Record Match=Boolean"},
+        New String() {"Xpress Import Line", "Header ID,Line No", "Header ID=Integer|Line No=Integer+|Import Table=Text128|From Field Name=Text128|To Field Name=Text128|Validate on Import=Boolean|Record Match=Boolean"},
         New String() {"Xpress External Access", "ID", "ID=Text100|Page ID=Text128|Username=Code50"},
         New String() {"Xpress Database Information", "Primary Key", "Primary Key=Integer|API Key=Text100"},
         New String() {"Xpress Views", "Name", "Name=Text128", "SELECT [name] AS [Name] FROM sys.views"},
@@ -113,6 +113,19 @@ Module Generate
             sol.Objects.Add(obj)
         Next
 
+        ' One row per built-in table and page that WebService.HandleBuiltIn reaches, for ValidatePage's licence part check.
+        For Each t As Type In GetType(Bravovo.Framework.Service.WebService).Assembly.GetTypes().Where(Function(x) Not x.IsNested AndAlso x.GetMethod("HandleRequest") IsNot Nothing).OrderBy(Function(x) x.FullName)
+            Dim kind As String = If(t.Namespace = "Bravovo.Framework.Service.Virtual.Tables", "TABL", If(t.Namespace = "Bravovo.Framework.Service.Virtual.Pages", "PAGE", Nothing))
+            If kind Is Nothing Then Continue For
+            Dim obj As New SolutionObjectInfo()
+            obj.Type = kind
+            obj.Name = If(kind = "TABL", "VT$", "VP$") + t.Name
+            obj.Version = "00002"
+            obj.Modified = stamp
+            obj.Virtual = True
+            sol.Objects.Add(obj)
+        Next
+
         For Each r As String() In RecordDefs
             Dim rec As New RecordInfo()
             rec.Table = r(0)
@@ -130,13 +143,13 @@ Module Generate
         Dim json As String = ser.Serialize(sol)
         ' Read back the way ApplicationHelper.ExecuteEndpoint(Of SolutionInfo) does.
         Dim back As SolutionInfo = ser.Deserialize(Of SolutionInfo)(json)
-        For Each obj As SolutionObjectInfo In back.GetObjectsByType("TABL")
+        For Each obj As SolutionObjectInfo In back.GetObjectsByType("TABL").Where(Function(o) Not o.Virtual)
             If CompilationHelper.UnCompileTableInfo(obj.MetaData, lic).Columns.Length <> tables(obj.Name).Columns.Length Then Throw New Exception("Round trip failed: " + obj.Name)
         Next
 
         Dim path As String = If(args.Length > 0, args(0), "001_BravovoFrameworkService/src/System/System.json")
         File.WriteAllText(path, json)
-        Console.WriteLine(path + ": " + back.Objects.Count.ToString + " tables, " + back.Records.Count.ToString + " records")
+        Console.WriteLine(path + ": " + back.Objects.Count.ToString + " objects, " + back.Records.Count.ToString + " records")
     End Sub
 
 End Module
