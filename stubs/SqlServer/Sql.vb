@@ -3,6 +3,7 @@ Imports System.Globalization
 
 Partial Public Class Session
     Private TranCount As Integer
+    Private Wrote As Boolean ' the open transaction ran more than SELECTs
     Private TranDesc As Long
     Private ReadOnly Saves As New List(Of String()) ' {user name, savepoint}
     Private SpSeq As Integer
@@ -151,7 +152,7 @@ Partial Public Class Session
         Dim sp = NewSp()
         Db.Push(sp)
         Saves.Clear() : Saves.Add({If(name, ""), sp})
-        TranCount = 1 : TranDesc = NewDescriptor()
+        TranCount = 1 : TranDesc = NewDescriptor() : Wrote = False
         EnvBegin(TranDesc)
     End Sub
 
@@ -193,9 +194,10 @@ Partial Public Class Session
         Saves.Add({name, sp})
     End Sub
 
-    ' rolls back the session's transaction (no ENVCHANGE)
+    ' rolls back the session's transaction (no ENVCHANGE); one that only read is released, so it keeps what other sessions committed inside it
     Private Sub EndTran(commit As Boolean)
         If TranCount = 0 Then Return
+        If Not Wrote Then DropSaves(1) : Db.Release(Saves(0)(1)) : Saves.Clear() : TranCount = 0 : Return
         Db.RollbackTo(Saves(0)(1), False, Saves.Select(Function(s) s(1)).ToList())
         Saves.Clear()
         TranCount = 0
@@ -270,6 +272,7 @@ Partial Public Class Session
             Case "SET", "PRINT"
                 Return -1
         End Select
+        If W0(st, 0) <> "SELECT" OrElse st.Exists(Function(x) x.Up() = "INTO") Then Wrote = True
         Dim sp = "s" & Spid
         Db.Push(sp)
         Try
