@@ -59,6 +59,12 @@ Public Class Installed
         End SyncLock
     End Function
 
+    Public Sub Forget()
+        SyncLock m_sessions
+            m_sessions.Clear()
+        End SyncLock
+    End Sub
+
     ''' <summary>The auth object of a session as JSON.</summary>
     Public Shared Function Auth(ByVal sid As String, ByVal user As String) As String
         Return "{""SessionID"":""" & sid & """,""Username"":""" & user & """,""Instance"":""" & Instance & """}"

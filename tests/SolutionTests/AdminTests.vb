@@ -20,6 +20,32 @@ Public Class AdminTests
         Assert.StartsWith("""Do you wish to update?", m_s.Query("CheckUpdatesSkipVersion", ""))
     End Sub
 
+    <Fact>
+    Public Sub UpdateBacksUpExtractsAndSwapsTheServiceAssemblyLast()
+        m_s.F.Site.Run(AddressOf Platform, m_s.Url & "platform/")
+        Dim dll As String = Path.Combine(m_s.F.Site.Root, "bin", "Bravovo.Framework.Service.dll")
+        Dim ms As New MemoryStream()
+        Using z As New Compression.ZipArchive(ms, Compression.ZipArchiveMode.Create, True)
+            Using w As New StreamWriter(z.CreateEntry("Pages/UpdateNote.htm").Open())
+                w.Write("updated")
+            End Using
+            Dim e = z.CreateEntry("bin/Bravovo.Framework.Service.dll")
+            e.LastWriteTime = New DateTimeOffset(2001, 1, 1, 0, 0, 0, TimeSpan.Zero)
+            Using w As Stream = e.Open()
+                Dim b As Byte() = File.ReadAllBytes(dll)
+                w.Write(b, 0, b.Length)
+            End Using
+        End Using
+        m_s.Served("/platform/Update.zip") = ms.ToArray()
+        Dim sid As String = m_s.F.Site.Run(AddressOf Installed.Login, "SA")
+        Assert.Equal("""""", m_s.F.Query("GetUpdates", "SA", "", sid))
+        m_s.Forget()
+        Assert.True(File.Exists(Path.Combine(m_s.F.Site.Root, "Backup", "Web.config")))
+        Assert.Equal("updated", File.ReadAllText(Path.Combine(m_s.F.Site.Root, "Pages", "UpdateNote.htm")))
+        Assert.Equal(2001, File.GetLastWriteTimeUtc(dll).Year)
+        Assert.StartsWith("{""Message"":""The connection to the database was lost.", m_s.F.Query("GetServerInfo", "SA", "", sid))
+    End Sub
+
     Private Shared Function Platform(ByVal url As String) As String
         Return Fixture.Setting("URL_PLATFORM", url)
     End Function

@@ -52,6 +52,12 @@ Public Class Fixture
         Return m_other
     End Function
 
+    ''' <summary>After GetUpdates has disconnected every session: later queries log in again.</summary>
+    Public Sub Forget()
+        F.Forget()
+        m_other = Nothing
+    End Sub
+
     ''' <summary>POST /q/?m=method as SA on sess, or on other.</summary>
     Public Function Query(ByVal method As String, ByVal params As String, Optional ByVal other_ As Boolean = False) As String
         If Not other_ Then Return F.Query(method, "SA", params)
