@@ -17,7 +17,7 @@ Public Class EmailTests
     End Function
 
     Private Function Logged(ByVal status As String, ByVal subject As String) As Integer
-        Return CInt(Sql.Scalar(m_f, "SELECT COUNT(*) FROM [Xpress Email Log] WHERE [Status]=@p0 AND [Subject]=@p1", status, subject))
+        Return CInt(m_f.Scalar("SELECT COUNT(*) FROM [Xpress Email Log] WHERE [Status]=@p0 AND [Subject]=@p1", status, subject))
     End Function
 
     <Fact>
@@ -52,7 +52,7 @@ Public Class EmailTests
         UseServer(Smtp.ClosedPort())
         Dim r As String = EmailPDF("a@x.test|c@x.test", "Down")
         Assert.StartsWith("{""Message"":", r)
-        Dim err As String = CStr(Sql.Scalar(m_f, "SELECT [Error Message] FROM [Xpress Email Log] WHERE [Status]='Failure' AND [Subject]=@p0", "Down"))
+        Dim err As String = CStr(m_f.Scalar("SELECT [Error Message] FROM [Xpress Email Log] WHERE [Status]='Failure' AND [Subject]=@p0", "Down"))
         Assert.Contains(err, r)
         Assert.Equal(1, Logged("Failure", "Down"))
     End Sub
@@ -76,7 +76,7 @@ Public Class EmailTests
         Using smtp As New Smtp()
             UseServer(smtp.Port)
             m_f.Site.Run(AddressOf Queue, m_f.Session("SA"))
-            Assert.Equal(2, CInt(Sql.Scalar(m_f, "SELECT COUNT(*) FROM [Xpress Email Log] WHERE [Status]='Pending' AND [Subject] LIKE 'Queued%'")))
+            Assert.Equal(2, CInt(m_f.Scalar("SELECT COUNT(*) FROM [Xpress Email Log] WHERE [Status]='Pending' AND [Subject] LIKE 'Queued%'")))
             m_f.Site.Run(AddressOf Process, m_f.Session("SA"))
             Assert.Equal({"due@x.test"}, smtp.Messages.Select(Function(m) m(0)).ToArray())
         End Using

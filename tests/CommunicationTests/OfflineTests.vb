@@ -19,7 +19,7 @@ Public Class OfflineTests
     End Function
 
     Private Function Status(ByVal name As String) As String
-        Return CStr(Sql.Scalar(m_f, "SELECT [Status] FROM [Xpress Offline Data Pack] WHERE [ID]=@p0", CInt(name.Replace("DataPack", "").Replace(".pak", ""))))
+        Return CStr(m_f.Scalar("SELECT [Status] FROM [Xpress Offline Data Pack] WHERE [ID]=@p0", CInt(name.Replace("DataPack", "").Replace(".pak", ""))))
     End Function
 
     Private Shared Function AddPage(ByVal sid As String) As String
@@ -66,7 +66,7 @@ Public Class OfflineTests
         Assert.Equal("Uploaded", Status(name))
         Assert.Equal("[]", Upload(name, "[[" & Rec(62, "offline.insert") & "],[" & Rec(60, "offline.modified") & "],[" & Rec(61, "") & "]]"))
         Assert.Equal("Applied", Status(name))
-        Assert.Equal("offline.insert|offline.modified|", String.Join("|", {62, 60, 61}.Select(Function(i) CStr(Sql.Scalar(m_f, "SELECT [Host] FROM [Xpress Hosts] WHERE [ID]=@p0", i)))))
+        Assert.Equal("offline.insert|offline.modified|", String.Join("|", {62, 60, 61}.Select(Function(i) CStr(m_f.Scalar("SELECT [Host] FROM [Xpress Hosts] WHERE [ID]=@p0", i)))))
         Assert.Equal("{""Message"":""Cannot find data pack on server""}", m_f.Query("DownloadedDataPack", "SA", """name_"":""DataPack999999.pak"""))
     End Sub
 

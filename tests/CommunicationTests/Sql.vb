@@ -1,6 +1,6 @@
 Imports System.Data.SqlClient
 
-''' <summary>Setup and reads: Exec (SQL on a session's own transaction) and AddPage inside Run, Scalar on a connection of its own.</summary>
+''' <summary>Setup: Exec (SQL on a session's own transaction) and AddPage inside Run.</summary>
 Public Class Sql
 
     ''' <summary>arg: sid#sql#p0#p1…; the values go in as @p0, @p1….</summary>
@@ -26,18 +26,6 @@ Public Class Sql
         DataHelper.InsertObjectBLOB(ws.GetTransaction(), New ObjectInfo With {.Type = "PAGE", .Name = name, .Modified = Now, .MetaData = CompilationHelper.CompilePageInfo(page, ws.MyLicense)}, "00002", "")
         ws.CommitTransaction()
     End Sub
-
-    Public Shared Function Scalar(ByVal f As Installed, ByVal sql As String, ByVal ParamArray values() As Object) As Object
-        Using c As New SqlConnection(f.Db.ConnectionString("SessionDb"))
-            c.Open()
-            Using cmd As New SqlCommand(sql, c)
-                For i As Integer = 0 To values.Length - 1
-                    cmd.Parameters.AddWithValue("@p" & i, values(i))
-                Next
-                Return cmd.ExecuteScalar()
-            End Using
-        End Using
-    End Function
 
 End Class
 

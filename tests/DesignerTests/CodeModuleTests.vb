@@ -9,7 +9,7 @@ Public Class CodeModuleTests
     End Sub
 
     Private Shared Function Meta(ByVal f As Installed, ByVal type As String, ByVal name As String) As String
-        Return CStr(Scalar(f, "SELECT [MetaData] FROM [Xpress Object] WHERE [Type]='" & type & "' AND [Name]='" & name & "'"))
+        Return CStr(f.Scalar("SELECT [MetaData] FROM [Xpress Object] WHERE [Type]='" & type & "' AND [Name]='" & name & "'"))
     End Function
 
     <Fact>
@@ -22,7 +22,7 @@ Public Class CodeModuleTests
         Assert.Equal("""""", m_f.Query("PageRunAction", "SA", rec & ",""page_"":{""Name"":""VP$CodeModuleDesigner""},""action_"":{""Name"":""Save Code Module""}"))
         Assert.Equal("true", m_f.Query("CommitTransaction", "SA"))
         Assert.Contains("return a + b;", Meta(m_f, "CODE", "Designed Code"))
-        Assert.Equal(1, CInt(Scalar(m_f, "SELECT COUNT(*) FROM [Xpress Object] WHERE [Type]='CODE' AND [Name]='Designed Code' AND [Version]='00002' AND [Startup]=1")))
+        Assert.Equal(1, CInt(m_f.Scalar("SELECT COUNT(*) FROM [Xpress Object] WHERE [Type]='CODE' AND [Name]='Designed Code' AND [Version]='00002' AND [Startup]=1")))
         Assert.Contains("// sums", m_f.Query("CodeModuleFetch", "SA", """name_"":""Designed Code"",""design_"":true"))
         Dim minified As String = m_f.Query("CodeModuleFetch", "SA", """name_"":""Designed Code"",""design_"":false")
         Assert.Contains("""Code"":""function add(n,t){return n+t}""", minified)

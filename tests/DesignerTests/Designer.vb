@@ -53,15 +53,6 @@ Public Module Designer
         ws.RecordInsert(Rec(ws, "Xpress Object", "", "Type=" & type & "|Name=" & name & "|Version=" & version), False)
     End Sub
 
-    Public Function Scalar(ByVal f As Installed, ByVal sql As String) As Object
-        Using c As New SqlConnection(f.Db.ConnectionString("SessionDb"))
-            c.Open()
-            Using cmd As New SqlCommand(sql, c)
-                Return cmd.ExecuteScalar()
-            End Using
-        End Using
-    End Function
-
     Public Function ColumnsOf(ByVal f As Installed, ByVal table As String) As String
         Using c As New SqlConnection(f.Db.ConnectionString("SessionDb"))
             c.Open()

@@ -11,7 +11,7 @@ Public Class PageDesignerTests
     Private Const Pg As String = "WHERE(PageName=CONST(Designed Page))"
 
     Private Shared Function Meta(ByVal f As Installed, ByVal type As String, ByVal name As String) As String
-        Return CStr(Scalar(f, "SELECT [MetaData] FROM [Xpress Object] WHERE [Type]='" & type & "' AND [Name]='" & name & "'"))
+        Return CStr(f.Scalar("SELECT [MetaData] FROM [Xpress Object] WHERE [Type]='" & type & "' AND [Name]='" & name & "'"))
     End Function
 
     <Fact>

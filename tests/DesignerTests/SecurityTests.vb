@@ -29,7 +29,7 @@ Public Class SecurityTests
         Assert.Equal("null", m_f.Query("SyncSecurity", "SA", """user_"":""SA"""))
         Dim role As String = "", pass As String = ""
         InfoHelper.GetUserRoleDetails("CLERK", role, pass)
-        Assert.Equal(2, CInt(Scalar(m_f, "SELECT COUNT(*) FROM __grants WHERE obj IN ('Xpress Hosts','View$Xpress Hosts') AND perms LIKE 'SELECT%VIEW DEFINITION' AND grantee='" & role.Replace("'", "''") & "'")))
+        Assert.Equal(2, CInt(m_f.Scalar("SELECT COUNT(*) FROM __grants WHERE obj IN ('Xpress Hosts','View$Xpress Hosts') AND perms LIKE 'SELECT%VIEW DEFINITION' AND grantee='" & role.Replace("'", "''") & "'")))
         Assert.Contains("CLERK", Members("db_datareader"))
         Assert.DoesNotContain("CLERK", Members("db_owner"))
         Assert.Contains("SA", Members("db_owner"))

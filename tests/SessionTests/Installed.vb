@@ -1,3 +1,4 @@
+Imports System.Data.SqlClient
 Imports System.Net
 Imports System.Reflection
 Imports System.Security.Cryptography
@@ -64,6 +65,19 @@ Public Class Installed
             m_sessions.Clear()
         End SyncLock
     End Sub
+
+    ''' <summary>One value from the session database on a connection of its own; the values go in as @p0, @p1….</summary>
+    Public Function Scalar(ByVal sql As String, ByVal ParamArray values() As Object) As Object
+        Using c As New SqlConnection(Db.ConnectionString("SessionDb"))
+            c.Open()
+            Using cmd As New SqlCommand(sql, c)
+                For i As Integer = 0 To values.Length - 1
+                    cmd.Parameters.AddWithValue("@p" & i, values(i))
+                Next
+                Return cmd.ExecuteScalar()
+            End Using
+        End Using
+    End Function
 
     ''' <summary>The auth object of a session as JSON.</summary>
     Public Shared Function Auth(ByVal sid As String, ByVal user As String) As String

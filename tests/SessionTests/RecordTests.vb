@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 ''' <summary>Issue 6: record jobs through Service.asmx's class and QueryHandler, behind the licence check.</summary>
 <Collection("Installed")>
 Public Class RecordTests
@@ -11,12 +9,7 @@ Public Class RecordTests
     End Sub
 
     Private Function Rows(ByVal sql As String) As Integer
-        Using c As New SqlConnection(m_f.Db.ConnectionString("SessionDb"))
-            c.Open()
-            Using cmd As New SqlCommand(sql, c)
-                Return CInt(cmd.ExecuteScalar())
-            End Using
-        End Using
+        Return CInt(m_f.Scalar(sql))
     End Function
 
     Private Shared Function Soap(ByVal sid As String) As AuthInfo

@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 ''' <summary>Issue 6: jobs by view (RecordModifyAll, RecordDeleteAll, Multiset, RecordSet's options), code modules, messages, Application_End and SOAP over HTTP.</summary>
 <Collection("Installed")>
 Public Class ViewJobTests
@@ -11,12 +9,7 @@ Public Class ViewJobTests
     End Sub
 
     Private Function Rows(ByVal sql As String) As Integer
-        Using c As New SqlConnection(m_f.Db.ConnectionString("SessionDb"))
-            c.Open()
-            Using cmd As New SqlCommand(sql, c)
-                Return CInt(cmd.ExecuteScalar())
-            End Using
-        End Using
+        Return CInt(m_f.Scalar(sql))
     End Function
 
     'The record set as the client holds it after RecordInit, with a view.
