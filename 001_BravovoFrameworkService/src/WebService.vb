@@ -2155,7 +2155,7 @@ Public Class WebService
         newTable.Copy(table)
 
         'Filter out Advanced pages
-        For Each col As ColumnInfo In table.Columns
+        For Each col As ColumnInfo In newTable.Columns
             If col.LookupAdvanced <> "" Then
                 If Not InfoHelper.CanSelect(MyUserSecurity, "PAGE", col.LookupAdvanced) Or Not CheckSolutionActive("PAGE", col.LookupAdvanced, GetTransaction, CType(GetLicense(), LicenseInfo), GetEnabledObjectsTable()) Or Not CheckObjectLicense(col.LookupAdvanced, "PAGE") Then
                     col.LookupAdvanced = ""

@@ -63,6 +63,7 @@ Public NotInheritable Class CacheHelper
     End Sub
 
     Private Shared Sub Remove(ByVal instance_ As String, ByVal name_ As String, ByVal cache_ As Collection)
+        If cache_ Is Nothing Then Return
         SyncLock cache_
             If cache_.Contains(instance_ & "|" & name_) Then cache_.Remove(instance_ & "|" & name_)
         End SyncLock

@@ -38,6 +38,28 @@ Public Class SessionJobTests
     End Function
 
     <Fact>
+    Public Sub TableFetchBlanksALookupPageOnlyInTheAnswerOfAUserWhoMayNotOpenIt()
+        m_f.Site.Run(AddressOf AddLookupTable, m_f.Session("SA"))
+        Dim fetch As String = """name_"":""Lookup Table"",""cache_"":true"
+        Assert.Contains("""LookupAdvanced"":""Lookup Page""", m_f.Query("TableFetch", "SA", fetch))
+        Assert.DoesNotContain("Lookup Page", m_f.Query("TableFetch", "CLERK", fetch))
+        Assert.Contains("""LookupAdvanced"":""Lookup Page""", m_f.Query("TableFetch", "SA", fetch))
+    End Sub
+
+    'A page of the enabled System solution, and a table whose column has it as its advanced lookup page.
+    Private Shared Function AddLookupTable(ByVal sid As String) As String
+        Dim ws As WebService = Installed.Service(sid, "SA")
+        Dim tbl As New TableInfo With {.Name = "Lookup Table", .LicensePart = "00002"}
+        tbl.AddColumn(New ColumnInfo With {.Name = "Code", .Type = "Code", .Size = 20, .LookupAdvanced = "Lookup Page"})
+        Dim page As New PageInfo With {.Name = "Lookup Page", .LicensePart = "00002", .Type = "Card"}
+        ws.BeginTransaction()
+        DataHelper.InsertObjectBLOB(ws.GetTransaction(), New ObjectInfo With {.Type = "PAGE", .Name = page.Name, .Modified = Now, .MetaData = CompilationHelper.CompilePageInfo(page, ws.MyLicense)}, "00002", "System")
+        DataHelper.InsertObjectBLOB(ws.GetTransaction(), New ObjectInfo With {.Type = "TABL", .Name = tbl.Name, .Modified = Now, .MetaData = CompilationHelper.CompileTableInfo(tbl, ws.MyLicense)}, "00002", "")
+        ws.CommitTransaction()
+        Return Nothing
+    End Function
+
+    <Fact>
     Public Sub NotificationReachesTheOtherUser()
         m_f.Session("CLERK")
         Assert.Equal("null", m_f.Query("SendNotification", "SA", """user_"":""CLERK"",""message_"":""hi"",""options_"":"""",""skipUser_"":false,""sendFromCurrent_"":true"))

@@ -137,7 +137,6 @@ Public Class Fixture
         For Each c As String In cols
             tbl.AddColumn(New ColumnInfo With {.Name = c, .Caption = c, .Type = If(c = cols(0), "Code", "Text"), .Size = If(c = cols(0), 20, 100), .PrimaryKey = c = cols(0)})
         Next
-        ws.GetTableCache() 'TableInsert/TableModify fail on the cache SolutionUpdate leaves as Nothing
         ws.BeginTransaction()
         Dim exists As Boolean = DataHelper.FindSet("Xpress Object", "WHERE(Type=CONST(TABL),Name=CONST(" & a(2) & "))", ws.GetTransaction(), ws.GetLicense(), Nothing).Count > 0
         If exists Then

@@ -46,6 +46,26 @@ Public Class ObjectTests
     End Sub
 
     <Fact>
+    Public Sub UploadOfAPageBeforeAnyPageIsFetched()
+        m_s.F.Site.Run(AddressOf NoPageFetched, m_s.F.Session("SA"))
+        Dim objs As New ObjectsInfo
+        objs.Objects.Add(New ObjectInfo With {.Type = "PAGE", .Name = "Sol Page", .Version = "00002", .Modified = Now})
+        objs.Pages.Add(New PageInfo With {.Name = "Sol Page", .LicensePart = "00002", .Type = "Card"})
+        Dim ms As New MemoryStream()
+        Dim xs As New Xml.Serialization.XmlSerializer(GetType(ObjectsInfo))
+        xs.Serialize(ms, objs)
+        Dim name As String = m_s.F.Site.Run(AddressOf Fixture.Upload, "page.xml|text/xml|" & Convert.ToBase64String(ms.ToArray()))
+        Assert.Contains("Updated: 1 Objects", m_s.Query("UploadObjects", """name_"":""" & name & """", True))
+        Assert.Equal(1, m_s.Scalar("OtherDb", "SELECT COUNT(*) FROM [Xpress Object] WHERE [Type]='PAGE' AND [Name]='Sol Page'"))
+    End Sub
+
+    'As after a start: the page cache is made by the first page fetch.
+    Private Shared Function NoPageFetched(ByVal sid As String) As String
+        Installed.Service(sid, "SA").GlobalPageCache = Nothing
+        Return Nothing
+    End Function
+
+    <Fact>
     Public Sub MergeJoinsTheXmlFilesOfAZipAndSplitWritesOneFileAnObject()
         Dim zip As New Ionic.Zip.ZipFile()
         For Each t As String In {"Xpress Hosts", "Xpress Role"}
