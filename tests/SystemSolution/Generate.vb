@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Text.RegularExpressions
 Imports System.Web.Script.Serialization
+Imports System.Xml.Linq
 
 ' Writes the system solution (001_BravovoFrameworkService/src/System/System.json) that
 ' SolutionHelper.SetupDatabase installs. Run from the repository root:
@@ -109,7 +110,7 @@ Module Generate
             obj.Name = tbl.Name
             obj.Version = tbl.LicensePart
             obj.Modified = stamp
-            obj.MetaData = CompilationHelper.CompileTableInfo(tbl, lic)
+            obj.MetaData = XElement.Parse(CompilationHelper.CompileTableInfo(tbl, lic)).ToString(SaveOptions.DisableFormatting)
             sol.Objects.Add(obj)
         Next
 
@@ -140,7 +141,8 @@ Module Generate
 
         Dim ser As New JavaScriptSerializer()
         ser.MaxJsonLength = Integer.MaxValue
-        Dim json As String = ser.Serialize(sol)
+        ' JavaScriptSerializer escapes < and > as \u003c and \u003e; the file keeps them plain.
+        Dim json As String = ser.Serialize(sol).Replace("\u003c", "<").Replace("\u003e", ">")
         ' Read back the way ApplicationHelper.ExecuteEndpoint(Of SolutionInfo) does.
         Dim back As SolutionInfo = ser.Deserialize(Of SolutionInfo)(json)
         For Each obj As SolutionObjectInfo In back.GetObjectsByType("TABL").Where(Function(o) Not o.Virtual)
