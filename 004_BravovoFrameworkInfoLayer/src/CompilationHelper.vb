@@ -1,9 +1,10 @@
 Imports System.IO
+Imports System.Xml
 Imports System.Xml.Serialization
 
 ''' <summary>
 ''' Turns tables, pages and code modules into the text stored in [Xpress Object].[MetaData] (their
-''' XmlSerializer form) and back, and reads the licence text stored in [Xpress License].[License].
+''' unindented XmlSerializer form) and back, and reads the licence text stored in [Xpress License].[License].
 ''' </summary>
 Public NotInheritable Class CompilationHelper
 
@@ -43,8 +44,9 @@ Public NotInheritable Class CompilationHelper
     End Function
 
     Private Shared Function Compile(ByVal obj_ As Object) As String
-        Using writer As New Utf8StringWriter
-            Call New XmlSerializer(obj_.GetType).Serialize(writer, obj_)
+        Using writer As New Utf8StringWriter, xml_ As XmlWriter = XmlWriter.Create(writer)
+            Call New XmlSerializer(obj_.GetType).Serialize(xml_, obj_)
+            xml_.Flush()
             Return writer.ToString
         End Using
     End Function

@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Text.RegularExpressions
 Imports System.Web.Script.Serialization
-Imports System.Xml.Linq
 
 ' Writes the system solution (001_BravovoFrameworkService/src/System/System.json) that
 ' SolutionHelper.SetupDatabase installs. Run from the repository root:
@@ -110,7 +109,7 @@ Module Generate
             obj.Name = tbl.Name
             obj.Version = tbl.LicensePart
             obj.Modified = stamp
-            obj.MetaData = XElement.Parse(CompilationHelper.CompileTableInfo(tbl, lic)).ToString(SaveOptions.DisableFormatting)
+            obj.MetaData = CompilationHelper.CompileTableInfo(tbl, lic)
             sol.Objects.Add(obj)
         Next
 
