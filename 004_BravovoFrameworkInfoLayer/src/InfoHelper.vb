@@ -522,7 +522,7 @@ Public NotInheritable Class InfoHelper
 
                 If obj_ = True Then Return 1.ToString Else Return 0.ToString
 
-            Case "System.Int32", "System.Int64", "System.Decimal"
+            Case "System.Byte", "System.Int16", "System.Int32", "System.Int64", "System.Decimal", "System.Double"
 
                 Return obj_.ToString
 
@@ -567,6 +567,10 @@ Public NotInheritable Class InfoHelper
 
                 Dim value As Date = CType(obj_, DateTime)
                 Return "'" + value.ToString("yyyy-MM-dd HH:mm:ss") + "'"
+
+            Case "System.Guid"
+
+                Return "'" + obj_.ToString() + "'"
 
         End Select
 

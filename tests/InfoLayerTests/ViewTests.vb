@@ -97,6 +97,8 @@ Public Class ViewTests
         Assert.Equal("0", InfoHelper.ConvertObjectToString(False, "Boolean"))
         Assert.Equal("42", InfoHelper.ConvertObjectToString(42, "Integer"))
         Assert.Equal("1.5", InfoHelper.ConvertObjectToString(1.5D, "Decimal"))
+        Assert.Equal("0", InfoHelper.ConvertObjectToString(InfoHelper.ConvertColumnInfoTypeToObject(New ColumnInfo With {.Type = "Decimal"}), "Decimal"))
+        Assert.Equal("'6f9619ff-8b86-d011-b42d-00cf4fc964ff'", InfoHelper.ConvertObjectToString(New Guid("6f9619ff-8b86-d011-b42d-00cf4fc964ff"), "GUID"))
         Assert.Equal("'O''Brien'", InfoHelper.ConvertObjectToString("O'Brien  ", "Text"))
         Assert.Equal("'AB-1'", InfoHelper.ConvertObjectToString("ab-1", "Code"))
         Assert.Equal("N'x'' '", InfoHelper.ConvertObjectToString("x' ", "BigText"))
