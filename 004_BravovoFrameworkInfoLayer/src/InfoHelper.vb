@@ -710,9 +710,11 @@ Public NotInheritable Class InfoHelper
 
                 If filter.Type = "Decimal" And trimmedVal <> "null" Then
                     Dim doubleValue As Decimal = 0.0
-                    If Decimal.TryParse(trimmedVal, NumberStyles.AllowDecimalPoint Or NumberStyles.Float, AppCulture, doubleValue) = False Then
-                        Throw New Exception("Invalid " & filter.Type & " filter: " & filterVal)
-                    End If
+                    For Each bound As String In filterVal.Replace(">", "").Replace("=", "").Replace("<", "").Split(New String() {".."}, StringSplitOptions.None)
+                        If Decimal.TryParse(bound, NumberStyles.AllowDecimalPoint Or NumberStyles.Float, AppCulture, doubleValue) = False Then
+                            Throw New Exception("Invalid " & filter.Type & " filter: " & filterVal)
+                        End If
+                    Next
                 End If
 
                 Try
@@ -777,7 +779,7 @@ Public NotInheritable Class InfoHelper
                     ElseIf filterVal.Contains("..") Then
                         If strFilterSub <> "" Then strFilterSub += strOp
 
-                        Dim filters() As String = filterVal.Split("."c)
+                        Dim filters() As String = filterVal.Split(New String() {".."}, StringSplitOptions.None)
                         Dim sanitizedFilters As New ArrayList
 
                         For Each [filter_] As String In filters
@@ -807,9 +809,7 @@ Public NotInheritable Class InfoHelper
                     End If
                 Catch ex As Exception
                     LoggingHelper.LogException(ex, 0)
-                    If ex.Message.Contains("recognized as a valid DateTime") Then
-                        Throw New Exception("Invalid " & filter.Type & " filter: " & filterVal)
-                    End If
+                    Throw New Exception("Invalid " & filter.Type & " filter: " & filterVal)
                 End Try
 
             Next

@@ -54,6 +54,7 @@ Public Class ViewTests
         Assert.Equal("(([Blocked] = '1'))", Sql("WHERE(Blocked=CONST(true))"))
         Assert.Equal("((([Blocked] = '0') OR ([Blocked] IS NULL)))", Sql("WHERE(Blocked=CONST(false))"))
         Assert.Equal("(([Amount] = '1.5'))", Sql("WHERE(Amount=FILTER(1.5))"))
+        Assert.Equal("(([Amount] BETWEEN '1.5' AND '2.5'))", Sql("WHERE(Amount=FILTER(1.5..2.5))"))
         Assert.Equal("((CAST([Posted] AS Date) = CONVERT(DATETIME, '2020/01/31 00:00:00', 102)))", Sql("WHERE(Posted=FILTER(2020-01-31))"))
         Assert.Equal("((CAST([Posted] AS Date) BETWEEN CONVERT(DATETIME, '2020/01/01 00:00:00', 102) AND CONVERT(DATETIME, '2020/01/31 00:00:00', 102)))", Sql("WHERE(Posted=FILTER(01/01/2020..01/31/2020))"))
         Assert.Equal("((([Name] = 'x') OR ([Name] IS NULL)))", InfoHelper.GetSQLFilterString(InfoHelper.GetFilters("WHERE(Name=FILTER(x))"), Table(), True))
@@ -64,6 +65,7 @@ Public Class ViewTests
         Assert.Throws(Of Exception)(Function() Sql("WHERE(No.=FILTER(abc))"))
         Assert.Throws(Of Exception)(Function() Sql("WHERE(Amount=FILTER(x1))"))
         Assert.Throws(Of Exception)(Function() Sql("WHERE(Blocked=FILTER(maybe))"))
+        Assert.Throws(Of Exception)(Function() Sql("WHERE(No.=FILTER(5..))"))
         Assert.Contains("does not exist", Assert.Throws(Of Exception)(Function() Sql("WHERE(Nope=FILTER(1))")).Message)
         Assert.Throws(Of Exception)(Sub() InfoHelper.CheckSQLFilterValue(New ColumnInfo With {.Type = "Integer"}, "1..x"))
         InfoHelper.CheckSQLFilterValue(New ColumnInfo With {.Type = "Integer"}, "1..>=5")
@@ -77,6 +79,7 @@ Public Class ViewTests
     <Fact>
     Public Sub BadDateFilterThrows()
         Assert.Throws(Of Exception)(Function() Sql("WHERE(Posted=FILTER(32/01/2020))"))
+        Assert.Throws(Of Exception)(Function() Sql("WHERE(Posted=FILTER(abc))"))
     End Sub
 
     <Fact>
