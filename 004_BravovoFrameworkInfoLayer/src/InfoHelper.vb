@@ -1067,7 +1067,7 @@ Public NotInheritable Class InfoHelper
         strFilter = String.Format(strFilter, field_, filter_)
 
         Dim doClear As Boolean = (filter_ = "")
-        Dim format As String = "{5}{4}{0}{1}{2}{3}"
+        Dim format As String = "{6}{7}{5}{4}{0}{1}{2}{3}"
 
         Dim strOffsetQry As String = GetOffsetAndFetch(view_)
         Dim strTopQry As String = GetTop(view_)
@@ -1075,6 +1075,8 @@ Public NotInheritable Class InfoHelper
         Dim strFilterQry As String = ""
         Dim strWhereQry As String = ""
         Dim strEndQry As String = ""
+        Dim strDistinctQry As String = GetDistinct(view_)
+        Dim strLockQry As String = If(GetRecordLock(view_) = "", "", "RECORDLOCK ")
 
         If Not doClear Then
             strFilterQry = "WHERE("
@@ -1109,7 +1111,7 @@ Public NotInheritable Class InfoHelper
         End If
 
         'Create and return the updated view statement
-        Return String.Format(format, strOrderQry, strFilterQry, strWhereQry, strEndQry, strTopQry, strOffsetQry)
+        Return String.Format(format, strOrderQry, strFilterQry, strWhereQry, strEndQry, strTopQry, strOffsetQry, strDistinctQry, strLockQry)
 
     End Function
 

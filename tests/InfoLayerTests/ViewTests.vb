@@ -27,6 +27,7 @@ Public Class ViewTests
         Assert.Equal(" FETCH NEXT 20 ROWS ONLY", InfoHelper.GetFetch(view))
         Assert.Equal("", InfoHelper.GetDistinct(view) & InfoHelper.GetRecordLock(view))
         Assert.Equal("DISTINCT  WITH (ROWLOCK XLOCK)", InfoHelper.GetDistinct("DISTINCT RECORDLOCK") & InfoHelper.GetRecordLock("DISTINCT RECORDLOCK"))
+        Assert.Equal("DISTINCT RECORDLOCK SORTING(No.) WHERE(Name=FILTER(A))", InfoHelper.AddFilter("DISTINCT RECORDLOCK SORTING(No.)", "Name", "A"))
         Assert.Equal("(([Name] = 'A*')) AND (([No_] BETWEEN '10' AND '20') OR ([No_] = '30'))", Sql(view))
     End Sub
 
