@@ -210,9 +210,8 @@ Public Class SolutionInfo
 
     ' Records come back in stored order.
     For Each rec In m_records
-      ' Matching is a prefix test on RecID. "Order" also matches records whose RecID starts with
-      ' "OrderLine", and an empty table_ matches every record.
-      If rec.RecID.StartsWith(table_) Then
+      ' A RecID is the table name, ": " and the key values, so "Order" does not match "OrderLine".
+      If rec.RecID.StartsWith(table_ & ": ") Then
         recs.Add(rec)
       End If
     Next
