@@ -33,7 +33,7 @@ Public Class FileHelper
 
     Public Shared Function SaveTextFile(path_ As String, data_ As String, Optional enc_ As System.Text.Encoding = Nothing) As String
         If enc_ Is Nothing Then
-            enc_ = System.Text.Encoding.ASCII
+            enc_ = System.Text.Encoding.UTF8
         End If
 
         Dim buffer As Byte() = enc_.GetBytes(data_)
