@@ -148,15 +148,14 @@ Public Class ConsoleHelper
       ' above sits outside the Try and can still throw.
       Try
 
-        Dim fs = f.OpenWrite()
+        Using fs = f.OpenWrite()
 
-        ' OpenWrite starts at position 0 without truncating, so seeking to the end makes every
-        ' call append.
-        fs.Position = fs.Length
-        ' ASCII encoding writes '?' for every non-ASCII character.
-        Dim txt = System.Text.Encoding.ASCII.GetBytes(msg_ & vbNewLine)
-        fs.Write(txt, 0, txt.Length)
-        fs.Close()
+          ' OpenWrite starts at position 0 without truncating, so seeking to the end makes every
+          ' call append.
+          fs.Position = fs.Length
+          Dim txt = System.Text.Encoding.UTF8.GetBytes(msg_ & vbNewLine)
+          fs.Write(txt, 0, txt.Length)
+        End Using
 
       Catch ex As Exception
 
@@ -235,8 +234,8 @@ Public Class ConsoleHelper
     End If
     CurrentDirectory = dir_
     ' The trailing backslash is removed so ConsoleWrite does not build a doubled separator
-    ' before the file name.
-    If CurrentDirectory.EndsWith("\") Then
+    ' before the file name; a drive root such as C:\ keeps it.
+    If CurrentDirectory.EndsWith("\") And d.Parent IsNot Nothing Then
       CurrentDirectory = CurrentDirectory.Substring(0, CurrentDirectory.Length - 1)
     End If
     ConsoleWrite("Current Directory: " & CurrentDirectory)
@@ -297,7 +296,7 @@ Public Class ConsoleHelper
     Try
 
       Dim sr As IO.StreamReader = file_.OpenText()
-      Dim line As String = sr.ReadLine()
+      Dim line As String = If(sr.ReadLine(), "")
       ' Only a first line starting with // or -- is shown as the comment. An empty or unreadable
       ' file leaves the comment blank.
       If line.StartsWith("//") Or line.StartsWith("--") Then
