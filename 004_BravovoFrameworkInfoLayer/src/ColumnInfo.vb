@@ -378,9 +378,7 @@ Imports Bravovo.Framework.LoggingLayer
         If m_options Is Nothing Then Return ""
         For Each option_ As String In m_options.Split(";"c)
             If option_.StartsWith(name_ & ":") Then
-                ' Replace removes every occurrence of name_ plus ':' in the entry, not only
-                ' the leading one.
-                Return option_.Replace(name_ & ":", "")
+                Return option_.Substring(name_.Length + 1)
             End If
         Next
         ' Reached when no entry matches, so a missing option reads as "" just like an option

@@ -186,7 +186,7 @@ Public Class PageFieldInfo
         If Not m_options Is Nothing Then
             For Each part As String In m_options.Split(";")
                 If part.StartsWith(name_ + ":") Then
-                    Return part.Replace(name_ + ":", "")
+                    Return part.Substring(name_.Length + 1)
                 End If
             Next
         End If
