@@ -29,7 +29,7 @@ Public Class Crypto
             cipherText = myRijndael.CreateEncryptor().TransformFinalBlock(plainText, 0, plainText.Length)
             Return System.Convert.ToBase64String(cipherText)
         Catch ex As System.Exception
-            Return ""
+            Throw
         End Try
     End Function
 
@@ -43,7 +43,7 @@ Public Class Crypto
             res = System.Text.Encoding.UTF8.GetString(decrypto.TransformFinalBlock(rawText, 0, rawText.Length))
             Return res
         Catch ex As System.Exception
-            Return ""
+            Throw
         End Try
     End Function
 
