@@ -332,7 +332,7 @@ Public Class RecordData
                     Continue For
                 End If
 
-                If column.Encrypt Then
+                If column.Encrypt And skip = False Then
                     If column.Options Is Nothing Then column.Options = ""
                     If column.Options.Contains("nohash") = False Then
                         field.Value = Bravovo.Framework.InfoLayer.SecurityHelper.HashString(field.Value)
@@ -919,6 +919,7 @@ Public Class RecordData
                                     viewPrefix = "View$"
                                 End If
                                 Dim checkNullCase As String = ""
+                                If checkColumn.Options Is Nothing Then checkColumn.Options = ""
                                 If checkColumn.Options.Contains("checknull") AndAlso (checkColumn.Type = "Integer" Or checkColumn.Type = "Text" Or checkColumn.Type = "Code") Then
                                     checkNullCase = "[" & valueName & "] IS NULL OR "
 

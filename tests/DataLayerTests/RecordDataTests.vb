@@ -86,4 +86,41 @@ Public Class RecordDataTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ModifyWithoutCheckKeepsAnUnchangedHash()
+        Dim cs As String = m_db.ConnectionString(NewName())
+        Dim pass As ColumnInfo = Col("Password", "Text", 250)
+        pass.Encrypt = True
+        Create(cs, Table("Member", "No", Col("No", "Code", 20), pass, Col("Name", "Text", 50)))
+        Using s As New Session(cs)
+            Insert(s, "Member", "No", "m1", "Password", "secret", "Name", "Ann")
+            Dim rset As New RecordSetInfo("Member")
+            Dim data As New RecordData(s.Trans, Lic)
+            data.FindSet(rset)
+            rset.SetValue("Name", "Bob")
+            Assert.True(data.Modify(rset, False))
+            Assert.Equal(SecurityHelper.HashString("secret"), Find(s, "Member", "", "Password"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FlowFilterSumsOnlyTheFilteredEntries()
+        Dim cs As String = m_db.ConnectionString(NewName())
+        Dim yearFilter As ColumnInfo = Col("YearFilter", "Integer")
+        yearFilter.FlowFilter = True
+        Dim sold As ColumnInfo = Col("Sold", "Decimal")
+        sold.FlowField = "SUM(""Entry"".""Qty"" WHERE(Item=FIELD(No), Year=FIELD(YearFilter)))"
+        Dim item As TableInfo = Table("Item", "No", Col("No", "Code", 20), yearFilter, sold)
+        Create(cs, Table("Entry", "No", Col("No", "Integer"), Col("Item", "Code", 20), Col("Year", "Integer"), Col("Qty", "Decimal")), item)
+        Using s As New Session(cs)
+            Insert(s, "Item", "No", "i1")
+            Insert(s, "Entry", "No", 1, "Item", "i1", "Year", 2023, "Qty", 5)
+            Insert(s, "Entry", "No", 2, "Item", "i1", "Year", 2024, "Qty", 7)
+            ' The designer leaves a column's options unset.
+            item.Column("No").Options = Nothing
+            Dim rset As New RecordSetInfo("Item") With {.View = "WHERE(YearFilter=FILTER(2024))"}
+            Assert.Equal(7D, CDec(New RecordData(s.Trans, Lic).FindSet(rset, item)(0).GetValue("Sold")))
+        End Using
+    End Sub
+
 End Class
