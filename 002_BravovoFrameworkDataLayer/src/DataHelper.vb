@@ -597,7 +597,7 @@ Public Class DataHelper
         Try
             Try
                 'Check if this solution had backups disabled in the solution setup
-                Dim check As SqlClient.SqlDataReader = SqlHelper.ExecuteReader(trans_.Connection, CommandType.Text, String.Format("SELECT ISNULL([Disable Backups],0) FROM [Xpress Solution Setup] INNER JOIN [Xpress Object] ON [Xpress Solution Setup].[Name]=[Solution] WHERE Type='{0}' AND [Xpress Object].[Name]='{1}'",
+                Dim check As SqlClient.SqlDataReader = SqlHelper.ExecuteReader(trans_, CommandType.Text, String.Format("SELECT ISNULL([Disable Backups],0) FROM [Xpress Solution Setup] INNER JOIN [Xpress Object] ON [Xpress Solution Setup].[Name]=[Solution] WHERE Type='{0}' AND [Xpress Object].[Name]='{1}'",
                                                                                SecurityHelper.SanitizeSQL(type_),
                                                                                SecurityHelper.SanitizeSQL(id_)))
                 'If yes we stop here, no backup is added
@@ -610,6 +610,7 @@ Public Class DataHelper
                         CloseReader(check)
                     End If
                 End If
+                CloseReader(check)
             Catch ignore As Exception
                 'Do notihing
             End Try

@@ -58,7 +58,8 @@ Public Class DataHelperTests
     Public Sub ObjectBlobUpdateKeepsABackup()
         Dim cs As String = m_db.ConnectionString(NewName())
         Create(cs, ObjectTable("Xpress Object Backup", "Type,Name,Modified", Col("Time", "Time"), Col("Solution Version", "Text", 20)),
-               Table("Xpress Solution", "Name", Col("Name", "Text", 50), Col("Version", "Text", 20)))
+               Table("Xpress Solution", "Name", Col("Name", "Text", 50), Col("Version", "Text", 20)),
+               Table("Xpress Solution Setup", "Name", Col("Name", "Text", 50), Col("Disable Backups", "Boolean")))
         Using s As New Session(cs)
             Dim obj As New ObjectInfo With {.Type = "PAGE", .Name = "Item Card", .Modified = Now, .ID = 7, .MetaData = "<page v='1'/>"}
             Assert.True(DataHelper.InsertObjectBLOB(s.Trans, obj, "00001", "Demo"))
@@ -67,6 +68,11 @@ Public Class DataHelperTests
             Assert.True(DataHelper.UpdateObjectBLOB(s.Trans, "<page v='2'/>", "PAGE", "Item Card", "00002"))
             Assert.Equal("<page v='2'/>", DataHelper.SelectObjectBLOB(s.Trans, "PAGE", "Item Card"))
             Assert.Equal("<page v='1'/>", Find(s, "Xpress Object Backup", "WHERE(Type=CONST(PAGE))", "MetaData"))
+            ' Nor are objects of a solution whose setup disables backups.
+            Insert(s, "Xpress Solution Setup", "Name", "Off", "Disable Backups", True)
+            Assert.True(DataHelper.InsertObjectBLOB(s.Trans, New ObjectInfo With {.Type = "PAGE", .Name = "Item List", .Modified = Now, .MetaData = "<list/>"}, "00001", "Off"))
+            Assert.True(DataHelper.UpdateObjectBLOB(s.Trans, "<list v='2'/>", "PAGE", "Item List", "00002"))
+            Assert.Equal("", Find(s, "Xpress Object Backup", "WHERE(Name=CONST(Item List))", "MetaData"))
             ' Virtual pages and tables are never backed up.
             Assert.False(DataHelper.BackupObjectBLOB(s.Trans, "PAGE", "VP$Item Card"))
 
