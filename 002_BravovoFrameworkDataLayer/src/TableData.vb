@@ -36,8 +36,8 @@ Public Class TableData
 
     ''' <summary>
     ''' Once a server is set, methods that check m_server use it as is and never commit or
-    ''' disconnect it; the caller owns that connection and its transaction. DeleteTable, CreateUser,
-    ''' CheckSecurity and GenerateTableMeta always open their own connection.
+    ''' disconnect it; the caller owns that connection and its transaction. DeleteTable, CreateUser
+    ''' and CheckSecurity always open their own connection.
     ''' </summary>
     Public Sub SetServer(server_ As Object)
         m_server = server_
@@ -522,7 +522,7 @@ Public Class TableData
 
                     ' FF$ columns exist only in the View$ view of a table, so such a reference is
                     ' redirected there unless the table itself is backed by a linked view.
-                    If l_tbl.LinkedView = "" And l_flowfieldstring.Contains("FF$") Then
+                    If l_tbl.LinkedView = "" And (l_flowfieldstring.Contains("FF$") Or l_lookuparr(1).Contains("FF$")) Then
                         l_lookuparr(0) = "View$" & l_lookuparr(0)
                     End If
 
@@ -1102,14 +1102,15 @@ Public Class TableData
             'Update Keys if necessary
             For Each l_column As ColumnInfo In tableInfo_.Columns
                 ' A key column is looked up under its previous name, FriendlyXName. A rename, a
-                ' type change or a missing column counts as a key change. The Exit For inside
+                ' type or size change or a missing column counts as a key change. The Exit For inside
                 ' leaves only the inner loop.
                 If l_column.PrimaryKey Then
                     l_exists = False
+                    Dim l_type As DataType = ColumnToColumnType(l_column)
                     For Each l_tablecol As Column In table_.Columns
                         If l_tablecol.Name = l_column.FriendlyXName Then
                             l_exists = True
-                            If l_tablecol.Name <> l_column.FriendlyName Or l_tablecol.DataType.SqlDataType.ToString <> ColumnToColumnType(l_column).SqlDataType.ToString Then
+                            If l_tablecol.Name <> l_column.FriendlyName Or l_tablecol.DataType.SqlDataType.ToString <> l_type.SqlDataType.ToString Or (l_type.MaximumLength > 0 And l_tablecol.DataType.MaximumLength <> l_type.MaximumLength) Or (l_type.NumericPrecision > 0 And (l_tablecol.DataType.NumericPrecision <> l_type.NumericPrecision Or l_tablecol.DataType.NumericScale <> l_type.NumericScale)) Then
                                 l_keychange = True
                                 Exit For
                             End If
@@ -1161,8 +1162,11 @@ Public Class TableData
                         l_tblColumn.Rename(l_column.FriendlyName)
                     End If
 
-                    If l_tblColumn.DataType.SqlDataType.ToString <> ColumnToColumnType(l_column).SqlDataType.ToString Then
-                        l_tblColumn.DataType = ColumnToColumnType(l_column)
+                    ' Besides the type, the length of text and the precision and scale of decimals are
+                    ' compared, where the new type sets them.
+                    Dim l_type As DataType = ColumnToColumnType(l_column)
+                    If l_tblColumn.DataType.SqlDataType.ToString <> l_type.SqlDataType.ToString Or (l_type.MaximumLength > 0 And l_tblColumn.DataType.MaximumLength <> l_type.MaximumLength) Or (l_type.NumericPrecision > 0 And (l_tblColumn.DataType.NumericPrecision <> l_type.NumericPrecision Or l_tblColumn.DataType.NumericScale <> l_type.NumericScale)) Then
+                        l_tblColumn.DataType = l_type
                     End If
                     UpdateColumnProperties(l_tblColumn, l_column)
 
@@ -1501,7 +1505,12 @@ Public Class TableData
     Public Sub GenerateTableMeta(startRange_ As Integer, licPart_ As String, solution_ As String)
 
         'Connect to the database server
-        Dim l_server As Server = Connect()
+        Dim l_server As Server
+        If m_server Is Nothing Then
+            l_server = Connect()
+        Else
+            l_server = m_server
+        End If
 
         Try
 
@@ -1562,6 +1571,7 @@ Public Class TableData
                             Throw ex
                         Else
                             l_rset.Record.NewRecord = False
+                            l_rset.xRecord = New RecordInfo(l_rset.Record)
                             l_rdata.Modify(l_rset, False)
                         End If
                     End Try

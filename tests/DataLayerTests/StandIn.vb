@@ -47,6 +47,11 @@ Public Class StandIn
         Return String.Format("User Id={0};password={1};data source=127.0.0.1,{2};initial catalog={3};persist security info=True;Application Name=Bravovo;Connect Timeout=20;pooling='false';Max Pool Size=200", user_, password_, Port, database_)
     End Function
 
+    ''' <summary>Connections this process holds open to the stand-in.</summary>
+    Public Function OpenConnections() As Integer
+        Return NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(Function(c) c.RemoteEndPoint.Port = Port AndAlso c.State = NetworkInformation.TcpState.Established)
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not m_process.HasExited Then m_process.Kill()
         m_process.WaitForExit(5000)

@@ -155,4 +155,59 @@ Public Class TableDataTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub UpdateTableAppliesANewLengthAndPrecision()
+        Dim cs As String = m_db.ConnectionString(NewName())
+        Create(cs, Table("Part", "No", Col("No", "Code", 5), Col("Name", "Text", 5), Col("Price", "Decimal")))
+        Dim price As ColumnInfo = Col("Price", "Decimal")
+        price.DecimalPlaces = "12,4"
+        Using s As New Session(cs)
+            Call New TableData(s.Trans, Lic).UpdateTable(Table("Part", "No", Col("No", "Code", 20), Col("Name", "Text", 30), price))
+            Dim part As RecordSetInfo = Insert(s, "Part", "No", "longer-key", "Name", "a longer name", "Price", 1.2345D)
+            Assert.Equal("LONGER-KEY|a longer name|1.2345", part.GetValue("No") & "|" & part.GetValue("Name") & "|" & part.GetValue("Price"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CreateTableLooksUpAFlowFieldThroughItsView()
+        Dim cs As String = m_db.ConnectionString(NewName())
+        Dim balance As ColumnInfo = Col("Balance", "Decimal")
+        balance.FlowField = "SUM(""Entry"".""Amount"" WHERE(CustNo=FIELD(No)))"
+        Dim custBalance As ColumnInfo = Col("CustBalance", "Decimal")
+        custBalance.FlowField = "LOOKUP(""Customer"".""Balance"" WHERE(No=FIELD(CustNo)))"
+        Create(cs, Table("Entry", "No", Col("No", "Integer"), Col("CustNo", "Code", 20), Col("Amount", "Decimal")),
+               Table("Customer", "No", Col("No", "Code", 20), balance), Table("Sales Order", "No", Col("No", "Integer"), Col("CustNo", "Code", 20), custBalance))
+        Using s As New Session(cs)
+            Insert(s, "Customer", "No", "c1")
+            Insert(s, "Entry", "No", 1, "CustNo", "c1", "Amount", 5)
+            Insert(s, "Entry", "No", 2, "CustNo", "c1", "Amount", 7)
+            Insert(s, "Sales Order", "No", 1, "CustNo", "c1")
+            Assert.Equal(12D, CDec(Find(s, "Sales Order", "", "CustBalance")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SchemaJobsLeaveNoConnectionOpen()
+        Dim cs As String = m_db.ConnectionString(NewName())
+        Create(cs, Table("Book", "No", Col("No", "Integer"), Col("Name", "Text", 30)), Table("Xpress Views", "Name", Col("Name", "Text", 100)),
+               Table("Xpress Foreign Key", "Table,Field,Foreign Table,Foreign Field", Col("Table", "Text", 100), Col("Field", "Text", 100), Col("Foreign Table", "Text", 100), Col("Foreign Field", "Text", 100)))
+        Dim before As Integer = m_db.OpenConnections()
+        Using s As New Session(cs)
+            Dim td As New TableData(s.Trans, Lic)
+            ' A user who is not in the role.
+            Assert.False(td.CheckSecurity("nobody", True))
+            Assert.Equal(before + 1, m_db.OpenConnections())
+            ' With a server set by the caller, the caller commits and disconnects it.
+            Dim server As Object = td.Connect()
+            td.SetServer(server)
+            td.GenerateTableMeta(50000, "L1", "Demo")
+            td.Disconnect(server, True)
+        End Using
+        Assert.Equal(before, m_db.OpenConnections())
+        ' The TABL record that Book already had is rewritten.
+        Using s As New Session(cs)
+            Assert.Equal("50000", Find(s, "Xpress Object", "WHERE(Name=CONST(Book))", "ID"))
+        End Using
+    End Sub
+
 End Class
