@@ -416,6 +416,7 @@ Public Class DataHelper
         TraceHelper.StartTrace(String.Format("GetTable - {0}", id_), "DataLayer")
         Dim info As String = SelectObjectBLOB(transaction_, "TABL", id_, skipErrors)
         If skipErrors And info = "" Then
+            TraceHelper.StopTrace()
             Return Nothing
         End If
         Dim ti As TableInfo = CompilationHelper.UnCompileTableInfo(info, license_)

@@ -23,7 +23,7 @@ Public Class RecordData
     Public Sub FinishBatch()
         m_batchMode = False
 
-        SqlHelper.ExecuteNonQuery(m_transaction, CommandType.Text, m_batchSQL.ToString())
+        If m_batchSQL.Length > 0 Then SqlHelper.ExecuteNonQuery(m_transaction, CommandType.Text, m_batchSQL.ToString())
 
     End Sub
 
@@ -679,7 +679,7 @@ Public Class RecordData
 
                     sql = sql & " ORDER BY " & order
                 Catch ex1 As Exception
-                    'DO NOTHING
+                    Throw ex1
 
                 End Try
             End If
