@@ -23,7 +23,7 @@ Public Class RecordData
     Public Sub FinishBatch()
         m_batchMode = False
 
-        SqlHelper.ExecuteNonQuery(m_transaction, CommandType.Text, m_batchSQL.ToString())
+        If m_batchSQL.Length > 0 Then SqlHelper.ExecuteNonQuery(m_transaction, CommandType.Text, m_batchSQL.ToString())
 
     End Sub
 
@@ -332,7 +332,7 @@ Public Class RecordData
                     Continue For
                 End If
 
-                If column.Encrypt Then
+                If column.Encrypt And skip = False Then
                     If column.Options Is Nothing Then column.Options = ""
                     If column.Options.Contains("nohash") = False Then
                         field.Value = Bravovo.Framework.InfoLayer.SecurityHelper.HashString(field.Value)
@@ -679,7 +679,7 @@ Public Class RecordData
 
                     sql = sql & " ORDER BY " & order
                 Catch ex1 As Exception
-                    'DO NOTHING
+                    Throw ex1
 
                 End Try
             End If
@@ -919,6 +919,7 @@ Public Class RecordData
                                     viewPrefix = "View$"
                                 End If
                                 Dim checkNullCase As String = ""
+                                If checkColumn.Options Is Nothing Then checkColumn.Options = ""
                                 If checkColumn.Options.Contains("checknull") AndAlso (checkColumn.Type = "Integer" Or checkColumn.Type = "Text" Or checkColumn.Type = "Code") Then
                                     checkNullCase = "[" & valueName & "] IS NULL OR "
 
