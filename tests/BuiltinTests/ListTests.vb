@@ -162,6 +162,17 @@ Public Class ListTests
         Return Nothing
     End Function
 
+    'VirtualTableCollection by class name: the table's definition, and a call with its arguments left out.
+    <Fact>
+    Public Sub VirtualTableCollectionFetchesAndCallsTheTable()
+        Assert.Equal("VT$Columns VT$Columns", m_f.Site.Run(AddressOf ByCollection))
+    End Sub
+
+    Private Shared Function ByCollection(ByVal arg As String) As String
+        Installed.Context()
+        Return Virtual.Tables.FetchVirtualTable("Columns").Name & " " & CType(Virtual.Tables.CallVirtualTableMethod("Columns", "TableFetch"), TableInfo).Name
+    End Function
+
     <Fact>
     Public Sub TestPageAnswersTheServerAction()
         Assert.Equal("""Server Test!""", m_f.RunAction("VP$TestPage", "Test Server"))

@@ -17,8 +17,8 @@ Namespace Virtual.Tables
                 If type_.Namespace = GetType(VirtualTableCollection).Namespace Then
                     If type_.Name = name_.Replace("$", "_") Then
 
-                        '// Create an instance of the class and return it
-                        Return Activator.CreateInstance(type_, InfoHelper.VirtualTableAuth)
+                        '// Create an instance of the class and return its table definition
+                        Return type_.GetMethod("HandleRequest").Invoke(Activator.CreateInstance(type_, InfoHelper.VirtualTableAuth), New Object() {"TableFetch", Nothing, Nothing, Nothing})
                     End If
                 End If
             Next
@@ -48,12 +48,13 @@ Namespace Virtual.Tables
                         mi = type_.GetMethod("HandleRequest")
 
                         '// Invoke the requested method
-                        ret = mi.Invoke(obj, New Object() {method_, arg1_, arg2_, arg3_})
+                        Dim args_ As Object() = New Object() {method_, arg1_, arg2_, arg3_}
+                        ret = mi.Invoke(obj, args_)
 
                         '// Assign return values to variables
-                        arg1_ = CType(arg1_, System.Array).GetValue(0)
-                        arg2_ = CType(arg2_, System.Array).GetValue(1)
-                        arg3_ = CType(arg3_, System.Array).GetValue(2)
+                        arg1_ = args_.GetValue(1)
+                        arg2_ = args_.GetValue(2)
+                        arg3_ = args_.GetValue(3)
 
                         '// Dispose of the object
                         obj = Nothing
@@ -88,12 +89,13 @@ Namespace Virtual.Tables
                         mi = type_.GetMethod(method_)
 
                         '// Invoke the requested method
-                        ret = CBool(mi.Invoke(obj, New Object() {handler_, arg1_, arg2_, arg3_}))
+                        Dim args_ As Object() = New Object() {handler_, arg1_, arg2_, arg3_}
+                        ret = CBool(mi.Invoke(obj, args_))
 
                         '// Assign return values to variables
-                        arg1_ = CType(arg1_, System.Array).GetValue(0)
-                        arg2_ = CType(arg2_, System.Array).GetValue(1)
-                        arg3_ = CType(arg3_, System.Array).GetValue(2)
+                        arg1_ = args_.GetValue(1)
+                        arg2_ = args_.GetValue(2)
+                        arg3_ = args_.GetValue(3)
 
                         '// Dispose of the object
                         obj = Nothing
