@@ -141,6 +141,8 @@ Public Class ListTests
         Assert.Contains("""Name"":""ChangeLogAction"",""Type"":""Text"",""Value"":""MOD""", r)
         Assert.Contains("""Value"":""log.one""", r)
         Assert.Contains("""Value"":""log.two""", r)
+        Dim ids As String() = Text.RegularExpressions.Regex.Matches(r, """RecID"":""[^""]*""").Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Value).ToArray()
+        Assert.Equal(ids.Length, ids.Distinct().Count())
         Assert.Equal("[]", m_f.List("VT$ChangeLogReport", ""))
     End Sub
 

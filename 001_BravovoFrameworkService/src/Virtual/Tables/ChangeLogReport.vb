@@ -32,7 +32,7 @@ Namespace Virtual.Tables
 
             tbl.Name = "VT$ChangeLogReport"
             tbl.LicensePart = "00002"
-            tbl.TableKeys.Add(New TableKeyInfo("Log_ID"))
+            tbl.TableKeys.Add(New TableKeyInfo("ChangeLogID"))
             BuiltinHelper.AddIntegerField(tbl, "ChangeLogID", "Log ID")
             BuiltinHelper.AddTextField(tbl, "ChangeLogRecordID", "Record ID", Nothing)
             BuiltinHelper.AddDateField(tbl, "ChangeLogDate", "Date")
@@ -157,8 +157,8 @@ Namespace Virtual.Tables
             Dim dts As List(Of Object) = DataHelper.ExecuteSQL(trans, sql)
 
             For Each dr As Object In dts
-                ' The record key comes from the source record ID in dr(0).
-                Dim record As New RecordInfo("VT$ChangeLogReport: " & dr(0).ToString)
+                ' The record key is the group's highest log ID in dr(1), unique per row.
+                Dim record As New RecordInfo("VT$ChangeLogReport: " & dr(1).ToString)
                 record.NewRecord = False
 
                 BuiltinHelper.AddValue(record, table, "ChangeLogRecordID", GetValue(dr(0)))
