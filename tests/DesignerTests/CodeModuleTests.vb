@@ -35,6 +35,14 @@ Public Class CodeModuleTests
         Assert.Contains("<Name>Renamed Page</Name>", Meta(m_f, "PAGE", "Old Page"))
     End Sub
 
+    <Fact>
+    Public Sub UnreadableModuleIsRaisedNotReplacedByABlankOne()
+        m_f.Insert("Xpress Object|Type=CODE|Name=Unreadable Code|Version=00002")
+        m_f.Scalar("UPDATE [Xpress Object] SET [MetaData]='unreadable' WHERE [Type]='CODE' AND [Name]='Unreadable Code'")
+        Dim l As String = m_f.Query("RecordSet", "SA", """table_"":""VT$CodeModule"",""view_"":""WHERE(Name=CONST(Unreadable Code))"",""reset_"":false,""calcfields_"":[],""groupFilters_"":[],""lookupCols_"":[],""group_"":false")
+        Assert.StartsWith("{""Message"":", l)
+    End Sub
+
     Private Shared Function NewModule(ByVal sid As String) As String
         Dim ws As WebService = Installed.Service(sid, "SA")
         ws.BeginTransaction()

@@ -20,6 +20,39 @@ Public Class TableDesignerTests
         Assert.Equal(0, CInt(m_f.Scalar("SELECT COUNT(*) FROM [Xpress Foreign Key] WHERE [Table]='Designed'")))
     End Sub
 
+    'A stored definition that does not load is an error for the designer, not a blank table to save over the real one.
+    <Fact>
+    Public Sub UnreadableDefinitionIsRaisedNotReplacedByABlankOne()
+        m_f.Insert("Xpress Object|Type=TABL|Name=Unreadable|Version=00002")
+        Assert.Equal("true", m_f.Query("BeginTransaction", "SA"))
+        Assert.Equal("true", m_f.Query("TableInsert", "SA", TableJson("Unreadable", "")))
+        Assert.Equal("true", m_f.Query("CommitTransaction", "SA"))
+        m_f.Insert("Unreadable|No=U1|Amount=1")
+        m_f.Scalar("UPDATE [Xpress Object] SET [MetaData]='unreadable' WHERE [Type]='TABL' AND [Name]='Unreadable'")
+        Assert.Equal("raised|raised|raised", m_f.Site.Run(AddressOf LoadUnreadable, m_f.Session("SA")))
+        Assert.Equal("No,Amount", ColumnsOf(m_f, "Unreadable"))
+        Assert.Equal("unreadable", m_f.Scalar("SELECT [MetaData] FROM [Xpress Object] WHERE [Type]='TABL' AND [Name]='Unreadable'"))
+    End Sub
+
+    'Save Table, the key list and the table card, each on the unreadable definition.
+    Private Shared Function LoadUnreadable(ByVal sid As String) As String
+        Dim ws As WebService = Installed.Service(sid, "SA")
+        CacheHelper.RemoveTableFromCache(Installed.Instance, "Unreadable", ws.GetTableCache())
+        Dim t As RecordInfo = Rec(ws, "VT$Table", "", "Name=Unreadable").Record
+        Dim ret As New List(Of String)
+        For Each a As Action In {Sub() Run(ws, "VP$TableDesigner", "Save Table", t), Sub() Records(ws, "VT$TableKeys", "WHERE(TableName=CONST(Unreadable))"), Sub() Records(ws, "VT$Table", "WHERE(Name=CONST(Unreadable))")}
+            ws.BeginTransaction()
+            Try
+                a()
+                ret.Add("blank")
+            Catch ex As Exception
+                ret.Add("raised")
+            End Try
+            ws.RollbackTransaction()
+        Next
+        Return String.Join("|", ret)
+    End Function
+
     Private Shared Function TableJson(ByVal name As String, ByVal extra As String) As String
         Return """table_"":{""Name"":""" & name & """,""LicensePart"":""00002"",""TableKeys"":[{""Columns"":""No""}],""Columns"":[" &
             "{""Name"":""No"",""Caption"":""No"",""Type"":""Code"",""Size"":20,""PrimaryKey"":true},{""Name"":""Amount"",""Caption"":""Amount"",""Type"":""Decimal"",""DecimalPlaces"":""10,2""}" & extra & "]}"

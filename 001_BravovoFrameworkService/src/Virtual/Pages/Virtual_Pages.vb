@@ -81,8 +81,8 @@ Private Function PageRunAction(ByRef arg1_ As Object, ByRef arg2_ As Object) As 
   Dim xRecord As RecordInfo = arg1_
   Dim xAction As PageActionInfo = arg2_
   If xAction.Name = "Save Table" Or xAction.Name = "Save and Close" Or xAction.Name = "Save Table (no keys)" Then
-    ' If the definition cannot be loaded, GetRecord returns a bare TableInfo holding only the
-    ' name, and that is what gets saved.
+    ' If no definition is stored yet, GetRecord returns a bare TableInfo holding only the name,
+    ' and that is what gets saved.
     Dim xTable As TableInfo = GetRecord(xRecord.GetValue("Name"))
     Dim xTran As SqlTransaction = CType(m_service.GetTransaction, SqlTransaction)
     Dim xTableData As TableData = New TableData(xTran, CType(m_service.GetLicense, LicenseInfo))
@@ -154,6 +154,8 @@ Private Function GetRecord(name_ As String) As TableInfo
       CacheHelper.AddTableToCache(m_auth.Instance, xTable, m_service.GetTableCache)
     End If
   Catch ex As Exception
+    ' Only a table with no stored definition yet starts as an empty one; other errors are raised.
+    If Bravovo.Framework.DataLayer.DataHelper.SelectObjectBLOB(m_service.GetTransaction, "TABL", name_, True) <> "" Then Throw
     xTable = New TableInfo
     xTable.Name = name_
     CacheHelper.AddTableToCache(m_auth.Instance, xTable, m_service.GetTableCache)

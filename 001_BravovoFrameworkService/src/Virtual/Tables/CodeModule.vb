@@ -98,12 +98,11 @@ Public Class CodeModule
                 CacheHelper.AddCodeModuleToCache(m_auth.Instance, GetRecord, m_service.GetCodeModuleCache)
             End If
         Catch ex As Exception
-            ' On any failure a placeholder holding only the name is cached. The caller gets a
-            ' blank module instead of an exception.
+            ' A module with no stored definition yet gets a placeholder holding only the name, and
+            ' it is cached. Any other error is raised.
+            If DataHelper.SelectObjectBLOB(m_service.GetTransaction, "CODE", name_, True) <> "" Then Throw
             GetRecord = New CodeModuleInfo
             GetRecord.Name = name_
-            'In GetCodeModuleInfo solleva un errore perchè se dentro ha uno @ che poi non è
-            'più un modulo richiamabile, genera un errore
             CacheHelper.AddCodeModuleToCache(m_auth.Instance, GetRecord, m_service.GetCodeModuleCache)
         End Try
     End Function

@@ -373,7 +373,8 @@ Namespace Virtual.Tables
 
             Catch ex As Exception
 
-                '// Return a dummy page record
+                '// Return a dummy page record for a page with no stored definition yet; raise any other error
+                If Bravovo.Framework.DataLayer.DataHelper.SelectObjectBLOB(h_.GetTransaction, "PAGE", name_, True) <> "" Then Throw
                 vp_ = New PageInfo
                 vp_.Name = name_
                 vp_.Caption = name_

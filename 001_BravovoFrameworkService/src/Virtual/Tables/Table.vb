@@ -95,8 +95,9 @@ Public Class Table
     End Function
     ''' <summary>
     ''' Lookup order is the cache, then the extension's built-in tables, then the data layer. Only
-    ''' data-layer results are added to the cache here. Any exception yields an empty definition
-    ''' carrying just the name, and that placeholder is cached as well.
+    ''' data-layer results are added to the cache here. A table with no stored definition yet yields
+    ''' an empty definition carrying just the name, and that placeholder is cached as well; any other
+    ''' error is raised.
     ''' </summary>
     Public Function GetRecord(ByVal name_ As String) As TableInfo
         Dim ret_ As TableInfo
@@ -113,6 +114,7 @@ Public Class Table
                 End If
             End If
         Catch ex_ As Exception
+            If DataHelper.SelectObjectBLOB(ext_.GetTransaction, "TABL", name_, True) <> "" Then Throw
             ret_ = New TableInfo
             ret_.Name = name_
             CacheHelper.AddTableToCache(Me.m_auth.Instance, ret_, ext_.GetTableCache)

@@ -116,6 +116,8 @@ Public Class TableKeys
                 CacheHelper.AddTableToCache(Me.m_auth.Instance, ret_, Me.m_service.GetTableCache)
             End If
         Catch ex_ As Exception
+            ' Only a table with no stored definition yet starts as an empty one.
+            If DataHelper.SelectObjectBLOB(Me.m_service.GetTransaction, "TABL", view_, True) <> "" Then Throw
             ret_ = New TableInfo
             ret_.Name = view_
             CacheHelper.AddTableToCache(Me.m_auth.Instance, ret_, Me.m_service.GetTableCache)
