@@ -13,6 +13,7 @@ Public Class TableDesignerTests
         Assert.Equal("ok", m_f.Site.Run(AddressOf DesignNew, m_f.Session("SA")))
         Assert.Equal(1, CInt(m_f.Scalar("SELECT COUNT(*) FROM [Xpress Foreign Key] WHERE [Table]='Designed' AND [Field]='Host' AND [Foreign Table]='Xpress Hosts' AND [Foreign Field]='ID'")))
         Assert.Contains("<Name>Description</Name>", CStr(m_f.Scalar("SELECT [MetaData] FROM [Xpress Object] WHERE [Type]='TABL' AND [Name]='Designed'")))
+        Assert.Contains("<ValidateCode>checked()</ValidateCode>", CStr(m_f.Scalar("SELECT [MetaData] FROM [Xpress Object] WHERE [Type]='TABL' AND [Name]='Designed'")))
         m_f.Insert("Designed|No=A|Description=kept|Host=1")
         Assert.Equal("ok", m_f.Site.Run(AddressOf DesignChange, m_f.Session("SA")))
         Assert.Equal("kept", m_f.Scalar("SELECT [Notes] FROM [Designed] WHERE [No]='A'"))
@@ -51,6 +52,30 @@ Public Class TableDesignerTests
             ws.RollbackTransaction()
         Next
         Return String.Join("|", ret)
+    End Function
+
+    'Position counts in the list the view gives: a Name filter lists one column, the Caption filter leaves out unused ones.
+    <Fact>
+    Public Sub ColumnRowsAreFoundInTheFilteredList()
+        Assert.Equal("No,Old,Qty", m_f.Site.Run(AddressOf EditFiltered, m_f.Session("SA")))
+    End Sub
+
+    Private Shared Function EditFiltered(ByVal sid As String) As String
+        Dim ws As WebService = Installed.Service(sid, "SA")
+        ws.BeginTransaction()
+        NewObject(ws, "TABL", "Filtered", "00002")
+        ws.CommitTransaction()
+        Const view As String = "WHERE(TableName=CONST(Filtered))"
+        For Each c As String In {"No", "Old|Caption=DO NOT USE", "Amount", "Spare"}
+            ws.RecordInsert(Rec(ws, "VT$Columns", view, "Type=Integer|Caption=" & c.Split("|"c)(0) & "|Name=" & c), False)
+        Next
+        Dim d As RecordSetInfo = Rec(ws, "VT$Columns", "WHERE(TableName=CONST(Filtered),Name=CONST(Spare))", "")
+        d.Record.NewRecord = False
+        ws.RecordDelete(d)
+        Dim m As RecordSetInfo = Rec(ws, "VT$Columns", "WHERE(TableName=CONST(Filtered),Caption=FILTER(<>DO NOT USE))", "Name=Qty|Type=Integer|Caption=Qty")
+        m.Position = 1
+        ws.RecordModify(m)
+        Return String.Join(",", Records(ws, "VT$Columns", view).Select(Function(r) CStr(r.GetValue("Name"))))
     End Function
 
     Private Shared Function TableJson(ByVal name As String, ByVal extra As String) As String
@@ -107,7 +132,7 @@ Public Class TableDesignerTests
         Dim t As RecordInfo = Records(ws, "VT$Table", Tbl)(0)
         ws.RecordModify(Rec(ws, "VT$Table", Tbl, "Name=Designed|LicensePart=00002"))
         ws.RecordInsert(Rec(ws, "VT$Columns", Cols, "Name=No|Type=Code|Size=20|PrimaryKey=True"), False)
-        ws.RecordInsert(Rec(ws, "VT$Columns", Cols, "Name=Description|Type=Text|Size=50"), False)
+        ws.RecordInsert(Rec(ws, "VT$Columns", Cols, "Name=Description|Type=Text|Size=50|ValidateCode=checked()"), False)
         ws.RecordInsert(Rec(ws, "VT$Columns", Cols, "Name=Host|Type=Integer|LookupTable=Xpress Hosts|LookupField=ID"), False)
         ws.RecordInsert(Rec(ws, "VT$TableKeys", Cols, "Columns=No"), False)
         ws.BeginTransaction()

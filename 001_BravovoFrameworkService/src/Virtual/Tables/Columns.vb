@@ -221,6 +221,7 @@ Public Class Columns
         col.LookupAdvanced = rec.GetValue("LookupAdvanced")
         col.Encrypt = rec.GetValue("Encrypt")
 
+        col.ValidateCode = rec.GetValue("ValidateCode")
         col.FlowField = rec.GetValue("FlowField")
 
         col.Identity = rec.GetValue("Identity")
@@ -252,7 +253,7 @@ Public Class Columns
     End Function
     ''' <summary>
     ''' The column is found by the Name filter when one is present, otherwise by rec.Position as an
-    ''' index into Columns.
+    ''' index into the columns RecordSet lists for the view.
     ''' </summary>
     Private Function RecordModify(ByRef arg1_ As Object)
         Dim rec As RecordSetInfo = arg1_
@@ -261,8 +262,9 @@ Public Class Columns
         Dim col As ColumnInfo
         Dim ncol As String = InfoHelper.GetFilter("Name", rec.View)
         If ncol = "" Then
-            ' Position must be a valid index into Columns here.
-            col = tbl.Columns(rec.Position)
+            ' The Caption filter leaves the unused columns out of the list that Position counts in.
+            Dim fc As String = InfoHelper.GetFilter("Caption", rec.View)
+            col = tbl.Columns.Where(Function(c) Not (fc = "<>DO NOT USE" And c.Caption = "DO NOT USE")).ElementAt(rec.Position)
         Else
             col = tbl.Column(ncol)
         End If
@@ -270,14 +272,18 @@ Public Class Columns
         Return True
     End Function
     ''' <summary>
-    ''' The column is deleted by rec.Position alone. Any Name filter is not used.
+    ''' The column deleted is the one at rec.Position among those RecordSet lists for the view, after
+    ''' its Name and Caption filters.
     ''' </summary>
     Private Function RecordDelete(ByRef arg1_ As Object) As Boolean
         Dim rec As RecordSetInfo = arg1_
         Dim t As New Table(m_auth)
         Dim tbl As TableInfo = t.GetRecord(InfoHelper.GetFilter("TableName", rec.View))
 
-        InfoHelper.DeleteElementAt(Of ColumnInfo)(tbl.Columns, rec.Position)
+        Dim fn As String = InfoHelper.GetFilter("Name", rec.View)
+        Dim fc As String = InfoHelper.GetFilter("Caption", rec.View)
+        Dim col As ColumnInfo = tbl.Columns.Where(Function(c) Not (fn <> "" And c.Name <> fn) And Not (fc = "<>DO NOT USE" And c.Caption = "DO NOT USE")).ElementAt(rec.Position)
+        InfoHelper.DeleteElementAt(Of ColumnInfo)(tbl.Columns, Array.IndexOf(tbl.Columns, col))
         Return True
     End Function
 End Class
