@@ -15,10 +15,12 @@ Public Class TableDesignerTests
         Assert.Contains("<Name>Description</Name>", CStr(m_f.Scalar("SELECT [MetaData] FROM [Xpress Object] WHERE [Type]='TABL' AND [Name]='Designed'")))
         Assert.Contains("<ValidateCode>checked()</ValidateCode>", CStr(m_f.Scalar("SELECT [MetaData] FROM [Xpress Object] WHERE [Type]='TABL' AND [Name]='Designed'")))
         m_f.Insert("Designed|No=A|Description=kept|Host=1")
+        m_f.Insert("Xpress Foreign Key|Table=Elsewhere|Field=Description|Foreign Table=Xpress Hosts|Foreign Field=ID;Xpress Foreign Key|Table=Elsewhere|Field=Desc|Foreign Table=Other|Foreign Field=Description")
         Assert.Equal("ok", m_f.Site.Run(AddressOf DesignChange, m_f.Session("SA")))
         Assert.Equal("kept", m_f.Scalar("SELECT [Notes] FROM [Designed] WHERE [No]='A'"))
         Assert.Equal("No,Notes,Qty", ColumnsOf(m_f, "Designed"))
         Assert.Equal(0, CInt(m_f.Scalar("SELECT COUNT(*) FROM [Xpress Foreign Key] WHERE [Table]='Designed'")))
+        Assert.Equal(0, CInt(m_f.Scalar("SELECT COUNT(*) FROM [Xpress Foreign Key] WHERE [Field]='Notes' OR [Foreign Field]='Notes'")))
     End Sub
 
     'A stored definition that does not load is an error for the designer, not a blank table to save over the real one.

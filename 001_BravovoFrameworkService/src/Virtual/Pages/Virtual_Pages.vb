@@ -178,16 +178,15 @@ Private Sub UpdateForeignKeys(table_ As TableInfo)
 
   xRecordSet = New RecordSetInfo
   For Each column As ColumnInfo In table_.Columns
-    ' For a renamed column, rows whose Field or Foreign Field still holds the old name are
-    ' rewritten to the new name. The filters match on the column name alone, so rows of other
-    ' tables with the same field name are included.
+    ' For a renamed column, rows of this table whose Field, or rows pointing at this table whose
+    ' Foreign Field, still holds the old name are rewritten to the new name.
     If column.Name <> column.XName Then
 
       Dim xTableFK As TableInfo = m_service.TableFetch("Xpress Foreign Key", True)
 
       xRecordSet = New RecordSetInfo("Xpress Foreign Key")
       xData.Init(xRecordSet)
-      xRecordSet.View = "WHERE(Field=CONST(" & column.XName & "))"
+      xRecordSet.View = "WHERE(Table=CONST(" & table_.Name & "),Field=CONST(" & column.XName & "))"
       Dim xResults As List(Of Bravovo.Framework.InfoLayer.RecordInfo) = xData.FindSet(xRecordSet, xTableFK, Nothing, False)
       For Each xRecord As RecordInfo In xResults
         xRecordSet.Record = xRecord
@@ -200,7 +199,7 @@ Private Sub UpdateForeignKeys(table_ As TableInfo)
       Next
       xRecordSet = New RecordSetInfo("Xpress Foreign Key")
       xData.Init(xRecordSet)
-      xRecordSet.View = "WHERE(Foreign Field=CONST(" & column.XName & "))"
+      xRecordSet.View = "WHERE(Foreign Table=CONST(" & table_.Name & "),Foreign Field=CONST(" & column.XName & "))"
       xResults = xData.FindSet(xRecordSet, xTableFK, Nothing, False)
       For Each xRecord As RecordInfo In xResults
         xRecordSet.Record = xRecord
