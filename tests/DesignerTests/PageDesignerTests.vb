@@ -26,6 +26,8 @@ Public Class PageDesignerTests
         Assert.True(meta.IndexOf("<Name>Host</Name>") < meta.IndexOf("<Name>ID</Name>"))
         Assert.True(meta.IndexOf("<Name>Second</Name>") < meta.IndexOf("<Name>First</Name>"))
         Assert.Contains("<Name>Hosts Tab</Name>", meta)
+        Assert.Contains("<ActionCode>return 1;</ActionCode>", meta)
+        Assert.DoesNotContain("<Name>Spare</Name>", meta)
         Assert.Contains("""Name"":""Second""", m_f.Query("PageFetch", "SA", """id_"":""Designed Page"",""cache_"":false"))
     End Sub
 
@@ -38,10 +40,14 @@ Public Class PageDesignerTests
         ws.RecordModify(Rec(ws, "VT$Page", "WHERE(Name=CONST(Designed Page))", "Name=Designed Page|Caption=Designed|SourceID=Xpress Hosts|LicensePart=00002|Type=List|InsertAllowed=True|DeleteAllowed=False|OnOpen=False|OnClose=False"))
         ws.RecordInsert(Rec(ws, "VT$PageFields", Pg, "Name=ID|Caption=ID|Type=Integer"), False)
         ws.RecordInsert(Rec(ws, "VT$PageFields", Pg, "Name=Host|Caption=Host|Type=Text"), False)
-        ws.RecordInsert(Rec(ws, "VT$PageActions", Pg, "Name=First|Type=Custom Action"), False)
+        ws.RecordInsert(Rec(ws, "VT$PageActions", Pg, "Name=First|Type=Custom Action|ActionCode=return 1;"), False)
         ws.RecordInsert(Rec(ws, "VT$PageActions", Pg, "Name=Second|Type=Custom Action"), False)
         ws.RecordInsert(Rec(ws, "VT$PageTabs", Pg, "Name=Hosts Tab"), False)
         Run(ws, "VP$PageFieldsDesigner", "Move to Start", Records(ws, "VT$PageFields", "WHERE(PageName=CONST(Designed Page),Name=CONST(Host))")(0))
+        ws.RecordInsert(Rec(ws, "VT$PageFields", Pg, "Name=Spare|Caption=Spare|Type=Text"), False)
+        Dim spare As RecordSetInfo = Rec(ws, "VT$PageFields", "WHERE(PageName=CONST(Designed Page),Name=CONST(Spare))", "")
+        spare.Record.NewRecord = False
+        ws.RecordDelete(spare)
         Run(ws, "VP$PageActionsDesigner", "Move Up", Records(ws, "VT$PageActions", Pg).First(Function(r) r.GetValue("Name") = "Second"))
         Return "ok"
     End Function

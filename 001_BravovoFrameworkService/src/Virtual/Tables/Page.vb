@@ -44,7 +44,7 @@ Namespace Virtual.Tables
 
             AddTextField(tab_, "Name", "Name")
             AddTextField(tab_, "Caption", "Caption")
-            AddTextField(tab_, "SourceID", "Source ID", "", "ID,Name", "ID,Name", "Name", "SORTING(Name) WHERE(Type=CONST(TABL)))", "Xpress Object")
+            AddTextField(tab_, "SourceID", "Source ID", "", "ID,Name", "ID,Name", "Name", "SORTING(Name) WHERE(Type=CONST(TABL))", "Xpress Object")
             AddTextField(tab_, "LicensePart", "License Part", "", "Name", "Name", "ID", "", "VT$DevLicensePartInfo", "Name")
             AddOptionField(tab_, "Type", "Type", "List,Card")
             AddTextField(tab_, "PageView", "View").Options = "SkipSanitze"
@@ -166,6 +166,11 @@ Namespace Virtual.Tables
             rsinfo_ = CType(arg1_, RecordSetInfo)
             vp_ = GetRecord(InfoHelper.GetFilter("Name", rsinfo_.View))
 
+            '// SortFields and GroupFields exclude each other; checked before the page is changed
+            If rsinfo_.GetValue("SortFields") <> "" And rsinfo_.GetValue("GroupFields") <> "" And rsinfo_.GetValue("LicensePart") = "00050" Then
+                Throw New Exception("You can only specify Sorting fields if Grouping fields is blank")
+            End If
+
             '// Update properties
             vp_.Caption = CType(rsinfo_.GetValue("Caption"), String)
             vp_.SourceID = CType(rsinfo_.GetValue("SourceID"), String)
@@ -250,9 +255,6 @@ Namespace Virtual.Tables
             End If
 
             '// SortFields
-            If rsinfo_.GetValue("SortFields") <> "" And rsinfo_.GetValue("GroupFields") <> "" And vp_.LicensePart = "00050" Then
-                Throw New Exception("You can only specify Sorting fields if Grouping fields is blank")
-            End If
             If rsinfo_.GetValue("SortFields") <> "" And rsinfo_.GetValue("GroupFields") = "" And vp_.LicensePart = "00050" Then
                 '// View
                 vp_.View = "SORTING("

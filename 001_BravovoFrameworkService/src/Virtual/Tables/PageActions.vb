@@ -49,7 +49,7 @@ Public Class PageActions
         AddOptionField(pageactions, "Type", "Type", "Open Page,Custom Action,New,Delete").ValidateCode = "if(rec.xRec.Type.within(['New','Delete']))Application.Error('You cannot change the Type on builtin functions');if(rec.Type.within(['New','Delete']))Application.Error('You cannot change the Type to a builtin function'); rec.ReferencePage = '';"
         ' The lookup lists only PAGE objects, and a reference page is accepted only when Type is
         ' Open Page.
-        AddTextField(pageactions, "ReferencePage", "Reference Page", "", "ID,Name", "ID,Name", "Name", "WHERE(Type=CONST(PAGE)))", "Xpress Object").ValidateCode = "rec.TestField('Type','Open Page');"
+        AddTextField(pageactions, "ReferencePage", "Reference Page", "", "ID,Name", "ID,Name", "Name", "WHERE(Type=CONST(PAGE))", "Xpress Object").ValidateCode = "rec.TestField('Type','Open Page');"
         AddBooleanField(pageactions, "Reload", "Reload")
         ' The icon lookup searches whichever table ApplicationHelper.IconTableName() returns,
         ' matching any name that contains the typed term.
@@ -120,6 +120,7 @@ Public Class PageActions
         action.AvailableOffline = rec.GetValue("AvailableOffline")
         action.RecordRequired = rec.GetValue("RecordRequired")
         action.ActionView = rec.GetValue("ActionView")
+        action.ActionCode = rec.GetValue("ActionCode")
         action.ServerAction = rec.GetValue("ServerAction")
         action.OnDoubleClick = rec.GetValue("OnDoubleClick")
         action.Options = rec.GetValue("Options")

@@ -236,8 +236,13 @@ Public Class PageFields
     'filter on the relevant table
     Dim pagemgr_ As New Page(m_auth)
     Dim page_ As PageInfo = pagemgr_.GetRecord(InfoHelper.GetFilter("PageName", rec_.View))
-    ' Deletion always goes by Position and ignores any Name filter in the view.
-    page_.Fields.RemoveAt(rec_.Position)
+    ' With a Name filter the view lists that field alone; otherwise Position indexes page_.Fields.
+    Dim fieldfilter_ As String = InfoHelper.GetFilter("Name", rec_.View)
+    If fieldfilter_ = "" Then
+      page_.Fields.RemoveAt(rec_.Position)
+    Else
+      page_.Fields.Remove(page_.GetField(fieldfilter_))
+    End If
     Return True
 
   End Function
