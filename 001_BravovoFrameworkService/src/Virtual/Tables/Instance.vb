@@ -43,6 +43,7 @@ Namespace Virtual.Tables
 			TableFetch.LicensePart = "00002"
 			TableFetch.TableKeys.Add(New TableKeyInfo("Name"))
 
+			AddTextField(TableFetch, "Name", "Name")
 			AddTextField(TableFetch, "SiteTitle", "Site Title")
 			AddTextField(TableFetch, "Image", "Image").Options = "SkipSanitze"
 			AddTextField(TableFetch, "Skin", "Skin", {"", "Name", "Name", "Name", "", "VT$Skin"})
@@ -83,6 +84,7 @@ Namespace Virtual.Tables
 			' AddValue matches values by field name, so every name used below must exist in this
 			' table definition.
 			Dim tbl_ = TableFetch()
+			AddValue(rec_, tbl_, "Name", m_auth.Instance)
 			AddValue(rec_, tbl_, "SiteTitle", inst_.SiteTitle)
 			AddValue(rec_, tbl_, "Image", inst_.Image)
 			AddValue(rec_, tbl_, "Skin", inst_.Skin)
@@ -308,7 +310,7 @@ Namespace Virtual.Tables
 			TableFetch.TableKeys.Add(New TableKeyInfo("PageName,Name"))
 
 			AddTextField(TableFetch, "Name", "Name")
-			AddTextField(TableFetch, "ID", "Page", {"", "ID,Name", "ID,Name", "Name", "WHERE(Type=CONST(PAGE)))", "Xpress Object"})
+			AddTextField(TableFetch, "ID", "Page", {"", "ID,Name", "ID,Name", "Name", "WHERE(Type=CONST(PAGE))", "Xpress Object"})
 
 			Dim col_ = AddTextField(TableFetch, "TabView", "TabView")
 			' TabView cannot be validated until a page ID is set on the record.

@@ -57,6 +57,7 @@ Public Class UserSession
 
 
     Dim _filter As String = arg1_
+    If _filter Is Nothing Then _filter = ""
     Dim _results As List(Of RecordInfo) = New List(Of RecordInfo)
 
     Try
