@@ -141,6 +141,8 @@ Public Class ListTests
         Assert.Contains("""Name"":""ChangeLogAction"",""Type"":""Text"",""Value"":""MOD""", r)
         Assert.Contains("""Value"":""log.one""", r)
         Assert.Contains("""Value"":""log.two""", r)
+        Dim ids As String() = Text.RegularExpressions.Regex.Matches(r, """RecID"":""[^""]*""").Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Value).ToArray()
+        Assert.Equal(ids.Length, ids.Distinct().Count())
         Assert.Equal("[]", m_f.List("VT$ChangeLogReport", ""))
     End Sub
 
@@ -160,6 +162,17 @@ Public Class ListTests
         s.RecordModify(a, m)
         s.Commit(a)
         Return Nothing
+    End Function
+
+    'VirtualTableCollection by class name: the table's definition, and a call with its arguments left out.
+    <Fact>
+    Public Sub VirtualTableCollectionFetchesAndCallsTheTable()
+        Assert.Equal("VT$Columns VT$Columns", m_f.Site.Run(AddressOf ByCollection))
+    End Sub
+
+    Private Shared Function ByCollection(ByVal arg As String) As String
+        Installed.Context()
+        Return Virtual.Tables.FetchVirtualTable("Columns").Name & " " & CType(Virtual.Tables.CallVirtualTableMethod("Columns", "TableFetch"), TableInfo).Name
     End Function
 
     <Fact>

@@ -13,12 +13,72 @@ Public Class TableDesignerTests
         Assert.Equal("ok", m_f.Site.Run(AddressOf DesignNew, m_f.Session("SA")))
         Assert.Equal(1, CInt(m_f.Scalar("SELECT COUNT(*) FROM [Xpress Foreign Key] WHERE [Table]='Designed' AND [Field]='Host' AND [Foreign Table]='Xpress Hosts' AND [Foreign Field]='ID'")))
         Assert.Contains("<Name>Description</Name>", CStr(m_f.Scalar("SELECT [MetaData] FROM [Xpress Object] WHERE [Type]='TABL' AND [Name]='Designed'")))
+        Assert.Contains("<ValidateCode>checked()</ValidateCode>", CStr(m_f.Scalar("SELECT [MetaData] FROM [Xpress Object] WHERE [Type]='TABL' AND [Name]='Designed'")))
         m_f.Insert("Designed|No=A|Description=kept|Host=1")
+        m_f.Insert("Xpress Foreign Key|Table=Elsewhere|Field=Description|Foreign Table=Xpress Hosts|Foreign Field=ID;Xpress Foreign Key|Table=Elsewhere|Field=Desc|Foreign Table=Other|Foreign Field=Description")
         Assert.Equal("ok", m_f.Site.Run(AddressOf DesignChange, m_f.Session("SA")))
         Assert.Equal("kept", m_f.Scalar("SELECT [Notes] FROM [Designed] WHERE [No]='A'"))
         Assert.Equal("No,Notes,Qty", ColumnsOf(m_f, "Designed"))
         Assert.Equal(0, CInt(m_f.Scalar("SELECT COUNT(*) FROM [Xpress Foreign Key] WHERE [Table]='Designed'")))
+        Assert.Equal(0, CInt(m_f.Scalar("SELECT COUNT(*) FROM [Xpress Foreign Key] WHERE [Field]='Notes' OR [Foreign Field]='Notes'")))
     End Sub
+
+    'A stored definition that does not load is an error for the designer, not a blank table to save over the real one.
+    <Fact>
+    Public Sub UnreadableDefinitionIsRaisedNotReplacedByABlankOne()
+        m_f.Insert("Xpress Object|Type=TABL|Name=Unreadable|Version=00002")
+        Assert.Equal("true", m_f.Query("BeginTransaction", "SA"))
+        Assert.Equal("true", m_f.Query("TableInsert", "SA", TableJson("Unreadable", "")))
+        Assert.Equal("true", m_f.Query("CommitTransaction", "SA"))
+        m_f.Insert("Unreadable|No=U1|Amount=1")
+        m_f.Scalar("UPDATE [Xpress Object] SET [MetaData]='unreadable' WHERE [Type]='TABL' AND [Name]='Unreadable'")
+        Assert.Equal("raised|raised|raised", m_f.Site.Run(AddressOf LoadUnreadable, m_f.Session("SA")))
+        Assert.Equal("No,Amount", ColumnsOf(m_f, "Unreadable"))
+        Assert.Equal("unreadable", m_f.Scalar("SELECT [MetaData] FROM [Xpress Object] WHERE [Type]='TABL' AND [Name]='Unreadable'"))
+    End Sub
+
+    'Save Table, the key list and the table card, each on the unreadable definition.
+    Private Shared Function LoadUnreadable(ByVal sid As String) As String
+        Dim ws As WebService = Installed.Service(sid, "SA")
+        CacheHelper.RemoveTableFromCache(Installed.Instance, "Unreadable", ws.GetTableCache())
+        Dim t As RecordInfo = Rec(ws, "VT$Table", "", "Name=Unreadable").Record
+        Dim ret As New List(Of String)
+        For Each a As Action In {Sub() Run(ws, "VP$TableDesigner", "Save Table", t), Sub() Records(ws, "VT$TableKeys", "WHERE(TableName=CONST(Unreadable))"), Sub() Records(ws, "VT$Table", "WHERE(Name=CONST(Unreadable))")}
+            ws.BeginTransaction()
+            Try
+                a()
+                ret.Add("blank")
+            Catch ex As Exception
+                ret.Add("raised")
+            End Try
+            ws.RollbackTransaction()
+        Next
+        Return String.Join("|", ret)
+    End Function
+
+    'Position counts in the list the view gives: a Name filter lists one column, the Caption filter leaves out unused ones.
+    <Fact>
+    Public Sub ColumnRowsAreFoundInTheFilteredList()
+        Assert.Equal("No,Old,Qty", m_f.Site.Run(AddressOf EditFiltered, m_f.Session("SA")))
+    End Sub
+
+    Private Shared Function EditFiltered(ByVal sid As String) As String
+        Dim ws As WebService = Installed.Service(sid, "SA")
+        ws.BeginTransaction()
+        NewObject(ws, "TABL", "Filtered", "00002")
+        ws.CommitTransaction()
+        Const view As String = "WHERE(TableName=CONST(Filtered))"
+        For Each c As String In {"No", "Old|Caption=DO NOT USE", "Amount", "Spare"}
+            ws.RecordInsert(Rec(ws, "VT$Columns", view, "Type=Integer|Caption=" & c.Split("|"c)(0) & "|Name=" & c), False)
+        Next
+        Dim d As RecordSetInfo = Rec(ws, "VT$Columns", "WHERE(TableName=CONST(Filtered),Name=CONST(Spare))", "")
+        d.Record.NewRecord = False
+        ws.RecordDelete(d)
+        Dim m As RecordSetInfo = Rec(ws, "VT$Columns", "WHERE(TableName=CONST(Filtered),Caption=FILTER(<>DO NOT USE))", "Name=Qty|Type=Integer|Caption=Qty")
+        m.Position = 1
+        ws.RecordModify(m)
+        Return String.Join(",", Records(ws, "VT$Columns", view).Select(Function(r) CStr(r.GetValue("Name"))))
+    End Function
 
     Private Shared Function TableJson(ByVal name As String, ByVal extra As String) As String
         Return """table_"":{""Name"":""" & name & """,""LicensePart"":""00002"",""TableKeys"":[{""Columns"":""No""}],""Columns"":[" &
@@ -74,7 +134,7 @@ Public Class TableDesignerTests
         Dim t As RecordInfo = Records(ws, "VT$Table", Tbl)(0)
         ws.RecordModify(Rec(ws, "VT$Table", Tbl, "Name=Designed|LicensePart=00002"))
         ws.RecordInsert(Rec(ws, "VT$Columns", Cols, "Name=No|Type=Code|Size=20|PrimaryKey=True"), False)
-        ws.RecordInsert(Rec(ws, "VT$Columns", Cols, "Name=Description|Type=Text|Size=50"), False)
+        ws.RecordInsert(Rec(ws, "VT$Columns", Cols, "Name=Description|Type=Text|Size=50|ValidateCode=checked()"), False)
         ws.RecordInsert(Rec(ws, "VT$Columns", Cols, "Name=Host|Type=Integer|LookupTable=Xpress Hosts|LookupField=ID"), False)
         ws.RecordInsert(Rec(ws, "VT$TableKeys", Cols, "Columns=No"), False)
         ws.BeginTransaction()

@@ -81,8 +81,8 @@ Private Function PageRunAction(ByRef arg1_ As Object, ByRef arg2_ As Object) As 
   Dim xRecord As RecordInfo = arg1_
   Dim xAction As PageActionInfo = arg2_
   If xAction.Name = "Save Table" Or xAction.Name = "Save and Close" Or xAction.Name = "Save Table (no keys)" Then
-    ' If the definition cannot be loaded, GetRecord returns a bare TableInfo holding only the
-    ' name, and that is what gets saved.
+    ' If no definition is stored yet, GetRecord returns a bare TableInfo holding only the name,
+    ' and that is what gets saved.
     Dim xTable As TableInfo = GetRecord(xRecord.GetValue("Name"))
     Dim xTran As SqlTransaction = CType(m_service.GetTransaction, SqlTransaction)
     Dim xTableData As TableData = New TableData(xTran, CType(m_service.GetLicense, LicenseInfo))
@@ -154,6 +154,8 @@ Private Function GetRecord(name_ As String) As TableInfo
       CacheHelper.AddTableToCache(m_auth.Instance, xTable, m_service.GetTableCache)
     End If
   Catch ex As Exception
+    ' Only a table with no stored definition yet starts as an empty one; other errors are raised.
+    If Bravovo.Framework.DataLayer.DataHelper.SelectObjectBLOB(m_service.GetTransaction, "TABL", name_, True) <> "" Then Throw
     xTable = New TableInfo
     xTable.Name = name_
     CacheHelper.AddTableToCache(m_auth.Instance, xTable, m_service.GetTableCache)
@@ -176,16 +178,15 @@ Private Sub UpdateForeignKeys(table_ As TableInfo)
 
   xRecordSet = New RecordSetInfo
   For Each column As ColumnInfo In table_.Columns
-    ' For a renamed column, rows whose Field or Foreign Field still holds the old name are
-    ' rewritten to the new name. The filters match on the column name alone, so rows of other
-    ' tables with the same field name are included.
+    ' For a renamed column, rows of this table whose Field, or rows pointing at this table whose
+    ' Foreign Field, still holds the old name are rewritten to the new name.
     If column.Name <> column.XName Then
 
       Dim xTableFK As TableInfo = m_service.TableFetch("Xpress Foreign Key", True)
 
       xRecordSet = New RecordSetInfo("Xpress Foreign Key")
       xData.Init(xRecordSet)
-      xRecordSet.View = "WHERE(Field=CONST(" & column.XName & "))"
+      xRecordSet.View = "WHERE(Table=CONST(" & table_.Name & "),Field=CONST(" & column.XName & "))"
       Dim xResults As List(Of Bravovo.Framework.InfoLayer.RecordInfo) = xData.FindSet(xRecordSet, xTableFK, Nothing, False)
       For Each xRecord As RecordInfo In xResults
         xRecordSet.Record = xRecord
@@ -198,7 +199,7 @@ Private Sub UpdateForeignKeys(table_ As TableInfo)
       Next
       xRecordSet = New RecordSetInfo("Xpress Foreign Key")
       xData.Init(xRecordSet)
-      xRecordSet.View = "WHERE(Foreign Field=CONST(" & column.XName & "))"
+      xRecordSet.View = "WHERE(Foreign Table=CONST(" & table_.Name & "),Foreign Field=CONST(" & column.XName & "))"
       xResults = xData.FindSet(xRecordSet, xTableFK, Nothing, False)
       For Each xRecord As RecordInfo In xResults
         xRecordSet.Record = xRecord
