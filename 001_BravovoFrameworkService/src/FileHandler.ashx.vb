@@ -157,7 +157,7 @@ Public Class FileHandler
                     Dim instance_ As InstanceInfo = ApplicationHelper.LoadInstance(inst_)
                     ' The extension's script output is appended after every bundled file, and it
                     ' is minified unless min is false.
-                    If instance_.Extend <> "" Then
+                    If instance_ IsNot Nothing AndAlso instance_.Extend <> "" Then
                         Dim data_ As String = ExecuteDll(instance_.Extend, "GetScripts")
                         If jsm IsNot Nothing
                             buffer &= jsm.Minify(data_) & vbCrLf
@@ -250,7 +250,7 @@ Public Class FileHandler
 
                 If inst_ <> "none" Then
                     Dim instance_ As InstanceInfo = ApplicationHelper.LoadInstance(inst_)
-                    If instance_.Extend <> "" Then
+                    If instance_ IsNot Nothing AndAlso instance_.Extend <> "" Then
                         Dim data_ As String = ExecuteDll(instance_.Extend, "GetStyles")
                         buffer &= data_ & vbCrLf
                     End If

@@ -72,4 +72,14 @@ Public Class BundleTests
         Assert.Equal("404", Bundle("Bravovo.css", "t=xyz")(0))
     End Sub
 
+    <Fact>
+    Public Sub AnUnknownInstanceStillGetsBothBundles()
+        Dim js As String() = Bundle("Bravovo.js", "t=js&min=false&instance=nosuch")
+        Assert.Equal("200", js(0))
+        Assert.EndsWith("Scripts/Modules/A.js", Handlers.Marks(js(5)))
+        Dim css As String() = Bundle("Bravovo.css", "t=css&instance=nosuch")
+        Assert.Equal("200", css(0))
+        Assert.Contains(".desk{}", css(5))
+    End Sub
+
 End Class
