@@ -471,7 +471,8 @@ Public Class QueryHandler
 
                     ret.Add(GetParam(Of RecordSetInfo)(context_, p.Name))
 
-                ElseIf p.ParameterType.ToString().Contains("RecordInfo") Then
+                ElseIf p.ParameterType.ToString().Contains(".RecordInfo") Then
+                    ' The dot leaves MultiSetRecordInfo to its own branch below.
 
                     ret.Add(GetParam(Of RecordInfo)(context_, p.Name))
 
@@ -529,7 +530,7 @@ Public Class QueryHandler
         Dim vparam As Object = js.Deserialize(Of Object)(context_)(param_)
         Dim vparampar As Object = js.Serialize(vparam)
         Dim vparaminfo As Object = js.Deserialize(Of T)(CStr(vparampar))
-        If param_ = "user_" AndAlso vparaminfo.GetType() Is GetType(String) Then
+        If param_ = "user_" AndAlso TypeOf vparaminfo Is String Then
             vparaminfo = vparaminfo.replace("SINGLEQUOTE", "'")
         End If
 

@@ -36,6 +36,12 @@ Public Class EndpointTests
     End Sub
 
     <Fact>
+    Public Sub MultiSetRecordArgumentIsBoundAsItsOwnType()
+        Assert.Equal("""Uploaded extension successfully""", Install())
+        Assert.Equal("200 ""x""", Send("POST", "e=Hello&m=Held&p=" & HttpUtility.UrlEncode("{""set_"":{""Obj"":""x""}}")))
+    End Sub
+
+    <Fact>
     Public Sub RefusalsOfEndpointsAndExtensions()
         Assert.Equal("""Uploaded extension successfully""", Install())
         Assert.Equal("200 {""Message"":""Extension not found: EndPoint.Nope.dll""}", Send("POST", "e=Nope&m=Greet"))

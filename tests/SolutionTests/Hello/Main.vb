@@ -18,6 +18,10 @@ Public Class Main
         Return s_pings
     End Function
 
+    Public Function Held(ByVal set_ As Bravovo.Framework.InfoLayer.MultiSetRecordInfo) As Object
+        Return set_.Obj
+    End Function
+
     'The calendar URLHandler asks for at CALENDAR_URL: /<instance>/Calendar/Tasks/<id>.ics
     Public Function TasksCalendar(ByVal id As Integer, ByVal instance As String) As String
         Return "BEGIN:VCALENDAR" & vbCrLf & "X-WR-CALNAME:" & instance & " " & id & vbCrLf & "END:VCALENDAR"
