@@ -21,18 +21,18 @@ Public Class EmailHelper
             Dim emailMessage As New System.Net.Mail.MailMessage
 
             emailMessage.To.Clear()
-            For Each address In message.Split(";"c)
+            For Each address In message.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
                 emailMessage.To.Add(address)
             Next
 
             If cc_ <> "" Then
-                For Each address In cc_.Split(";"c)
+                For Each address In cc_.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
                     emailMessage.CC.Add(address)
                 Next
             End If
 
             If bcc_ <> "" Then
-                For Each address In bcc_.Split(";"c)
+                For Each address In bcc_.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
                     emailMessage.Bcc.Add(address)
                 Next
             End If
@@ -53,6 +53,7 @@ Public Class EmailHelper
                 emailMessage.DeliveryNotificationOptions = System.Net.Mail.DeliveryNotificationOptions.Never
             End If
 
+            Dim smtp As System.Net.Mail.SmtpClient = Nothing
             Try
                 Dim emailsetup As RecordSetInfo = GetEmailSetup(service_)
 
@@ -64,7 +65,7 @@ Public Class EmailHelper
 
                 emailMessage.From = New System.Net.Mail.MailAddress(from_)
 
-                Dim smtp As New System.Net.Mail.SmtpClient(CStr(emailsetup.GetValue("Email Server")))
+                smtp = New System.Net.Mail.SmtpClient(CStr(emailsetup.GetValue("Email Server")))
 
                 ' With no port stored, the SmtpClient default port is used.
                 If emailsetup.GetValue("Port") IsNot Nothing Then smtp.Port = CInt(emailsetup.GetValue("Port"))
@@ -100,10 +101,12 @@ Public Class EmailHelper
                 ' A failure is logged and rethrown, which ends the loop. Groups already sent
                 ' stay sent, and later groups are not tried.
                 emailMessage.Dispose()
+                If smtp IsNot Nothing Then smtp.Dispose()
                 Throw ex
             End Try
 
             emailMessage.Dispose()
+            smtp.Dispose()
         Next
 
     End Sub
@@ -336,9 +339,9 @@ Public Class EmailHelper
 
             Dim rd As New RecordData(service_.GetTransaction, service_.GetLicense)
 
-            ' At most 10 pending rows are read per call, and rows not yet due count toward
-            ' those 10.
-            le.View = "TOP(10) WHERE(Status=CONST(Pending))"
+            ' At most 10 pending rows are read per call, the earliest first, so rows not yet
+            ' due come after every due one.
+            le.View = "TOP(10) SORTING(Date to Send,Time to Send) WHERE(Status=CONST(Pending))"
             le.CalculatedFields.Add("Body")
             le.CalculatedFields.Add("Attachment")
 
@@ -379,8 +382,10 @@ Public Class EmailHelper
                     Continue For
                 End Try
             Next
+            service_.CommitTransaction()
 
         Catch ex As Exception
+            service_.RollbackTransaction()
             Throw ex
         End Try
 

@@ -48,6 +48,16 @@ Public Class EmailTests
     End Sub
 
     <Fact>
+    Public Sub EmptyAddressesOfALoneOrDoubledSemicolonAreSkipped()
+        Using smtp As New Smtp()
+            UseServer(smtp.Port)
+            Assert.Equal("null", EmailPDF("a@x.test;;b@x.test;", "Semicolons"))
+            Assert.Equal({"a@x.test;b@x.test"}, smtp.Messages.Select(Function(m) m(0)).ToArray())
+        End Using
+        Assert.Equal(1, Logged("Success", "Semicolons"))
+    End Sub
+
+    <Fact>
     Public Sub UnreachableServerLogsFailureAndAnswersTheError()
         UseServer(Smtp.ClosedPort())
         Dim r As String = EmailPDF("a@x.test|c@x.test", "Down")
@@ -84,6 +94,28 @@ Public Class EmailTests
         Assert.Equal(0, Logged("Pending", "Queued due"))
         Assert.Equal(1, Logged("Pending", "Queued later"))
     End Sub
+
+    <Fact>
+    Public Sub ProcessQueueEndsItsTransactionAndSendsADueEmailBehindTenLaterOnes()
+        Using smtp As New Smtp()
+            UseServer(smtp.Port)
+            Assert.Equal("False", m_f.Site.Run(AddressOf QueueBehind, m_f.Session("SA")))
+            Assert.Equal({"behind@x.test"}, smtp.Messages.Select(Function(m) m(0)).ToArray())
+        End Using
+    End Sub
+
+    'Ten later emails, a run with nothing due (gives whether it left its transaction open), then a due email and a run.
+    Private Shared Function QueueBehind(ByVal sid As String) As String
+        Dim ws As WebService = Installed.Service(sid, "SA")
+        For i As Integer = 1 To 10
+            EmailHelper.QueueEmail(ws, Today.AddDays(1), Now, "<p>later</p>", "b@x.test", "ahead@x.test", "Ahead " & i)
+        Next
+        EmailHelper.ProcessQueue(ws)
+        Dim open As Boolean = ws.TransactionStarted
+        EmailHelper.QueueEmail(ws, Today.AddDays(-1), Now, "<p>due</p>", "b@x.test", "behind@x.test", "Behind")
+        EmailHelper.ProcessQueue(ws)
+        Return open.ToString()
+    End Function
 
     Private Shared Function Queue(ByVal sid As String) As String
         Dim ws As WebService = Installed.Service(sid, "SA")
