@@ -92,24 +92,25 @@ Public Class FileCache
 
       Next
 
-      Dim _zipFile As Ionic.Zip.ZipFile
-      _zipFile = Ionic.Zip.ZipFile.Read(_path)
+      Using _zipFile As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(_path)
 
-      For Each _zipEntry As Ionic.Zip.ZipEntry In _zipFile
-        If _zipEntry.FileName.EndsWith("Icons/" & _fileName) Then
-          Using memstream As New MemoryStream
-            _zipEntry.Extract(memstream)
-            memstream.Seek(0, SeekOrigin.Begin)
+        For Each _zipEntry As Ionic.Zip.ZipEntry In _zipFile
+          If _zipEntry.FileName.EndsWith("Icons/" & _fileName) Then
+            Using memstream As New MemoryStream
+              _zipEntry.Extract(memstream)
+              memstream.Seek(0, SeekOrigin.Begin)
 
-            Dim Data(CInt(memstream.Length) - 1) As Byte
-            memstream.Read(Data, 0, memstream.Length)
-            Add2(Data, path_)
+              Dim Data(CInt(memstream.Length) - 1) As Byte
+              memstream.Read(Data, 0, memstream.Length)
+              Add2(Data, path_)
 
-            Return Data
-          End Using
-        End If
+              Return Data
+            End Using
+          End If
 
-      Next
+        Next
+
+      End Using
 
       Return Nothing
 

@@ -94,6 +94,25 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub IconFromAZipLeavesTheZipClosed()
+        Dim zip As String = Path.Combine(m_f.Site.Root, "Images", "Icons.zip")
+        Using z As New Ionic.Zip.ZipFile()
+            z.AddEntry("Icons/a.png", New Byte() {1, 2, 3})
+            z.Save(zip)
+        End Using
+        Assert.Equal("3", m_f.Site.Run(AddressOf ZipIcon, "a.png"))
+        File.Open(zip, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
+        Assert.Equal("none", m_f.Site.Run(AddressOf ZipIcon, "b.png"))
+        File.Open(zip, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
+    End Sub
+
+    Private Shared Function ZipIcon(ByVal name As String) As String
+        Handlers.Context()
+        Dim data As Byte() = FileCache.GetFileFromZip(HttpRuntime.AppDomainAppPath & "Images\Icons\" & name)
+        Return If(data Is Nothing, "none", data.Length.ToString())
+    End Function
+
+    <Fact>
     Public Sub UserLayoutsSaveGetDeleteExportImport()
         Dim page As String = """username_"":""SA"",""page_"":""P1"""
         Q("BeginTransaction")
