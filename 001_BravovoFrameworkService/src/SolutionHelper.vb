@@ -66,15 +66,15 @@ Public Class SolutionHelper
         trans_ = DataHelper.GetTransaction(auth_.Username, conn_, trans_, connString_, False)
         LoggingHelper.LogDebug("SetupDatabase: Connected to the Database", 0)
 
-        Dim sol_ As SolutionInfo = ApplicationHelper.ExecuteEndpoint(Of SolutionInfo)(URLHelper.URL_SYSTEM, 10000)
-        LoggingHelper.LogDebug("SetupDatabase: Downloaded system solution", 0)
-        Dim cache_ As Collection = New Collection()
-        ' Runs before NewTransaction and fills cache_ with the table definitions used by the
-        ' record inserts.
-        AddTables(sol_.GetObjectsByType("TABL"), trans_, lic_, cache_, Nothing, False)
-        LoggingHelper.LogDebug("SetupDatabase: Added Tables", 0)
-
         Try
+            Dim sol_ As SolutionInfo = ApplicationHelper.ExecuteEndpoint(Of SolutionInfo)(URLHelper.URL_SYSTEM, 10000)
+            LoggingHelper.LogDebug("SetupDatabase: Downloaded system solution", 0)
+            Dim cache_ As Collection = New Collection()
+            ' Runs before NewTransaction and fills cache_ with the table definitions used by the
+            ' record inserts.
+            AddTables(sol_.GetObjectsByType("TABL"), trans_, lic_, cache_, Nothing, False)
+            LoggingHelper.LogDebug("SetupDatabase: Added Tables", 0)
+
             DataHelper.NewTransaction(trans_)
             AddSolutionMetaData(sol_, trans_, lic_, Nothing)
             LoggingHelper.LogDebug("SetupDatabase: Added meta data", 0)
@@ -359,25 +359,26 @@ Public Class SolutionHelper
             Dim fs_ As System.IO.FileStream = New System.IO.FileStream(HttpContext.Current.Server.MapPath("~/") + "Merge.zip", System.IO.FileMode.Create)
             fs_.Write(bytes_, 0, bytes_.Length)
             fs_.Close()
-            Dim zip_ As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(HttpContext.Current.Server.MapPath("~/") + "Merge.zip")
-            For Each entry_ As Ionic.Zip.ZipEntry In zip_
-                If entry_.FileName.ToLower.EndsWith(".xml") Then
-                    Using memst_ As System.IO.MemoryStream = New System.IO.MemoryStream()
-                        entry_.Extract(memst_)
-                        memst_.Seek(0, System.IO.SeekOrigin.Begin)
-                        Dim bytes2_(memst_.Length) As Byte
-                        memst_.Read(bytes2_, 0, memst_.Length)
-                        Dim ser2_ As System.Xml.Serialization.XmlSerializer = New System.Xml.Serialization.XmlSerializer(GetType(ObjectsInfo))
-                        Dim xml_ = System.Text.Encoding.UTF8.GetString(bytes2_)
-                        Dim rdr2_ As New System.IO.StringReader(xml_)
-                        Dim objs_ As ObjectsInfo = ser2_.Deserialize(rdr2_)
-                        obj_.Tables.AddRange(objs_.Tables)
-                        obj_.Pages.AddRange(objs_.Pages)
-                        obj_.CodeModules.AddRange(objs_.CodeModules)
-                        obj_.Objects.AddRange(objs_.Objects)
-                    End Using
-                End If
-            Next
+            Using zip_ As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(HttpContext.Current.Server.MapPath("~/") + "Merge.zip")
+                For Each entry_ As Ionic.Zip.ZipEntry In zip_
+                    If entry_.FileName.ToLower.EndsWith(".xml") Then
+                        Using memst_ As System.IO.MemoryStream = New System.IO.MemoryStream()
+                            entry_.Extract(memst_)
+                            memst_.Seek(0, System.IO.SeekOrigin.Begin)
+                            Dim bytes2_(memst_.Length - 1) As Byte
+                            memst_.Read(bytes2_, 0, memst_.Length)
+                            Dim ser2_ As System.Xml.Serialization.XmlSerializer = New System.Xml.Serialization.XmlSerializer(GetType(ObjectsInfo))
+                            Dim xml_ = System.Text.Encoding.UTF8.GetString(bytes2_)
+                            Dim rdr2_ As New System.IO.StringReader(xml_)
+                            Dim objs_ As ObjectsInfo = ser2_.Deserialize(rdr2_)
+                            obj_.Tables.AddRange(objs_.Tables)
+                            obj_.Pages.AddRange(objs_.Pages)
+                            obj_.CodeModules.AddRange(objs_.CodeModules)
+                            obj_.Objects.AddRange(objs_.Objects)
+                        End Using
+                    End If
+                Next
+            End Using
         Catch ex As Exception
             Throw New Exception("Unable to import ZIP. Error: " + ex.Message)
         End Try
@@ -909,7 +910,7 @@ Public Class SolutionHelper
             str_ += obj_ + vbCrLf
         Next
 
-        Dim base64_ As String = Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(str_))
+        Dim base64_ As String = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(str_))
         Dim files_ = CType(Globals.GlobalWebSession(S_OBJECTS.G_FILES), Collection)
         Dim name_ = DateAndTime.Now.Ticks.ToString + ".txt"
         Dim info_ As ApplicationFileInfo = New ApplicationFileInfo(name_, base64_.Length)
@@ -1000,7 +1001,7 @@ Public Class SolutionHelper
     Private Shared Function SaveFile(ByVal xml_ As String, ByVal name_ As String, ByVal expires_ As Integer, Optional addTicks_ As Boolean = True) As String
 
         '   *** Create the file ***
-        Dim bytes_ As Byte() = System.Text.Encoding.ASCII.GetBytes(xml_)
+        Dim bytes_ As Byte() = System.Text.Encoding.UTF8.GetBytes(xml_)
 
         If addTicks_ Then
             If name_ = "" Then

@@ -84,6 +84,24 @@ Public Class ObjectTests
     End Sub
 
     <Fact>
+    Public Sub ExportAndDependenciesKeepNamesBeyondAscii()
+        m_s.F.Site.Run(AddressOf Fixture.Table, m_s.F.Session("SA") & "|sess|Sol Café|Code,Désignation")
+        Dim view As String = """view_"":""WHERE(Type=CONST(TABL),Name=CONST(Sol Café))"""
+        Assert.Contains("<Name>Désignation</Name>", Download(Str(m_s.Query("ExportObjects", view & ",""src_"":true"))))
+        Assert.Contains(vbTab & "Sol Café" & vbTab, Download(Str(m_s.Query("GetDependencies", view))))
+    End Sub
+
+    <Fact>
+    Public Sub MergeTakesAnXmlFileEndingInALineBreak()
+        Dim zip As New Ionic.Zip.ZipFile()
+        zip.AddEntry("hosts.xml", Text.Encoding.ASCII.GetBytes(Download(Str(m_s.Query("ExportObjects", """view_"":""WHERE(Type=CONST(TABL),Name=CONST(Xpress Hosts))"",""src_"":true"))) & vbCrLf))
+        Dim ms As New MemoryStream()
+        zip.Save(ms)
+        m_s.F.Site.Run(AddressOf Fixture.Upload, "nl.zip|application/zip|" & Convert.ToBase64String(ms.ToArray()))
+        Assert.Contains("<Name>Xpress Hosts</Name>", Download(Str(m_s.Query("MergeObjects", """name_"":""nl.zip"""))))
+    End Sub
+
+    <Fact>
     Public Sub DependenciesListTheObject()
         Dim deps As String = Download(Str(m_s.Query("GetDependencies", """view_"":""WHERE(Type=CONST(TABL),Name=CONST(Xpress Hosts))""")))
         Assert.Contains("Xpress Hosts", deps)
