@@ -1231,7 +1231,7 @@ Public Class WebService
             Try
                 CommitTransaction()
             Catch ex As Exception
-
+                Throw ex
             End Try
 
             GlobalConstants.SECURITY_MODE = True
@@ -1430,7 +1430,7 @@ Public Class WebService
         Dim ser As XmlSerializer = New XmlSerializer(GetType(UserLayoutInfo))
         ser.Serialize(sww, userLayoutInfo)
         xml = sww.ToString()
-        Dim base64 As String = Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(xml))
+        Dim base64 As String = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(xml))
 
         Dim fileColl As Collection = CType(GlobalWebSession(G_OBJECTS.DOWNLOADS), Collection)
         Dim fileName As String = "UserLayout-" & Now.Ticks.ToString() & ".XML"
@@ -1748,13 +1748,17 @@ Public Class WebService
                     If HttpContext.Current.Application(i)(S_OBJECTS.TYPE) = "SESSIONTYPE" Then
                         Dim username As String = CType(HttpContext.Current.Application(i)(S_OBJECTS.USERNAME), String)
                         If sessions.Contains(username) = False Then
-                            Notifications.Add(New NotificationInfo(username, message_, options_, sendFrom, Auth.Instance.ToLower(), Now.AddMinutes(5)))
+                            SyncLock Notifications
+                                Notifications.Add(New NotificationInfo(username, message_, options_, sendFrom, Auth.Instance.ToLower(), Now.AddMinutes(5)))
+                            End SyncLock
                             sessions.Add(username)
                         End If
                     End If
                 Next
             Else
-                Notifications.Add(New NotificationInfo(user_, message_, options_, sendFrom, Auth.Instance.ToLower(), Now.AddMinutes(5)))
+                SyncLock Notifications
+                    Notifications.Add(New NotificationInfo(user_, message_, options_, sendFrom, Auth.Instance.ToLower(), Now.AddMinutes(5)))
+                End SyncLock
             End If
         End If
     End Sub
@@ -1762,31 +1766,33 @@ Public Class WebService
     Public Function GetNotifications() As ArrayList
         Dim userNotifications As ArrayList = New ArrayList()
         Dim i As Integer = 0
-        While i < Me.Notifications.Count
-            Dim notification As NotificationInfo = Me.Notifications(i)
-            If notification Is Nothing Then
-                Me.Notifications.RemoveAt(i)
-            Else
-                If notification.Expires < Now Then
+        SyncLock Me.Notifications
+            While i < Me.Notifications.Count
+                Dim notification As NotificationInfo = Me.Notifications(i)
+                If notification Is Nothing Then
                     Me.Notifications.RemoveAt(i)
-                    i -= 1
                 Else
-                    Try
-
-                        If notification.SendTo.ToLower() = Auth.Username.ToLower() And notification.Instance = Auth.Instance.ToLower() Then
-                            userNotifications.Add(New Object() {notification.SendTo, notification.Message, notification.Options, notification.SendFrom})
-                            Me.Notifications.RemoveAt(i)
-                            i -= 1
-                        End If
-                    Catch ex As Exception
+                    If notification.Expires < Now Then
                         Me.Notifications.RemoveAt(i)
                         i -= 1
-                    End Try
+                    Else
+                        Try
 
+                            If notification.SendTo.ToLower() = Auth.Username.ToLower() And notification.Instance = Auth.Instance.ToLower() Then
+                                userNotifications.Add(New Object() {notification.SendTo, notification.Message, notification.Options, notification.SendFrom})
+                                Me.Notifications.RemoveAt(i)
+                                i -= 1
+                            End If
+                        Catch ex As Exception
+                            Me.Notifications.RemoveAt(i)
+                            i -= 1
+                        End Try
+
+                    End If
+                    i += 1
                 End If
-                i += 1
-            End If
-        End While
+            End While
+        End SyncLock
 
         Return userNotifications
     End Function
@@ -2499,6 +2505,7 @@ Public Class WebService
                                 If Not InfoHelper.CanSelect(MyUserSecurity, "PAGE", state) Or Not CheckSolutionActive("PAGE", state, GetTransaction(), GetLicense(), GetEnabledObjectsTable()) Or Not CheckObjectLicense(state, "PAGE") Then
                                     page_.Fields.RemoveAt(i)
                                     i -= 1
+                                    Exit For
                                 End If
                             End If
                         Next

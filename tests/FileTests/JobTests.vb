@@ -119,6 +119,7 @@ Public Class JobTests
         Assert.Equal("null", Q("SaveUserLayout", page & ",""layout_"":""{a:1}"""))
         Q("SaveUserLayout", page & ",""layout_"":""{a:2}""")
         Q("SaveUserLayout", """username_"":""SA"",""page_"":""P2"",""layout_"":""{b:1}""")
+        Q("SaveUserLayout", """username_"":""SA"",""page_"":""Pé"",""layout_"":""{c:1}""")
         Q("CommitTransaction")
         Assert.Equal("""{a:2}""", Q("GetUserLayout", page))
         Dim name As String = Q("ExportUserLayout", """user_"":""SA""").Trim(""""c)
@@ -136,6 +137,7 @@ Public Class JobTests
         Q("CommitTransaction")
         Assert.Equal("""{a:3}""", Q("GetUserLayout", page))
         Assert.Equal("""{b:1}""", Q("GetUserLayout", """username_"":""SA"",""page_"":""P2"""))
+        Assert.Equal("""{c:1}""", Q("GetUserLayout", """username_"":""SA"",""page_"":""Pé"""))
     End Sub
 
 End Class
