@@ -36,7 +36,7 @@ Public Class GlobalSearchHelper
                 Dim table As TableInfo = l.TableFetch(rec.GetValue("Table Name"), True)
                 Dim page As PageInfo = l.PageFetch(rec.GetValue("Page Name"), True)
                 Dim strView As String
-                Dim parts As String()
+                Dim parts As String() = Nothing
 
                 strView = rec.GetValue("Table View")
                 If strView Is Nothing Then strView = ""

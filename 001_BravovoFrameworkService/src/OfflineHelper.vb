@@ -159,43 +159,46 @@ Public Class OfflineHelper
         e.MyMessage = ""
         e.WebSession(Globals.S_OBJECTS.PROCESSING) = True
 
-        Dim l_Name As String() = GetFile(name_)(1)
-        ' The file's lines are joined with no separator, so the JSON must not depend on line
-        ' breaks.
-        Dim l_Result As String = String.Join("", l_Name)
-        LoggingHelper.LogDebug("Uploading data pack: " & l_Result, 0)
+        Try
+            Dim l_Name As String() = GetFile(name_)(1)
+            ' The file's lines are joined with no separator, so the JSON must not depend on line
+            ' breaks.
+            Dim l_Result As String = String.Join("", l_Name)
+            LoggingHelper.LogDebug("Uploading data pack: " & l_Result, 0)
 
-        Dim l_SerialObj As Object() = FromJSON(Of Object())(l_Result)
+            Dim l_SerialObj As Object() = FromJSON(Of Object())(l_Result)
 
-        Dim processes As New ArrayList
+            Dim processes As New ArrayList
 
-        'Insert into tables
-        For Each l_RecordObj As Object In l_SerialObj(0)
-            Dim l_Record As New InfoLayer.RecordInfo(DirectCast(l_RecordObj, Object))
-            l_Record.NewRecord = True
-            processes.Add(New InfoLayer.RecordProcessInfo(l_Record, "INS", l_Record.Timestamp))
+            'Insert into tables
+            For Each l_RecordObj As Object In l_SerialObj(0)
+                Dim l_Record As New InfoLayer.RecordInfo(DirectCast(l_RecordObj, Object))
+                l_Record.NewRecord = True
+                processes.Add(New InfoLayer.RecordProcessInfo(l_Record, "INS", l_Record.Timestamp))
 
-        Next
+            Next
 
-        For Each l_RecordObj As Object In l_SerialObj(1)
-            Dim l_Record As New InfoLayer.RecordInfo(DirectCast(l_RecordObj, Object))
-            processes.Add(New InfoLayer.RecordProcessInfo(l_Record, "MOD", l_Record.Timestamp))
-        Next
+            For Each l_RecordObj As Object In l_SerialObj(1)
+                Dim l_Record As New InfoLayer.RecordInfo(DirectCast(l_RecordObj, Object))
+                processes.Add(New InfoLayer.RecordProcessInfo(l_Record, "MOD", l_Record.Timestamp))
+            Next
 
-        For Each l_RecordObj As Object In l_SerialObj(2)
-            Dim l_Record As New InfoLayer.RecordInfo(DirectCast(l_RecordObj, Object))
-            processes.Add(New InfoLayer.RecordProcessInfo(l_Record, "DEL", l_Record.Timestamp))
-        Next
+            For Each l_RecordObj As Object In l_SerialObj(2)
+                Dim l_Record As New InfoLayer.RecordInfo(DirectCast(l_RecordObj, Object))
+                processes.Add(New InfoLayer.RecordProcessInfo(l_Record, "DEL", l_Record.Timestamp))
+            Next
 
-        r = BatchProcess(processes, e, True, (Not e.TransactionStarted)) 'Checks to see if the transaction is started if not it will start it and commit it.
-        LoggingHelper.LogDebug("Upload done", 0)
-        UpdateDataPackStatus(name_, e, "Applied")
-        e.WebSession(Globals.S_OBJECTS.PROCESSING) = False
-        ' A disconnect requested during processing is carried out only now that processing has
-        ' ended.
-        If e.WebSession(Globals.S_OBJECTS.DELAYDISCONNECT) = True Then
-            e.Disconnect(False)
-        End If
+            r = BatchProcess(processes, e, True, (Not e.TransactionStarted)) 'Checks to see if the transaction is started if not it will start it and commit it.
+            LoggingHelper.LogDebug("Upload done", 0)
+            UpdateDataPackStatus(name_, e, "Applied")
+        Finally
+            e.WebSession(Globals.S_OBJECTS.PROCESSING) = False
+            ' A disconnect requested during processing is carried out only now that processing has
+            ' ended.
+            If e.WebSession(Globals.S_OBJECTS.DELAYDISCONNECT) = True Then
+                e.Disconnect(False)
+            End If
+        End Try
 
         Return r
 
