@@ -94,12 +94,32 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub IconFromAZipLeavesTheZipClosed()
+        Dim zip As String = Path.Combine(m_f.Site.Root, "Images", "Icons.zip")
+        Using z As New Ionic.Zip.ZipFile()
+            z.AddEntry("Icons/a.png", New Byte() {1, 2, 3})
+            z.Save(zip)
+        End Using
+        Assert.Equal("3", m_f.Site.Run(AddressOf ZipIcon, "a.png"))
+        File.Open(zip, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
+        Assert.Equal("none", m_f.Site.Run(AddressOf ZipIcon, "b.png"))
+        File.Open(zip, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
+    End Sub
+
+    Private Shared Function ZipIcon(ByVal name As String) As String
+        Handlers.Context()
+        Dim data As Byte() = FileCache.GetFileFromZip(HttpRuntime.AppDomainAppPath & "Images\Icons\" & name)
+        Return If(data Is Nothing, "none", data.Length.ToString())
+    End Function
+
+    <Fact>
     Public Sub UserLayoutsSaveGetDeleteExportImport()
         Dim page As String = """username_"":""SA"",""page_"":""P1"""
         Q("BeginTransaction")
         Assert.Equal("null", Q("SaveUserLayout", page & ",""layout_"":""{a:1}"""))
         Q("SaveUserLayout", page & ",""layout_"":""{a:2}""")
         Q("SaveUserLayout", """username_"":""SA"",""page_"":""P2"",""layout_"":""{b:1}""")
+        Q("SaveUserLayout", """username_"":""SA"",""page_"":""Pé"",""layout_"":""{c:1}""")
         Q("CommitTransaction")
         Assert.Equal("""{a:2}""", Q("GetUserLayout", page))
         Dim name As String = Q("ExportUserLayout", """user_"":""SA""").Trim(""""c)
@@ -117,6 +137,7 @@ Public Class JobTests
         Q("CommitTransaction")
         Assert.Equal("""{a:3}""", Q("GetUserLayout", page))
         Assert.Equal("""{b:1}""", Q("GetUserLayout", """username_"":""SA"",""page_"":""P2"""))
+        Assert.Equal("""{c:1}""", Q("GetUserLayout", """username_"":""SA"",""page_"":""Pé"""))
     End Sub
 
 End Class
