@@ -15,10 +15,9 @@ namespace Bravovo.Framework.LoggingLayer
             CreateSource("Bravovo");
             try
             {
-                var exceptionMessage = "";
-                exceptionMessage = "MESSAGE: " + exception_.Message;
+                var exceptionMessage = "MESSAGE: " + exception_.Message;
                 Exception innerException = exception_.InnerException;
-                for (int i = 0; innerException != null & i < 10; i++)
+                for (int i = 0; innerException != null && i < 10; i++)
                 {
                     exceptionMessage = exceptionMessage + "INNER MESSAGE: " + innerException.Message;
                     innerException = innerException.InnerException;
@@ -26,9 +25,9 @@ namespace Bravovo.Framework.LoggingLayer
 
                 exceptionMessage = exceptionMessage + "STACK: " + exception_.StackTrace;
 
-                var event1 = new LogEventInfo(LogLevel.Error, logger.Name, exceptionMessage);
-                event1.Properties.Add("EventID", id_);
-                logger.Log(event1);
+                var logEvent = new LogEventInfo(LogLevel.Error, logger.Name, exceptionMessage);
+                logEvent.Properties.Add("EventID", id_);
+                logger.Log(logEvent);
             }
             catch (Exception)
             {
@@ -39,18 +38,18 @@ namespace Bravovo.Framework.LoggingLayer
         {
             var logger = LogManager.GetLogger("Bravovo");
             CreateSource("Bravovo");
-            var event1 = new LogEventInfo(LogLevel.Debug, logger.Name, message_);
-            event1.Properties.Add("EventID", id_);
-            logger.Log(event1);
+            var logEvent = new LogEventInfo(LogLevel.Debug, logger.Name, message_);
+            logEvent.Properties.Add("EventID", id_);
+            logger.Log(logEvent);
         }
 
         public static void LogMessage(string message_, int id_ = 0)
         {
             var logger = LogManager.GetLogger("Bravovo");
             CreateSource("Bravovo");
-            var event1 = new LogEventInfo(LogLevel.Info, logger.Name, message_);
-            event1.Properties.Add("EventID", id_);
-            logger.Log(event1);
+            var logEvent = new LogEventInfo(LogLevel.Info, logger.Name, message_);
+            logEvent.Properties.Add("EventID", id_);
+            logger.Log(logEvent);
         }
 
         public static void CreateSource(string source_)
