@@ -5,14 +5,14 @@
 set -u
 ROOT="$(cd "$(dirname "$0")" && pwd)"
 RUN="$ROOT/.run"
-WEBROOT="$ROOT/001_BravovoFrameworkService/src"
+WEBROOT="$ROOT/Bravovo.Framework.Service"
 HTTP_PORT="${HTTP_PORT:-8080}"
 FCGI_PORT="${FCGI_PORT:-9000}"
 SQLPORT="${SQLPORT:-14333}"
 SQL_LOGIN="${SQL_LOGIN:-sa}"
 SQL_PASSWORD="${SQL_PASSWORD:-Local-sa-1}"
 SYSTEM_PORT=8089
-SYSTEM_DIR="${SYSTEM_DIR:-$ROOT/001_BravovoFrameworkService/src/System}"
+SYSTEM_DIR="${SYSTEM_DIR:-$ROOT/Bravovo.Framework.Service/System}"
 
 stop_all() {
   for name in nginx fastcgi system sqlserver; do

@@ -2,7 +2,7 @@ Imports System.Threading
 Imports System.Web.Hosting
 
 ''' <summary>
-''' A copy of the web root as shipped (001_BravovoFrameworkService/src, with the test assemblies added to bin) in a temp folder,
+''' A copy of the web root as shipped (Bravovo.Framework.Service, with the test assemblies added to bin) in a temp folder,
 ''' hosted in an ASP.NET application domain; requests go through its Web.config, Global.asax and handlers.
 ''' </summary>
 Public Class Web
@@ -13,7 +13,7 @@ Public Class Web
 
     Public Sub New()
         Root = Path.Combine(Path.GetTempPath(), "webroot-" & Guid.NewGuid.ToString("N"))
-        CopyFolder(Path.Combine(StandIn.RepositoryRoot, "001_BravovoFrameworkService", "src"), Root)
+        CopyFolder(Path.Combine(StandIn.RepositoryRoot, "Bravovo.Framework.Service"), Root)
         For Each f As String In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "*.dll")
             Dim target As String = Path.Combine(Root, "bin", Path.GetFileName(f))
             If Not File.Exists(target) Then File.Copy(f, target)

@@ -40,7 +40,7 @@ Public Class Installed
     End Function
 
     Private Sub Serve()
-        Dim body As Byte() = File.ReadAllBytes(Path.Combine(StandIn.RepositoryRoot, "001_BravovoFrameworkService", "src", "System", "System.json"))
+        Dim body As Byte() = File.ReadAllBytes(Path.Combine(StandIn.RepositoryRoot, "Bravovo.Framework.Service", "System", "System.json"))
         Try
             Do
                 Dim c As HttpListenerContext = m_listener.GetContext()

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Text.RegularExpressions
 Imports System.Web.Script.Serialization
 
-' Writes the system solution (001_BravovoFrameworkService/src/System/System.json) that
+' Writes the system solution (Bravovo.Framework.Service/System/System.json) that
 ' SolutionHelper.SetupDatabase installs. Run from the repository root:
 '   dotnet build tests/SystemSolution && mono tests/SystemSolution/bin/Debug/net48/SystemSolution.exe
 Module Generate
@@ -148,7 +148,7 @@ Module Generate
             If CompilationHelper.UnCompileTableInfo(obj.MetaData, lic).Columns.Length <> tables(obj.Name).Columns.Length Then Throw New Exception("Round trip failed: " + obj.Name)
         Next
 
-        Dim path As String = If(args.Length > 0, args(0), "001_BravovoFrameworkService/src/System/System.json")
+        Dim path As String = If(args.Length > 0, args(0), "Bravovo.Framework.Service/System/System.json")
         File.WriteAllText(path, json)
         Console.WriteLine(path + ": " + back.Objects.Count.ToString + " objects, " + back.Records.Count.ToString + " records")
     End Sub
