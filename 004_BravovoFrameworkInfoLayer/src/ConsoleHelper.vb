@@ -1,5 +1,3 @@
-Imports Bravovo.Framework.LoggingLayer.DiagLayer.TraceHelper
-
 ''' <summary>
 ''' The ConsoleHelper class contains information and utility routines for console scripts and applications.
 ''' </summary>

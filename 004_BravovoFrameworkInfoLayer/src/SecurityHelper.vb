@@ -1,5 +1,3 @@
-Imports Bravovo.Framework.LoggingLayer.DiagLayer.TraceHelper
-
 ''' <summary>
 ''' The SecurityHelper class contains routines for sanitizing and hashing strings.
 ''' </summary>
