@@ -667,8 +667,7 @@ Public Class RecordFieldInfo
                     ' The date part is discarded and milliseconds are dropped, so every time
                     ' shares one fixed day. For example, any input reading 08:05:09.750 is
                     ' stored as 1900-01-01 08:05:09.
-                    m_value = Date.Parse(value_, Globals.AppCulture)
-                    Dim dateValue As Date = CDate(m_value)
+                    Dim dateValue As Date = Date.Parse(value_, Globals.AppCulture)
                     m_value = New Date(1900, 1, 1, dateValue.Hour, dateValue.Minute, dateValue.Second)
                 End If
             Case "DateTime"

@@ -129,13 +129,11 @@ Public NotInheritable Class InfoHelper
     End Sub
 
     Public Shared Function FriendifyName(ByVal name_ As String) As String
-        name_ = name_.Replace(".", "_").Replace("[", "").Replace("]", "")
-        Return name_
+        Return name_.Replace(".", "_").Replace("[", "").Replace("]", "")
     End Function
 
     Public Shared Function DeFriendifyName(ByVal name_ As String) As String
-        name_ = name_.Replace("_", ".")
-        Return name_
+        Return name_.Replace("_", ".")
     End Function
 
     'Returns the default if the value is empty
@@ -681,8 +679,8 @@ Public NotInheritable Class InfoHelper
                 'Handle prefix
                 Dim trimmedVal As String = filterVal.Replace(">", "").Replace("=", "").Replace("<", "").Replace("..", "").Replace("|", "").Replace("&", "")
 
-                Dim preFilter As Object = ""
-                Dim appFilter As Object = ""
+                Dim preFilter As String = ""
+                Dim appFilter As String = ""
 
                 'Prepare NULL option
                 If addNulls_ Or (filter.Type = "Boolean" And trimmedVal.ToLower = "false") Then
@@ -1170,7 +1168,7 @@ Public NotInheritable Class InfoHelper
 
         If security_ Is Nothing Then Return True
 
-        Dim hasperm As Object = False
+        Dim hasperm As Boolean = False
 
         For Each sec As SecurityInfo In security_
             If sec.Type = type_ And sec.Name.ToUpper = id_.ToUpper Then
@@ -1178,7 +1176,7 @@ Public NotInheritable Class InfoHelper
             End If
         Next
 
-        Return CBool(hasperm)
+        Return hasperm
 
     End Function
 

@@ -15,11 +15,6 @@ Public Class PageTabInfo
     End Sub
 
     Public Sub New(name_ As String, Optional options_ As String = "", Optional id_ As String = "", Optional view_ As String = "", Optional sort_ As Integer = 0)
-        m_name = ""
-        m_id = ""
-        m_view = ""
-        m_options = ""
-        m_sort = 0
         m_name = name_
         m_options = options_
         m_id = id_
