@@ -46,7 +46,7 @@ Public Class ConsoleHelper
     Set(ByVal value As String)
       ' The path is stored lower-cased. A name without a backslash is later resolved against
       ' CurrentDirectory by ConsoleWrite.
-      SetVariable("LOG_FILE", value.ToString.ToLower)
+      SetVariable("LOG_FILE", value.ToLower)
     End Set
   End Property
   ''' <summary>
@@ -64,7 +64,7 @@ Public Class ConsoleHelper
     Set(ByVal value As String)
       ' The value is stored lower-cased. ChangeDirectory always sets it without a trailing
       ' backslash.
-      SetVariable("CURR_DIR", value.ToString.ToLower)
+      SetVariable("CURR_DIR", value.ToLower)
     End Set
   End Property
   ''' <summary>
@@ -80,7 +80,7 @@ Public Class ConsoleHelper
       Return CType(CONSOLE_VARIABLES.Item("CURR_INPUT"), String)
     End Get
     Set(ByVal value As String)
-      SetVariable("CURR_INPUT", value.ToString.ToLower)
+      SetVariable("CURR_INPUT", value.ToLower)
     End Set
   End Property
 
@@ -380,7 +380,8 @@ Public Class ConsoleHelper
         End If
         ' This removes the quote at i and leaves i one back, so after the increment below the
         ' character that moved into i is checked next.
-        input.Remove(Math.Max(Threading.Interlocked.Decrement(i), i + 1), 1)
+        input.Remove(i, 1)
+        i -= 1
       End If
       i += 1
     End While
