@@ -54,7 +54,7 @@ Public Class TableInfo
             ' objects are kept as they are, and any other element is rebuilt by reading its
             ' fields through late-bound lookup by name.
             For Each col As Object In value
-                If col Is Nothing = True Then
+                If col Is Nothing Then
                     ' Basic types ADD...
                     newcols.Add(New ColumnInfo)
                 ElseIf col.GetType Is GetType(ColumnInfo) Then
