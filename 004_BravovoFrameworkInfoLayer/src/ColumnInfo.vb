@@ -376,9 +376,9 @@ Imports Bravovo.Framework.LoggingLayer
         ' Options starts as "" but its setter accepts Nothing, so this guard keeps Split from
         ' running on Nothing.
         If m_options Is Nothing Then Return ""
-        For Each option_ As String In m_options.Split(";"c)
-            If option_.StartsWith(name_ & ":") Then
-                Return option_.Substring(name_.Length + 1)
+        For Each entry As String In m_options.Split(";"c)
+            If entry.StartsWith(name_ & ":") Then
+                Return entry.Substring(name_.Length + 1)
             End If
         Next
         ' Reached when no entry matches, so a missing option reads as "" just like an option

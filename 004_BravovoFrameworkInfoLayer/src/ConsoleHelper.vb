@@ -128,15 +128,15 @@ Public Class ConsoleHelper
 
     If LogFile <> "" And Not skipLog_ Then
 
-      Dim fl = LogFile
+      Dim logPath = LogFile
 
       ' A bare name such as run.log becomes CurrentDirectory & "\run.log".
-      If Not fl.Contains("\") Then
-        fl = CurrentDirectory & "\" & fl
+      If Not logPath.Contains("\") Then
+        logPath = CurrentDirectory & "\" & logPath
       End If
 
 
-      Dim f As New IO.FileInfo(fl)
+      Dim f As New IO.FileInfo(logPath)
       If Not f.Exists Then
         ' Create returns an open stream, which must be closed before OpenWrite reopens the file.
         f.Create.Close()
@@ -151,8 +151,8 @@ Public Class ConsoleHelper
           ' OpenWrite starts at position 0 without truncating, so seeking to the end makes every
           ' call append.
           fs.Position = fs.Length
-          Dim txt = System.Text.Encoding.UTF8.GetBytes(msg_ & vbNewLine)
-          fs.Write(txt, 0, txt.Length)
+          Dim bytes = System.Text.Encoding.UTF8.GetBytes(msg_ & vbNewLine)
+          fs.Write(bytes, 0, bytes.Length)
         End Using
 
       Catch ex As Exception
@@ -289,7 +289,7 @@ Public Class ConsoleHelper
     End If
 
 
-    Dim line1 As String = ""
+    Dim comment As String = ""
 
     Try
 
@@ -298,7 +298,7 @@ Public Class ConsoleHelper
       ' Only a first line starting with // or -- is shown as the comment. An empty or unreadable
       ' file leaves the comment blank.
       If line.StartsWith("//") Or line.StartsWith("--") Then
-        line1 = line.Replace("//", "").Replace("--", "")
+        comment = line.Replace("//", "").Replace("--", "")
       End If
       sr.Close()
 
@@ -306,17 +306,17 @@ Public Class ConsoleHelper
 
     End Try
 
-    Dim name_ = file_.Name.Replace(file_.Extension, "")
+    Dim name = file_.Name.Replace(file_.Extension, "")
 
     ' 16 characters plus "..." makes 19, which still fits the 20-wide column.
-    If name_.Length > 16 Then
-      name_ = name_.Substring(0, 16) & "..."
+    If name.Length > 16 Then
+      name = name.Substring(0, 16) & "..."
     End If
-    If line1.Length > 40 Then
-      line1 = line1.Substring(0, 40) & "..."
+    If comment.Length > 40 Then
+      comment = comment.Substring(0, 40) & "..."
     End If
 
-    ConsoleWrite(root.PadRight(15, " "c) & name_.PadRight(20, " "c) & line1)
+    ConsoleWrite(root.PadRight(15, " "c) & name.PadRight(20, " "c) & comment)
 
   End Sub
 

@@ -37,10 +37,10 @@ Public Class FileHelper
         End If
 
         Dim buffer As Byte() = enc_.GetBytes(data_)
-        Dim logFile As New FileInfo(path_)
+        Dim target As New FileInfo(path_)
 
-        If logFile.Exists Then
-            logFile.Delete()
+        If target.Exists Then
+            target.Delete()
         End If
 
         Dim stream As New FileStream(path_, FileMode.OpenOrCreate, FileAccess.ReadWrite)

@@ -707,9 +707,9 @@ Public NotInheritable Class InfoHelper
                 End If
 
                 If filter.Type = "Decimal" And trimmedVal <> "null" Then
-                    Dim doubleValue As Decimal = 0.0
+                    Dim decimalValue As Decimal = 0.0
                     For Each bound As String In filterVal.Replace(">", "").Replace("=", "").Replace("<", "").Split(New String() {".."}, StringSplitOptions.None)
-                        If Decimal.TryParse(bound, NumberStyles.AllowDecimalPoint Or NumberStyles.Float, AppCulture, doubleValue) = False Then
+                        If Decimal.TryParse(bound, NumberStyles.AllowDecimalPoint Or NumberStyles.Float, AppCulture, decimalValue) = False Then
                             Throw New Exception("Invalid " & filter.Type & " filter: " & filterVal)
                         End If
                     Next
@@ -780,8 +780,8 @@ Public NotInheritable Class InfoHelper
                         Dim filters() As String = filterVal.Split(New String() {".."}, StringSplitOptions.None)
                         Dim sanitizedFilters As New ArrayList
 
-                        For Each [filter_] As String In filters
-                            If [filter_] <> "" Then sanitizedFilters.Add([filter_])
+                        For Each bound As String In filters
+                            If bound <> "" Then sanitizedFilters.Add(bound)
                         Next
 
                         If col.Type = "Date" Then
