@@ -320,7 +320,7 @@ Public Class RecordData
                 End If
 
                 If field.Value IsNot Nothing And rec_.xRecord IsNot Nothing Then
-                    If CType(field.Value, Object).Equals(rec_.xRecord.Fields(offset).Value) Then
+                    If field.Value.Equals(rec_.xRecord.Fields(offset).Value) Then
                         skip = True
                     End If
                 End If

@@ -146,7 +146,7 @@ Public Class TableData
             ' Added by plain SQL on the SMO connection after Create, so it is part of the same SMO
             ' transaction.
             If m_rowversions Then
-                ExecuteSQL(CType(l_server.ConnectionContext, ServerConnection).SqlConnectionObject, "ALTER TABLE [" & table_.FriendlyName & "] ADD rowversion rowversion NULL")
+                ExecuteSQL(l_server.ConnectionContext.SqlConnectionObject, "ALTER TABLE [" & table_.FriendlyName & "] ADD rowversion rowversion NULL")
             End If
 
             ' The View$ view and its subviews can only be built once the table exists.
@@ -267,7 +267,7 @@ Public Class TableData
             ' The rowversion column is added only when missing; FillTableForUpdate never drops a
             ' column named rowversion.
             If m_rowversions And Not l_table.Columns.Contains("rowversion") Then
-                ExecuteSQL(CType(l_server.ConnectionContext, ServerConnection).SqlConnectionObject, "ALTER TABLE [" & table_.FriendlyName & "] ADD rowversion rowversion NULL")
+                ExecuteSQL(l_server.ConnectionContext.SqlConnectionObject, "ALTER TABLE [" & table_.FriendlyName & "] ADD rowversion rowversion NULL")
             End If
 
             UpdateTableView(table_, l_db, l_server)
@@ -812,7 +812,7 @@ Public Class TableData
     Public Function Connect() As Object
         'Connect with the database server
         Dim l_server As New Server(m_transaction.Connection.DataSource)
-        With CType(l_server.ConnectionContext, ServerConnection)
+        With l_server.ConnectionContext
             ' The connection must stay open because the transaction started below has to last
             ' across many SMO calls until Disconnect.
             .AutoDisconnectMode = AutoDisconnectMode.NoAutoDisconnect 'keep connection alive
@@ -820,8 +820,8 @@ Public Class TableData
         ' Every "Name=" in the connection string gets "Database " inserted before its value, so
         ' "Application Name=App" becomes "Application Name=Database App". All other settings are
         ' taken over unchanged.
-        CType(l_server.ConnectionContext, ServerConnection).ConnectionString = m_transaction.Connection.ConnectionString.Replace("Name=", "Name=Database ")
-        CType(l_server.ConnectionContext, ServerConnection).Connect()
+        l_server.ConnectionContext.ConnectionString = m_transaction.Connection.ConnectionString.Replace("Name=", "Name=Database ")
+        l_server.ConnectionContext.Connect()
 
         'Start a transaction
 
@@ -1446,7 +1446,7 @@ Public Class TableData
         Try
             ' Builds one "EXEC sp_refreshview '<view>'" per view that depends on the table, so
             ' those views pick up changed columns. Failures are only logged.
-            Dim l_result As List(Of Object) = ExecuteSQL(CType(server_.ConnectionContext, ServerConnection).SqlConnectionObject, "  
+            Dim l_result As List(Of Object) = ExecuteSQL(server_.ConnectionContext.SqlConnectionObject, "  
             SELECT DISTINCT 'EXEC sp_refreshview ''' + name + ''''   
             FROM sys.objects AS so   
             INNER JOIN sys.sql_expression_dependencies AS sed   
@@ -1459,7 +1459,7 @@ Public Class TableData
             Next
 
             If l_builder.Length > 0 Then
-                ExecuteSQL(CType(server_.ConnectionContext, ServerConnection).SqlConnectionObject, l_builder.ToString)
+                ExecuteSQL(server_.ConnectionContext.SqlConnectionObject, l_builder.ToString)
             End If
 
         Catch ex As Exception
