@@ -50,9 +50,9 @@ Public Class DataHelper
             reader = SqlHelper.ExecuteReader(trans_, CommandType.Text, "SELECT [API Key] FROM [Xpress Database Information] WHERE [Primary Key] = 1")
             If reader.HasRows Then
                 If Not reader.Read() Then Exit Try
-                Dim API As String = reader(0)
+                Dim apiKey As String = reader(0)
                 CloseReader(reader)
-                Return API
+                Return apiKey
             End If
             CloseReader(reader)
             Return ""
@@ -333,14 +333,14 @@ Public Class DataHelper
 
     Private Shared Function SetAppRole(ByVal user_ As String, connection_ As SqlClient.SqlConnection, transaction_ As SqlClient.SqlTransaction) As Boolean
         Dim reader As SqlClient.SqlDataReader
-        Dim u As String = ""
-        Dim o As String = ""
-        InfoHelper.GetUserRoleDetails(user_, u, o)
+        Dim role As String = ""
+        Dim password As String = ""
+        InfoHelper.GetUserRoleDetails(user_, role, password)
         Try
-            If GetSQLUser(connection_, transaction_) = u Then Return True
-            reader = SqlHelper.ExecuteReader(connection_, CommandType.Text, String.Format("DECLARE @cookie varbinary(8000); EXEC sp_setapprole '{0}', '{1}', @fCreateCookie = true, @cookie = @cookie OUTPUT; SELECT @cookie;", SecurityHelper.SanitizeSQL(u), SecurityHelper.SanitizeSQL(o)))
+            If GetSQLUser(connection_, transaction_) = role Then Return True
+            reader = SqlHelper.ExecuteReader(connection_, CommandType.Text, String.Format("DECLARE @cookie varbinary(8000); EXEC sp_setapprole '{0}', '{1}', @fCreateCookie = true, @cookie = @cookie OUTPUT; SELECT @cookie;", SecurityHelper.SanitizeSQL(role), SecurityHelper.SanitizeSQL(password)))
             If reader.Read() Then
-                Dim ck = reader(0)
+                Dim cookie = reader(0)
                 CloseReader(reader)
                 Return True
             End If
@@ -355,20 +355,20 @@ Public Class DataHelper
 
     Private Shared Function GetSQLUser(connection_ As SqlClient.SqlConnection, transaction_ As SqlClient.SqlTransaction) As String
         Dim reader As SqlClient.SqlDataReader
-        Dim o As Object
+        Dim target As Object
         If Not transaction_ Is Nothing Then
-            o = transaction_
+            target = transaction_
         ElseIf Not connection_ Is Nothing Then
-            o = connection_
+            target = connection_
         Else
             Return ""
         End If
         Try
-            reader = SqlHelper.ExecuteReader(o, CommandType.Text, "SELECT USER_NAME();")
+            reader = SqlHelper.ExecuteReader(target, CommandType.Text, "SELECT USER_NAME();")
             If reader.Read() Then
-                Dim ck As String = reader(0)
+                Dim sqlUser As String = reader(0)
                 CloseReader(reader)
-                Return ck
+                Return sqlUser
             End If
             CloseReader(reader)
             Return ""
@@ -520,7 +520,7 @@ Public Class DataHelper
 
     Public Shared Function UpdateObjectBLOB(ByRef trans_ As SqlClient.SqlTransaction, ByVal obj As SolutionObjectInfo, ByVal licenseID_ As String, ByVal solution_ As String) As Boolean
         BackupObjectBLOB(trans_, obj.Type, obj.Name)
-        Dim del As String = String.Format("UPDATE [Xpress Object] SET [Version]={2},[Modified]={3},[ID]={4},[VersionList]={5},[MetaData]={6},[Solution]={7},[Virtual]={8},[Protected]={9},[Startup]={10} WHERE [Type]={0} AND [Name]={1};",
+        Dim sql As String = String.Format("UPDATE [Xpress Object] SET [Version]={2},[Modified]={3},[ID]={4},[VersionList]={5},[MetaData]={6},[Solution]={7},[Virtual]={8},[Protected]={9},[Startup]={10} WHERE [Type]={0} AND [Name]={1};",
                                                                         InfoHelper.ConvertObjectToString(obj.Type),
                                                                         InfoHelper.ConvertObjectToString(obj.Name),
                                                                         InfoHelper.ConvertObjectToString(licenseID_),
@@ -533,7 +533,7 @@ Public Class DataHelper
                                                                         InfoHelper.ConvertObjectToString(obj.ProtectedObject),
                                                                         InfoHelper.ConvertObjectToString(obj.Startup))
         Try
-            SqlHelper.ExecuteNonQuery(trans_, CommandType.Text, del)
+            SqlHelper.ExecuteNonQuery(trans_, CommandType.Text, sql)
             Return True
         Catch ex As Exception
             LoggingHelper.LogException(ex, 5011)
@@ -565,7 +565,7 @@ Public Class DataHelper
 
     Public Shared Function UpdateObjectBLOB(ByRef trans_ As SqlClient.SqlTransaction, ByVal obj As ObjectInfo, ByVal licenseID_ As String, ByVal solution_ As String) As Boolean
         BackupObjectBLOB(trans_, obj.Type, obj.Name)
-        Dim del As String = String.Format("UPDATE [Xpress Object] SET [Version]={2},[Modified]={3},[ID]={4},[VersionList]={5},[MetaData]={6},[Solution]={7},[Virtual]={8},[Protected]={9},[Startup]={10} WHERE [Type]={0} AND [Name]={1};",
+        Dim sql As String = String.Format("UPDATE [Xpress Object] SET [Version]={2},[Modified]={3},[ID]={4},[VersionList]={5},[MetaData]={6},[Solution]={7},[Virtual]={8},[Protected]={9},[Startup]={10} WHERE [Type]={0} AND [Name]={1};",
                                                                         InfoHelper.ConvertObjectToString(obj.Type),
                                                                         InfoHelper.ConvertObjectToString(obj.Name),
                                                                         InfoHelper.ConvertObjectToString(licenseID_),
@@ -578,7 +578,7 @@ Public Class DataHelper
                                                                         InfoHelper.ConvertObjectToString(obj.ProtectedObject),
                                                                         InfoHelper.ConvertObjectToString(obj.Startup))
         Try
-            SqlHelper.ExecuteNonQuery(trans_, CommandType.Text, del)
+            SqlHelper.ExecuteNonQuery(trans_, CommandType.Text, sql)
             Return True
         Catch ex As Exception
             LoggingHelper.LogException(ex, 5011)
@@ -1048,10 +1048,10 @@ Public Class DataHelper
 
             If latest.Count = 0 Then Throw New Exception("Solution " & id_ & " was not found on the solution provider.")
 
-            Dim obj As RecordInfo = latest.Item(0)
+            Dim recVersion As RecordInfo = latest.Item(0)
             Dim updateNotes As String = ""
-            If Not obj.GetValue("Update Notes") Is Nothing Then updateNotes = "<p>New in this version:<br/>" + obj.GetValue("Update Notes") + "</p>"
-            Return {obj.GetValue("Version"), updateNotes}
+            If Not recVersion.GetValue("Update Notes") Is Nothing Then updateNotes = "<p>New in this version:<br/>" + recVersion.GetValue("Update Notes") + "</p>"
+            Return {recVersion.GetValue("Version"), updateNotes}
 
         Catch ex As Exception
             LoggingHelper.LogException(ex)
