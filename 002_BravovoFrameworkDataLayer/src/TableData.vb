@@ -446,17 +446,17 @@ Public Class TableData
                     ' below.
                     Try
                         'Check if there is a flowfield connected to the field
-                        Dim l_tmptable As TableInfo = DataHelper.GetTable(InfoHelper.FriendifyName(l_fftable), m_license, m_transaction, False)
+                        Dim l_lookuptable As TableInfo = DataHelper.GetTable(InfoHelper.FriendifyName(l_fftable), m_license, m_transaction, False)
 
 
-                        Dim l_newfield As ColumnInfo = l_tmptable.Column(l_fffield)
+                        Dim l_newfield As ColumnInfo = l_lookuptable.Column(l_fffield)
                         If l_newfield IsNot Nothing Then
                             If l_newfield.FlowField <> "" Then
                                 l_fffield = "FF$" & l_fffield
                             End If
                         End If
 
-                        l_newfield = l_tmptable.Column(l_ffdisplay)
+                        l_newfield = l_lookuptable.Column(l_ffdisplay)
                         If l_newfield IsNot Nothing Then
                             If l_newfield.FlowField <> "" Then
                                 l_ffdisplay = "FF$" & l_ffdisplay
@@ -575,15 +575,15 @@ Public Class TableData
                         Dim l_flowfilters As New List(Of RecordFieldInfo)
 
                         For Each l_filter As String In l_filterarr
-                            ' Each filter has the form name=WRAPPER(value). l_a is the name; l_b
+                            ' Each filter has the form name=WRAPPER(value). l_filterfield is the name; l_filtervalue
                             ' is the value with FILTER(, FIELD(, CONST( and every ")" removed. A
                             ' filter without "=" makes Substring throw.
-                            Dim l_a = l_filter.Substring(0, l_filter.IndexOf("="))
-                            Dim l_b = l_filter.Substring(l_filter.IndexOf("=") + 1).Replace("FILTER(", "").Replace("FIELD(", "").Replace("CONST(", "").Replace(")", "")
+                            Dim l_filterfield = l_filter.Substring(0, l_filter.IndexOf("="))
+                            Dim l_filtervalue = l_filter.Substring(l_filter.IndexOf("=") + 1).Replace("FILTER(", "").Replace("FIELD(", "").Replace("CONST(", "").Replace(")", "")
 
                             If l_column.LookupDisplayField <> "" Then
                                 'Check if table is flowfilter
-                                Dim l_filtercolumn As ColumnInfo = l_tbl.Column(l_a.Replace("FF$", ""))
+                                Dim l_filtercolumn As ColumnInfo = l_tbl.Column(l_filterfield.Replace("FF$", ""))
                                 If l_filtercolumn.FlowFilter Or l_filtercolumn.FlowField <> "" Then
                                     Continue For
                                 End If
@@ -593,12 +593,12 @@ Public Class TableData
                                 ' A FIELD filter that points at a flow-filter column of this table
                                 ' has no stored column to join on. For aggregates its target
                                 ' column is collected for the $FlowFilter subview instead.
-                                If table_.Column(l_b.Replace("FF$", "")).FlowFilter Then
+                                If table_.Column(l_filtervalue.Replace("FF$", "")).FlowFilter Then
                                     If InfoHelper.TextIn("AVG,SUM,COUNT,EXISTS", l_function, ",", False) Then
                                         If l_filters = "" Then
-                                            l_filters += "[" & l_a & "]"
+                                            l_filters += "[" & l_filterfield & "]"
                                         Else
-                                            l_filters += ",[" & l_a & "]"
+                                            l_filters += ",[" & l_filterfield & "]"
                                         End If
                                     End If
                                 Else
@@ -609,23 +609,23 @@ Public Class TableData
 
                                         ' The column option "flownull:<field>" also matches base
                                         ' rows whose field is NULL.
-                                        If l_column.Options.Contains("flownull:" & l_b) Then
-                                            l_extranull = " OR base.[" & l_b & "] IS NULL"
+                                        If l_column.Options.Contains("flownull:" & l_filtervalue) Then
+                                            l_extranull = " OR base.[" & l_filtervalue & "] IS NULL"
                                         End If
 
                                         If l_subfilters = "" Then
-                                            l_subfilters += " ON (" & l_ref & ".[" & l_a & "] = base.[" & l_b & "]" & l_extranull & ")"
+                                            l_subfilters += " ON (" & l_ref & ".[" & l_filterfield & "] = base.[" & l_filtervalue & "]" & l_extranull & ")"
                                         Else
-                                            l_subfilters += " AND (" & l_ref & ".[" & l_a & "] = base.[" & l_b & "]" & l_extranull & ")"
+                                            l_subfilters += " AND (" & l_ref & ".[" & l_filterfield & "] = base.[" & l_filtervalue & "]" & l_extranull & ")"
                                         End If
                                     End If
                                     ' Every joined column of an aggregate is also a grouping
                                     ' column, so the subview returns one row per join key.
                                     If InfoHelper.TextIn("AVG,SUM,COUNT,EXISTS", l_function, ",", False) Then
                                         If l_subgroup = "" Then
-                                            l_subgroup += "[" & l_a & "]"
+                                            l_subgroup += "[" & l_filterfield & "]"
                                         Else
-                                            l_subgroup += ",[" & l_a & "]"
+                                            l_subgroup += ",[" & l_filterfield & "]"
                                         End If
                                     End If
                                 End If
@@ -635,17 +635,17 @@ Public Class TableData
                                     l_crossjoin = False
 
 
-                                    l_b = SecurityHelper.SanitizeSQL(l_b)
+                                    l_filtervalue = SecurityHelper.SanitizeSQL(l_filtervalue)
                                     If l_subfilters = "" Then
-                                        l_subfilters += " ON (" & l_ref & ".[" & l_a & "] = '" & l_b & "')"
+                                        l_subfilters += " ON (" & l_ref & ".[" & l_filterfield & "] = '" & l_filtervalue & "')"
                                     Else
-                                        l_subfilters += " AND (" & l_ref & ".[" & l_a & "] = '" & l_b & "')"
+                                        l_subfilters += " AND (" & l_ref & ".[" & l_filterfield & "] = '" & l_filtervalue & "')"
                                     End If
                                 End If
                             Else
                                 ' Remaining filters are turned into SQL by GetSQLFilterString
                                 ' instead of a join.
-                                l_flowfilters.Add(New RecordFieldInfo(l_a, "", l_b, "", True))
+                                l_flowfilters.Add(New RecordFieldInfo(l_filterfield, "", l_filtervalue, "", True))
                             End If
                         Next
 
@@ -908,24 +908,24 @@ Public Class TableData
     ''' <param name="name_">The table name_.</param>
     Public Function GetDependencies(name_ As String) As List(Of String)
 
-        Dim r As SqlDataReader
+        Dim l_reader As SqlDataReader
         Try
             ' Lists objects related to dbo.<name> through sp_msdependencies and returns the
             ' oObjName column of each row.
-            r = SqlHelper.ExecuteReader(m_transaction, CommandType.Text, "EXEC sp_msdependencies 'dbo." & SecurityHelper.SanitizeSQL(name_) & "'")
+            l_reader = SqlHelper.ExecuteReader(m_transaction, CommandType.Text, "EXEC sp_msdependencies 'dbo." & SecurityHelper.SanitizeSQL(name_) & "'")
             Dim l_result As New List(Of String)
-            If r.HasRows Then
-                While r.Read
-                    l_result.Add(r("oObjName"))
+            If l_reader.HasRows Then
+                While l_reader.Read
+                    l_result.Add(l_reader("oObjName"))
                 End While
             End If
-            r.Close()
+            l_reader.Close()
             Return l_result
         Catch ex As Exception
             LoggingHelper.LogException(ex, 0)
-            ' r is still Nothing when ExecuteReader itself failed.
-            If r IsNot Nothing Then
-                r.Close()
+            ' l_reader is still Nothing when ExecuteReader itself failed.
+            If l_reader IsNot Nothing Then
+                l_reader.Close()
             End If
             Throw New Exception(InfoHelper.CheckError(ex.Message))
         End Try
@@ -1881,11 +1881,11 @@ Public Class TableData
     ''' <param name="user_">The user_.</param>
     ''' <param name="role_">The role_.</param>
     Private Sub SyncUser(user_ As RecordSetInfo, role_ As ApplicationRole, database_ As Database)
-        Dim l_ru As New RecordData(m_transaction, m_license)
+        Dim l_rdata As New RecordData(m_transaction, m_license)
         Dim l_super As Boolean = False
         Dim l_rset As New RecordSetInfo("Xpress User Security Role")
         l_rset.Filter("Username", user_.GetValue("Username"))
-        Dim l_list As List(Of RecordInfo) = l_ru.FindSet(l_rset)
+        Dim l_list As List(Of RecordInfo) = l_rdata.FindSet(l_rset)
         ' Role SUPER adds the user to db_owner; other roles grant their table permissions to
         ' role_.
         For Each l_linfo As RecordInfo In l_list
@@ -1927,12 +1927,12 @@ Public Class TableData
     ''' <param name="userrole_">The userrole_.</param>
     ''' <param name="role_">The role_.</param>
     Private Sub SyncPermissions(userrole_ As RecordSetInfo, role_ As ApplicationRole, database_ As Database)
-        Dim l_ru As New RecordData(m_transaction, m_license)
+        Dim l_rdata As New RecordData(m_transaction, m_license)
         Dim l_rset As New RecordSetInfo("Xpress Security Line")
         ' Only security lines of type TABL for this role are applied.
         l_rset.Filter("Role", userrole_.GetValue("Role"))
         l_rset.Filter("ObjectType", "TABL")
-        Dim l_list As List(Of RecordInfo) = l_ru.FindSet(l_rset)
+        Dim l_list As List(Of RecordInfo) = l_rdata.FindSet(l_rset)
         For Each l_linfo As RecordInfo In l_list
             l_rset.Record = l_linfo
             GrantPermissionOnTable(l_rset, l_rset.GetValue("ObjectName"), role_, database_)
@@ -1947,23 +1947,23 @@ Public Class TableData
     ''' <param name="role_">The role_.</param>
     Private Sub GrantPermissionOnTable(permission_ As RecordSetInfo, name_ As String, role_ As ApplicationRole, database_ As Database)
         Dim l_grant As Boolean = False
-        Dim l_p As New ObjectPermissionSet
+        Dim l_permissions As New ObjectPermissionSet
         ' Select permission also grants VIEW DEFINITION.
-        If GetBoolean(permission_.GetValue("AllowSelect")) Then l_p.Add(ObjectPermission.Select) : l_p.Add(ObjectPermission.ViewDefinition) : l_grant = True
-        If GetBoolean(permission_.GetValue("AllowInsert")) Then l_p.Add(ObjectPermission.Insert) : l_grant = True
-        If GetBoolean(permission_.GetValue("AllowModify")) Then l_p.Add(ObjectPermission.Update) : l_grant = True
-        If GetBoolean(permission_.GetValue("AllowDelete")) Then l_p.Add(ObjectPermission.Delete) : l_grant = True
+        If GetBoolean(permission_.GetValue("AllowSelect")) Then l_permissions.Add(ObjectPermission.Select) : l_permissions.Add(ObjectPermission.ViewDefinition) : l_grant = True
+        If GetBoolean(permission_.GetValue("AllowInsert")) Then l_permissions.Add(ObjectPermission.Insert) : l_grant = True
+        If GetBoolean(permission_.GetValue("AllowModify")) Then l_permissions.Add(ObjectPermission.Update) : l_grant = True
+        If GetBoolean(permission_.GetValue("AllowDelete")) Then l_permissions.Add(ObjectPermission.Delete) : l_grant = True
 
         ' The name is tried as a table first, then as a view.
-        Dim l_t As Table = database_.Tables(InfoHelper.FriendifyName(name_))
-        If l_t Is Nothing Then
+        Dim l_table As Table = database_.Tables(InfoHelper.FriendifyName(name_))
+        If l_table Is Nothing Then
             Dim vw As View = database_.Views(InfoHelper.FriendifyName(name_))
             If vw IsNot Nothing And l_grant Then
-                vw.Grant(l_p, role_.Name)
+                vw.Grant(l_permissions, role_.Name)
             End If
         Else
             If l_grant Then
-                l_t.Grant(l_p, role_.Name)
+                l_table.Grant(l_permissions, role_.Name)
             End If
         End If
 
@@ -1971,7 +1971,7 @@ Public Class TableData
         ' view and the subviews that aggregate this table.
         For Each v As View In database_.Views
             If v.Name.StartsWith("View$" & InfoHelper.FriendifyName(name_)) Then
-                v.Grant(l_p, role_.Name)
+                v.Grant(l_permissions, role_.Name)
             End If
 
         Next
