@@ -718,12 +718,10 @@ Public Class TableData
                             l_subfield = "(1)"
                         End If
 
-                        Dim l_subsql As String = ""
-
                         ' For SUM of Amount joined on CustNo this gives SELECT
                         ' [CustNo],SUM([Amount]) AS [SUM$Amount] FROM
                         ' [View$Entry$Order$Total$Base] WHERE ... GROUP BY [CustNo].
-                        l_subsql = "SELECT " & l_groupfields & l_subfield & " AS [" & l_lookuparr(1).Replace("""", "") & "] FROM [" & l_subviewname & "$Base]" & l_subwhere & l_subgroup
+                        Dim l_subsql As String = "SELECT " & l_groupfields & l_subfield & " AS [" & l_lookuparr(1).Replace("""", "") & "] FROM [" & l_subviewname & "$Base]" & l_subwhere & l_subgroup
 
                         'Add the subview
                         Dim l_basesql As String = CreateSubView(l_subviewname & "$Base", l_tbl, l_groupfields, l_subgroup, l_subwhere)
@@ -744,9 +742,7 @@ Public Class TableData
                                 l_subgroup = l_subgroup & "," & l_filters
                             End If
 
-                            Dim l_subsql2 As String = ""
-
-                            l_subsql2 = "SELECT " & l_groupfields & l_subfield & " AS [" & l_lookuparr(1).Replace("""", "") & "] FROM [" & l_lookuparr(0).Replace("""", "") & "]" & l_subwhere & l_subgroup
+                            Dim l_subsql2 As String = "SELECT " & l_groupfields & l_subfield & " AS [" & l_lookuparr(1).Replace("""", "") & "] FROM [" & l_lookuparr(0).Replace("""", "") & "]" & l_subwhere & l_subgroup
                             subviews.Add(New String() {l_subviewname & "$FlowFilter", l_subsql2})
                         End If
                     End If
