@@ -8,7 +8,6 @@ Imports Bravovo.Framework.InfoLayer
 Imports Bravovo.Framework.InfoLayer.InfoHelper
 Imports Bravovo.Framework.DataLayer
 Imports Bravovo.Framework.DataLayer.DataHelper
-Imports Bravovo.Framework.DataLayer.DatabaseLayer
 Imports Bravovo.Framework.LoggingLayer.LoggingHelper
 
 Public Class Global_asax
