@@ -17,7 +17,7 @@ Public Class Global_asax
 
     LogMessage("Starting application...")
 
-    Dim _amount As Integer = GlobalWebSession(WebSessionItem.MAX_CACHE_OBJECTS)
+    Dim _globalSession As Object() = GlobalWebSession
     LogMessage("Created global web session.")
 
     'read from system-resources the displaylanguage
