@@ -55,9 +55,6 @@ Public Class Global_asax
     Dim _directoryInfo As DirectoryInfo
     Dim _fileInfo As FileInfo
 
-    _directoryInfo = New DirectoryInfo(Server.MapPath("~/") & "bin")
-
-
     Dim _list As ArrayList = New ArrayList()
 
     _directoryInfo = New DirectoryInfo(Server.MapPath("~/") & "Images\ActionIcons")
