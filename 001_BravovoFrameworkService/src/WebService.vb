@@ -2178,7 +2178,7 @@ Public Class WebService
 
         Dim temp As TableData = New TableData(GetTransaction(), GetLicense())
         temp.RowVersions = MyInstance.RowVersionEnabledValue()
-        Dim rtnVal As Boolean = temp.CreateTable(CType(table_, TableInfo))
+        Dim rtnVal As Boolean = temp.CreateTable(table_)
 
         'Clear the cache
         RemoveTableFromCache(Auth.Instance, table_.Name, GlobalTableCache)
@@ -2196,7 +2196,7 @@ Public Class WebService
 
         Dim temp As TableData = New TableData(GetTransaction(), GetLicense())
         temp.RowVersions = MyInstance.RowVersionEnabledValue()
-        Dim rtnVal As Boolean = temp.UpdateTable(CType(table_, TableInfo), False)
+        Dim rtnVal As Boolean = temp.UpdateTable(table_, False)
 
         'Clear the cache
         RemoveTableFromCache(Auth.Instance, table_.Name, GlobalTableCache)
@@ -2214,7 +2214,7 @@ Public Class WebService
 
         Dim temp As TableData = New TableData(GetTransaction(), GetLicense())
         temp.RowVersions = MyInstance.RowVersionEnabledValue()
-        Dim rtnVal As Boolean = temp.DeleteTable(CType(table_, TableInfo))
+        Dim rtnVal As Boolean = temp.DeleteTable(table_)
 
         'Clear the cache
         RemoveTableFromCache(Auth.Instance, table_.Name, GlobalTableCache)
@@ -2228,7 +2228,7 @@ Public Class WebService
 
         Dim temp As TableData = New TableData(GetTransaction(), GetLicense())
         temp.RowVersions = MyInstance.RowVersionEnabledValue()
-        Dim rtnVal As Boolean = temp.RenameTable(CType(table_, TableInfo), oldName_)
+        Dim rtnVal As Boolean = temp.RenameTable(table_, oldName_)
 
         'Clear the cache
         RemoveTableFromCache(Auth.Instance, oldName_, GlobalTableCache)
