@@ -91,8 +91,7 @@ Public Class WebService
             If app Is Nothing Then app = HttpContext.Current.Application
             Try
                 app(Auth.SessionID)((S_OBJECTS.LASTACCESSED)) = Now
-                Dim myWebSession As Object() = CType(app(Auth.SessionID), Object())
-                Return myWebSession
+                Return CType(app(Auth.SessionID), Object())
             Catch ex As Exception
                 Throw New Exception(ApplicationHelper.SessionExpiredMessage() & ". Session Not Found")
             End Try
@@ -1608,8 +1607,6 @@ Public Class WebService
     End Sub
 
     Public Sub PublishVersion(ByVal solution_ As String, ByVal version_ As String, ByVal notes_ As String)
-        Dim sol As SolutionInfo = New SolutionInfo()
-
         Dim json As String = ToJSON(DataHelper.GenerateSolutionForPublish(solution_, version_, notes_, GetTransaction(), CType(GetLicense(), LicenseInfo)))
 
         'Create solution table
@@ -2395,8 +2392,7 @@ Public Class WebService
     End Function
     Public Function PageRunAction(ByVal rec_ As RecordInfo, ByVal page_ As PageInfo, ByVal action_ As PageActionInfo)
         'RETURN DEFAULT VALUE OF BUILT IN LIBRARY
-        Dim builtin As Object = HandleBuiltIn(page_.Name, "PageRunAction", rec_, action_)
-        Return builtin
+        Return HandleBuiltIn(page_.Name, "PageRunAction", rec_, action_)
 
 
     End Function
