@@ -2639,7 +2639,6 @@ Public Class WebService
 
     'Checks if the user has any security role.
     Private Function UserHasSecurity(ByVal user_ As String) As Boolean
-        CreateCache()
         Dim tinfo As TableInfo = GetTableOverride("Xpress User Security Role", "User Security Role View")
         Dim rd As New RecordData(CType(GetTransaction(), SqlTransaction), CType(GetLicense(), LicenseInfo))
         Dim rec As New RecordSetInfo(tinfo.Name)
