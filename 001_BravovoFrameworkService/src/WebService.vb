@@ -576,14 +576,14 @@ Public Class WebService
             'Add cookie or not.
             If Auth.Type = 2 Or Auth.Remember Then
                 DebugInfo("Login via secure cookie")
-                Dim rand = Auth.Username & "|" & Auth.Password & "|" & host.ToLower()
-                rand = CompileCookie(rand)
+                Dim cookieValue = Auth.Username & "|" & Auth.Password & "|" & host.ToLower()
+                cookieValue = CompileCookie(cookieValue)
                 Auth.Remember = True
-                CreateLoginCookie(Auth.Instance & Auth.Type.ToString(), rand)
+                CreateLoginCookie(Auth.Instance & Auth.Type.ToString(), cookieValue)
             ElseIf Auth.Type = 3 Then
-                Dim rand = "TOKEN|" & Auth.Username & "|" & host.ToLower()
-                rand = CompileCookie(rand)
-                CreateLoginCookie(Auth.Instance & Auth.Type.ToString(), rand)
+                Dim cookieValue = "TOKEN|" & Auth.Username & "|" & host.ToLower()
+                cookieValue = CompileCookie(cookieValue)
+                CreateLoginCookie(Auth.Instance & Auth.Type.ToString(), cookieValue)
             Else
                 DebugInfo("Remove secure cookie")
                 RemoveLoginCookie(Auth.Instance & Auth.Type.ToString())
@@ -1412,12 +1412,12 @@ Public Class WebService
     Public Function ExportUserLayout(ByVal user_ As String) As String
         Dim userLayoutInfo As UserLayoutInfo = New UserLayoutInfo()
         Dim layouts As ArrayList = New ArrayList()
-        Dim instances = DataHelper.FindSet("Xpress User Layout", "WHERE(Username=CONST(" & SanitizeSQL(user_) & "))", GetTransaction(), GetLicense(), Nothing)
+        Dim layoutRecords = DataHelper.FindSet("Xpress User Layout", "WHERE(Username=CONST(" & SanitizeSQL(user_) & "))", GetTransaction(), GetLicense(), Nothing)
 
-        For Each instance As RecordInfo In instances
+        For Each layoutRecord As RecordInfo In layoutRecords
             Dim pageLayoutInfo As PageLayoutInfo = New PageLayoutInfo()
-            pageLayoutInfo.PageName = CType(instance.GetValue("Page Name"), String)
-            pageLayoutInfo.Layout = CType(instance.GetValue("Layout"), String)
+            pageLayoutInfo.PageName = CType(layoutRecord.GetValue("Page Name"), String)
+            pageLayoutInfo.Layout = CType(layoutRecord.GetValue("Layout"), String)
             layouts.Add(pageLayoutInfo)
         Next
 
@@ -2173,9 +2173,9 @@ Public Class WebService
         'Security Permission Check
         If Not IsDBOwner Then Throw New Exception("You do not have permission to insert Table " & table_.Name)
 
-        Dim temp As TableData = New TableData(GetTransaction(), GetLicense())
-        temp.RowVersions = MyInstance.RowVersionEnabledValue()
-        Dim rtnVal As Boolean = temp.CreateTable(table_)
+        Dim td As TableData = New TableData(GetTransaction(), GetLicense())
+        td.RowVersions = MyInstance.RowVersionEnabledValue()
+        Dim rtnVal As Boolean = td.CreateTable(table_)
 
         'Clear the cache
         RemoveTableFromCache(Auth.Instance, table_.Name, GlobalTableCache)
@@ -2191,9 +2191,9 @@ Public Class WebService
         'Security Permission Check
         If Not IsDBOwner Then Throw New Exception("You do not have permission to modify Table " & table_.Name)
 
-        Dim temp As TableData = New TableData(GetTransaction(), GetLicense())
-        temp.RowVersions = MyInstance.RowVersionEnabledValue()
-        Dim rtnVal As Boolean = temp.UpdateTable(table_, False)
+        Dim td As TableData = New TableData(GetTransaction(), GetLicense())
+        td.RowVersions = MyInstance.RowVersionEnabledValue()
+        Dim rtnVal As Boolean = td.UpdateTable(table_, False)
 
         'Clear the cache
         RemoveTableFromCache(Auth.Instance, table_.Name, GlobalTableCache)
@@ -2209,9 +2209,9 @@ Public Class WebService
         'Security Permission Check
         If Not IsDBOwner Then Throw New Exception("You do not have permission to delete Table " & table_.Name)
 
-        Dim temp As TableData = New TableData(GetTransaction(), GetLicense())
-        temp.RowVersions = MyInstance.RowVersionEnabledValue()
-        Dim rtnVal As Boolean = temp.DeleteTable(table_)
+        Dim td As TableData = New TableData(GetTransaction(), GetLicense())
+        td.RowVersions = MyInstance.RowVersionEnabledValue()
+        Dim rtnVal As Boolean = td.DeleteTable(table_)
 
         'Clear the cache
         RemoveTableFromCache(Auth.Instance, table_.Name, GlobalTableCache)
@@ -2223,9 +2223,9 @@ Public Class WebService
         'Security Permission Check
         If Not IsDBOwner Then Throw New Exception("You do not have permission to rename Table " & table_.Name)
 
-        Dim temp As TableData = New TableData(GetTransaction(), GetLicense())
-        temp.RowVersions = MyInstance.RowVersionEnabledValue()
-        Dim rtnVal As Boolean = temp.RenameTable(table_, oldName_)
+        Dim td As TableData = New TableData(GetTransaction(), GetLicense())
+        td.RowVersions = MyInstance.RowVersionEnabledValue()
+        Dim rtnVal As Boolean = td.RenameTable(table_, oldName_)
 
         'Clear the cache
         RemoveTableFromCache(Auth.Instance, oldName_, GlobalTableCache)
@@ -2655,8 +2655,8 @@ Public Class WebService
     End Function
 
     Public Sub SyncSecurity(ByVal user_ As String)
-        Dim dataTemp As TableData = New TableData(GetTransaction(), GetLicense())
-        dataTemp.SyncSecurity(user_)
+        Dim td As TableData = New TableData(GetTransaction(), GetLicense())
+        td.SyncSecurity(user_)
     End Sub
 
 #End Region
@@ -2907,7 +2907,7 @@ Public Class WebService
 
     Public Function LoadMainMenu() As ArrayList
 
-        Dim itms As ArrayList = New ArrayList()
+        Dim menuGroups As ArrayList = New ArrayList()
 
         Dim tbl As TableInfo = GetTableOverride("Xpress User Menu View", "User Menu View")
 
@@ -2916,11 +2916,11 @@ Public Class WebService
         rec.View = "SORTING(Group,Sort) WHERE(Username=CONST(" & SanitizeSQL(Auth.Username) & "))"
         Dim infos As List(Of RecordInfo) = rd.FindSet(rec, tbl, Nothing, False)
 
-        Dim groupObj As MenuGroupInfo
+        Dim menuGroup As MenuGroupInfo
         For Each info As RecordInfo In infos
-            For Each group As MenuGroupInfo In itms
+            For Each group As MenuGroupInfo In menuGroups
                 If group.Name = info.GetValue("Group") Then
-                    groupObj = group
+                    menuGroup = group
                     Exit For
                 End If
             Next
@@ -2934,21 +2934,21 @@ Public Class WebService
 
             If InfoHelper.CanSelect(MyUserSecurity, mi.Type, mi.ID) And CheckObjectLicense(mi.ID, "PAGE") Then
 
-                If groupObj Is Nothing Then
-                    groupObj = New MenuGroupInfo()
-                    groupObj.Name = CType(info.GetValue("Group"), String)
-                    itms.Add(groupObj)
+                If menuGroup Is Nothing Then
+                    menuGroup = New MenuGroupInfo()
+                    menuGroup.Name = CType(info.GetValue("Group"), String)
+                    menuGroups.Add(menuGroup)
                 End If
 
-                groupObj.AddItem(mi)
+                menuGroup.AddItem(mi)
 
             End If
 
-            groupObj = Nothing
+            menuGroup = Nothing
 
         Next
 
-        Return itms
+        Return menuGroups
     End Function
 
 
