@@ -48,7 +48,7 @@ Public Class URLHandler
 
             'LANGUAGE IS NOT LOADED
             If InfoLayer.Globals.Language Is Nothing And Not path.Contains(".png") Then
-                Call ApplicationHelper.OuputPage(context_, 1275, "", "")
+                Call ApplicationHelper.OuputPage(context_, S_PAGES.ERR_LANGUAGE, "", "")
                 Exit Sub
             End If
 
