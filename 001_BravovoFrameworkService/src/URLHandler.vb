@@ -109,7 +109,7 @@ Public Class URLHandler
                 Dim split = path.Split("/")
                 Dim userName As String = HttpUtility.UrlEncode(SecurityHelper.SanitizeString(split(split.Length - 1)))
                 Dim instanceName As String = SecurityHelper.SanitizeString(split(split.Length - 3))
-                Dim result As String() = CType(ApplicationHelper.ExecuteEndpoint(Of String())(url & "q/?e=Server&m=ProfileImage&p={instance_: '" & instanceName & "',user_: '" & userName.Replace("'", "SINGLEQUOTE") & "'}", 10000), String())
+                Dim result As String() = ApplicationHelper.ExecuteEndpoint(Of String())(url & "q/?e=Server&m=ProfileImage&p={instance_: '" & instanceName & "',user_: '" & userName.Replace("'", "SINGLEQUOTE") & "'}", 10000)
                 context_.Response.ContentType = result(1)
                 context_.Response.Cache.SetCacheability(HttpCacheability.NoCache)
                 context_.Response.BinaryWrite(Convert.FromBase64String(result(0)))
@@ -122,7 +122,7 @@ Public Class URLHandler
                 Dim id As String = SecurityHelper.SanitizeString(split(split.Length - 1)).ToLower.Replace(".ics", "")
                 Dim calendarMethod As String = SecurityHelper.SanitizeString(split(split.Length - 2))
                 Dim instance As String = SecurityHelper.SanitizeString(split(split.Length - 4))
-                Dim calendar As String = CStr(ApplicationHelper.ExecuteEndpoint(Of String)(url.Replace("http:", "https:") & My.Settings.CALENDAR_URL & "&m=" & calendarMethod & "Calendar&p={id: " & id & ",instance: '" & instance & "'}", 10000))
+                Dim calendar As String = ApplicationHelper.ExecuteEndpoint(Of String)(url.Replace("http:", "https:") & My.Settings.CALENDAR_URL & "&m=" & calendarMethod & "Calendar&p={id: " & id & ",instance: '" & instance & "'}", 10000)
                 context_.Response.AddHeader("Content-Type", "text/Calendar")
                 context_.Response.AddHeader("Content-Disposition", "inline; filename=my_ical.ics")
                 context_.Response.AddHeader("Cache-Control", "no-cache, must-revalidate")
@@ -282,7 +282,7 @@ Public Class URLHandler
                     'CHECK EXTERNAL ACCESS
                     If query.Item("external") IsNot Nothing Then
                         Dim externalId As String = HttpUtility.UrlEncode(SecurityHelper.SanitizeString(query.Item("external")))
-                        Dim accessToken As String() = CType(ApplicationHelper.ExecuteEndpoint(Of String())(url & "q/?e=Server&m=ExternalAccess&p={instance_: '" & instance & "',id_: '" & externalId & "'}", 10000), String())
+                        Dim accessToken As String() = ApplicationHelper.ExecuteEndpoint(Of String())(url & "q/?e=Server&m=ExternalAccess&p={instance_: '" & instance & "',id_: '" & externalId & "'}", 10000)
                         extraParams = "&pageid=" & accessToken(0) & "&token=" & accessToken(1)
                     End If
 
