@@ -137,7 +137,7 @@ Public Class URLHandler
                 Dim name As String = SecurityHelper.SanitizeString(file_info.Name)
                 Dim response_ As Object() = ApplicationHelper.DownloadFile(name)
                 Dim res As String = ""
-                If response_(1).GetType() Is (New String() {"test"}).GetType() Then
+                If response_(1).GetType() Is GetType(String()) Then
                     res = String.Join("", CType(response_(1), String()))
                 Else
                     res = CStr(response_(1))
