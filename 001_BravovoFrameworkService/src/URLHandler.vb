@@ -135,12 +135,12 @@ Public Class URLHandler
             'DOWNLOAD FILE AND INLINE FILE
             If path.StartsWith("File/") Or path.StartsWith("InlineFile/") Then
                 Dim name As String = SecurityHelper.SanitizeString(file_info.Name)
-                Dim response_ As Object() = ApplicationHelper.DownloadFile(name)
+                Dim downloadedFile As Object() = ApplicationHelper.DownloadFile(name)
                 Dim res As String = ""
-                If response_(1).GetType() Is GetType(String()) Then
-                    res = String.Join("", CType(response_(1), String()))
+                If downloadedFile(1).GetType() Is GetType(String()) Then
+                    res = String.Join("", CType(downloadedFile(1), String()))
                 Else
-                    res = CStr(response_(1))
+                    res = CStr(downloadedFile(1))
                 End If
                 Dim file As Byte() = Convert.FromBase64String(res)
                 context_.Response.Cache.SetCacheability(HttpCacheability.NoCache)
@@ -148,7 +148,7 @@ Public Class URLHandler
                     context_.Response.AppendHeader("Content-Disposition", "attachment; filename=" & name)
                 End If
                 context_.Response.AppendHeader("Content-Length", file.Length.ToString)
-                context_.Response.ContentType = CStr(response_(0).MimeType)
+                context_.Response.ContentType = CStr(downloadedFile(0).MimeType)
                 context_.Response.BinaryWrite(file)
                 context_.Response.Flush()
                 Exit Sub
@@ -156,7 +156,7 @@ Public Class URLHandler
 
             'STATIC FILES SINGLETON
             If (file_info.Exists And (path.StartsWith("Images/") Or path.StartsWith("Skins/") Or path.StartsWith("Updates/") Or path.StartsWith("Custom/") Or path.StartsWith("Assets/") Or path.Contains("favicon") Or path.Contains("manifest.json") Or path.Contains("service-worker.js") Or path.Contains("service-worker-mobile.js"))) Then
-                context_.Response.ContentType = GetContextTypeFromExt(file_info.Extension)
+                context_.Response.ContentType = GetContentTypeFromExt(file_info.Extension)
                 If file_info.Extension = ".js" Or file_info.Extension = ".css" Or file_info.Extension = ".json" Then
                     Dim instance As String = SecurityHelper.SanitizeString(CStr(InfoHelper.DefaultValue(query.Item("instance"), "")))
                     If instance <> "" Then
@@ -326,7 +326,7 @@ Public Class URLHandler
         Return False
     End Function
 
-    Private Function GetContextTypeFromExt(ByVal ext_ As String) As String
+    Private Function GetContentTypeFromExt(ByVal ext_ As String) As String
         Select Case ext_
             Case ".png"
                 Return "image/png"
