@@ -343,7 +343,7 @@ Public Class QueryHandler
             LoggingHelper.LogDebug("Loading dll:  " & m, 0)
 
             'Load class in assembly
-            Dim oAssemblies As Collection = CType(Globals.GlobalWebSession(9), Collection)
+            Dim oAssemblies As Collection = CType(Globals.GlobalWebSession(Globals.S_OBJECTS.G_EXTEND), Collection)
             If Not oAssemblies.Contains(m) Then
                 Throw New Exception("Extension not found: " + m)
             End If
@@ -565,7 +565,7 @@ Public Class QueryHandler
             End If
 
             'Load class in assembly
-            Dim oAssemblies As Collection = CType(Globals.GlobalWebSession(9), Collection)
+            Dim oAssemblies As Collection = CType(Globals.GlobalWebSession(Globals.S_OBJECTS.G_EXTEND), Collection)
             Dim oAssembly As Assembly = oAssemblies.Item(m)
             name_ = name_.Replace("EndPoint.", "")
 
