@@ -185,7 +185,7 @@ Public Class QueryHandler
                         End If
 
                         'Get a WebService instance
-                        oWs = CType(ApplicationHelper.LoadExtension(CType(GetParam(Of AuthInfo)(sparams, "auth"), AuthInfo)), WebService)
+                        oWs = ApplicationHelper.LoadExtension(CType(GetParam(Of AuthInfo)(sparams, "auth"), AuthInfo))
                         ApplicationHelper.DebugInfo(String.Format(InfoLayer.Globals.GlobalLanguage("S_REQUESTSESSION"), oWs.Auth.SessionID))
 
                         'Check query
