@@ -291,8 +291,7 @@ Public Class QueryHandler
                     If ex.Message = InfoLayer.Globals.GlobalLanguage("SYS_REFLECTERROR") Then
                         ex = ex.InnerException
                     End If
-                    Dim emessage As String = ""
-                    emessage = ex.Message
+                    Dim emessage As String = ex.Message
 
                     Dim notLogging As Boolean = False
                     If emessage.StartsWith("Scheduled maintenance") Then
@@ -478,13 +477,11 @@ Public Class QueryHandler
 
                 ElseIf p.ParameterType.ToString().Contains("TableInfo") Then
 
-                    Dim tinfo As TableInfo = GetParam(Of TableInfo)(context_, p.Name)
-                    ret.Add(tinfo)
+                    ret.Add(GetParam(Of TableInfo)(context_, p.Name))
 
                 ElseIf p.ParameterType.ToString().Contains("PageInfo") Then
 
-                    Dim pinfo As PageInfo = GetParam(Of PageInfo)(context_, p.Name)
-                    ret.Add(pinfo)
+                    ret.Add(GetParam(Of PageInfo)(context_, p.Name))
 
                 ElseIf p.ParameterType.ToString().Contains("PageActionInfo") Then
 
