@@ -334,42 +334,41 @@ Public Class QueryHandler
     Private Sub ExecuteDll(ByRef context_ As HttpContext, name_ As String, method_ As String, params_ As String, Optional ByRef cparam1_ As Object = Nothing, Optional ByRef cparam2_ As Object = Nothing)
 
         Dim oType As Type = Nothing
-        Dim m As String = name_ & ".dll"
-        Dim n As String = method_
+        Dim dllName As String = name_ & ".dll"
 
         Try
 
-            LoggingHelper.LogDebug("Loading dll:  " & m, 0)
+            LoggingHelper.LogDebug("Loading dll:  " & dllName, 0)
 
             'Load class in assembly
             Dim oAssemblies As Collection = CType(Globals.GlobalWebSession(Globals.S_OBJECTS.G_EXTEND), Collection)
-            If Not oAssemblies.Contains(m) Then
-                Throw New Exception("Extension not found: " + m)
+            If Not oAssemblies.Contains(dllName) Then
+                Throw New Exception("Extension not found: " + dllName)
             End If
 
-            'Get class with method n
-            For Each o In CType(oAssemblies.Item(m), Assembly).GetTypes()
-                If (o.GetMember(n).Length <> 0) Then
+            'Get class with method method_
+            For Each o In CType(oAssemblies.Item(dllName), Assembly).GetTypes()
+                If (o.GetMember(method_).Length <> 0) Then
                     oType = o
                     Exit For
                 End If
             Next
 
             If oType Is Nothing Then
-                Throw New Exception(String.Format("Method {0} not found in dll {1}", n, m))
+                Throw New Exception(String.Format("Method {0} not found in dll {1}", method_, dllName))
             End If
 
             If Me.IsJSONP() Then
 
                 'Add JSONP support   
                 If cparam1_ Is Nothing Then
-                    ApplicationHelper.SendJSONPResponse(context_, oType.InvokeMember(n, BindingFlags.InvokeMethod, Nothing, Activator.CreateInstance(oType), GetArgs(n, params_, oType)))
+                    ApplicationHelper.SendJSONPResponse(context_, oType.InvokeMember(method_, BindingFlags.InvokeMethod, Nothing, Activator.CreateInstance(oType), GetArgs(method_, params_, oType)))
 
                 ElseIf cparam2_ Is Nothing Then
-                    ApplicationHelper.SendJSONPResponse(context_, oType.InvokeMember(n, BindingFlags.InvokeMethod, Nothing, Activator.CreateInstance(oType, cparam1_), GetArgs(n, params_, oType)))
+                    ApplicationHelper.SendJSONPResponse(context_, oType.InvokeMember(method_, BindingFlags.InvokeMethod, Nothing, Activator.CreateInstance(oType, cparam1_), GetArgs(method_, params_, oType)))
 
                 Else
-                    ApplicationHelper.SendJSONPResponse(context_, oType.InvokeMember(n, BindingFlags.InvokeMethod, Nothing, Activator.CreateInstance(oType, cparam1_, cparam2_), GetArgs(n, params_, oType)))
+                    ApplicationHelper.SendJSONPResponse(context_, oType.InvokeMember(method_, BindingFlags.InvokeMethod, Nothing, Activator.CreateInstance(oType, cparam1_, cparam2_), GetArgs(method_, params_, oType)))
 
                 End If
 
@@ -379,13 +378,13 @@ Public Class QueryHandler
 
                     'Execute in a fire and forget way when using normal GET method
                     If cparam1_ Is Nothing Then
-                        oType.InvokeMember(n, BindingFlags.InvokeMethod, Nothing, Activator.CreateInstance(oType), GetArgs(n, params_, oType))
+                        oType.InvokeMember(method_, BindingFlags.InvokeMethod, Nothing, Activator.CreateInstance(oType), GetArgs(method_, params_, oType))
 
                     ElseIf cparam2_ Is Nothing Then
-                        oType.InvokeMember(n, BindingFlags.InvokeMethod, Nothing, Activator.CreateInstance(oType, cparam1_), GetArgs(n, params_, oType))
+                        oType.InvokeMember(method_, BindingFlags.InvokeMethod, Nothing, Activator.CreateInstance(oType, cparam1_), GetArgs(method_, params_, oType))
 
                     Else
-                        oType.InvokeMember(n, BindingFlags.InvokeMethod, Nothing, Activator.CreateInstance(oType, cparam1_, cparam2_), GetArgs(n, params_, oType))
+                        oType.InvokeMember(method_, BindingFlags.InvokeMethod, Nothing, Activator.CreateInstance(oType, cparam1_, cparam2_), GetArgs(method_, params_, oType))
 
                     End If
 
@@ -393,13 +392,13 @@ Public Class QueryHandler
 
                     'Add raw post method
                     If cparam1_ Is Nothing Then
-                        ApplicationHelper.SendJSONResponse(context_, oType.InvokeMember(n, BindingFlags.InvokeMethod, Nothing, Activator.CreateInstance(oType), GetArgs(n, params_, oType)))
+                        ApplicationHelper.SendJSONResponse(context_, oType.InvokeMember(method_, BindingFlags.InvokeMethod, Nothing, Activator.CreateInstance(oType), GetArgs(method_, params_, oType)))
 
                     ElseIf cparam2_ Is Nothing Then
-                        ApplicationHelper.SendJSONResponse(context_, oType.InvokeMember(n, BindingFlags.InvokeMethod, Nothing, Activator.CreateInstance(oType, cparam1_), GetArgs(n, params_, oType)))
+                        ApplicationHelper.SendJSONResponse(context_, oType.InvokeMember(method_, BindingFlags.InvokeMethod, Nothing, Activator.CreateInstance(oType, cparam1_), GetArgs(method_, params_, oType)))
 
                     Else
-                        ApplicationHelper.SendJSONResponse(context_, oType.InvokeMember(n, BindingFlags.InvokeMethod, Nothing, Activator.CreateInstance(oType, cparam1_, cparam2_), GetArgs(n, params_, oType)))
+                        ApplicationHelper.SendJSONResponse(context_, oType.InvokeMember(method_, BindingFlags.InvokeMethod, Nothing, Activator.CreateInstance(oType, cparam1_, cparam2_), GetArgs(method_, params_, oType)))
 
                     End If
 
@@ -542,7 +541,7 @@ Public Class QueryHandler
     Private Sub OutputDll(context_ As HttpContext, name_ As String, url_ As String)
 
         'Get class with name_
-        Dim m As String = name_ & ".dll"
+        Dim dllName As String = name_ & ".dll"
         context_.Response.ContentType = "text/html"
         context_.Response.ContentEncoding = System.Text.Encoding.UTF8
 
@@ -552,7 +551,7 @@ Public Class QueryHandler
             Dim sURL As String = ApplicationHelper.GetURL()
 
             'Execute dll
-            LoggingHelper.LogDebug("Output dll: " & m, 0)
+            LoggingHelper.LogDebug("Output dll: " & dllName, 0)
 
             'Execute an endpoint and output URL content
             If url_ IsNot Nothing Then
@@ -563,7 +562,7 @@ Public Class QueryHandler
 
             'Load class in assembly
             Dim oAssemblies As Collection = CType(Globals.GlobalWebSession(Globals.S_OBJECTS.G_EXTEND), Collection)
-            Dim oAssembly As Assembly = oAssemblies.Item(m)
+            Dim oAssembly As Assembly = oAssemblies.Item(dllName)
             name_ = name_.Replace("EndPoint.", "")
 
             'Get class with method n
