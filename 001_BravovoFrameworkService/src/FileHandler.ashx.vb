@@ -400,7 +400,7 @@ Public Class FileHandler
         ' A failed lookup here is outside the Try and reaches the handler's catch, which gives a
         ' 404. Inside, the type needs a parameterless constructor and an instance method named
         ' method_. Any failure there adds an empty string instead.
-        Dim asm As Reflection.Assembly = CType(Globals.GlobalWebSession(9), Collection)("Extend." & name_ & ".dll")
+        Dim asm As Reflection.Assembly = CType(Globals.GlobalWebSession(Globals.S_OBJECTS.G_EXTEND), Collection)("Extend." & name_ & ".dll")
         Dim type As Type = asm.GetType("Bravovo.Framework.Extend." & name_)
         Try
             Return ApplicationHelper.ProcessVaraiables(type.InvokeMember(method_, System.Reflection.BindingFlags.InvokeMethod, Nothing, Activator.CreateInstance(type), Nothing))
