@@ -20,8 +20,8 @@ Public Class ChangeLogHelper
 
             ' Both session lists are read by EventExists and FieldExists, and if either is
             ' missing nothing is logged.
-            If service_.WebSession(25) Is Nothing Then Exit Sub
-            If service_.WebSession(26) Is Nothing Then Exit Sub
+            If service_.WebSession(S_OBJECTS.CHANGELOGSETUP) Is Nothing Then Exit Sub
+            If service_.WebSession(S_OBJECTS.CHANGELOGFIELDS) Is Nothing Then Exit Sub
 
             Dim fAllFields As Boolean = False
 
@@ -115,7 +115,7 @@ Public Class ChangeLogHelper
         Dim l As List(Of RecordInfo)
         Dim m As RecordInfo
 
-        l = service_.WebSession(25)
+        l = service_.WebSession(S_OBJECTS.CHANGELOGSETUP)
 
         For Each m In l
             If m.GetValue("Table Name") <> table_ Then Continue For
@@ -133,7 +133,7 @@ Public Class ChangeLogHelper
         Dim l As List(Of RecordInfo)
         Dim m As RecordInfo
 
-        l = service_.WebSession(26)
+        l = service_.WebSession(S_OBJECTS.CHANGELOGFIELDS)
         For Each m In l
             ' A column entry counts only when both its table and column name match.
             If m.GetValue("Table Name") <> table_ Or m.GetValue("Column Name") <> field_ Then Continue For
