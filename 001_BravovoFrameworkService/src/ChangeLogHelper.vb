@@ -38,33 +38,33 @@ Public Class ChangeLogHelper
                     InsertEvent(service_, rec_.Table, type_, f.Name, rec_.Record.RecID, f.Type, Nothing, f.Value)
                 Next
             ElseIf type_ = "DEL" Then
-                Dim datacon As System.Data.SqlClient.SqlTransaction
-                Dim rResource As RecordData
-                Dim tVariable As String
-                Dim t1 As TableInfo
-                Dim t2 As RecordSetInfo
-                Dim l As List(Of RecordInfo)
-                Dim m As RecordInfo
+                Dim transaction As System.Data.SqlClient.SqlTransaction
+                Dim recData As RecordData
+                Dim recFilter As String
+                Dim table As TableInfo
+                Dim storedRec As RecordSetInfo
+                Dim storedRecords As List(Of RecordInfo)
+                Dim storedRecord As RecordInfo
 
-                datacon = service_.GetTransaction
-                rResource = New RecordData(datacon, service_.GetLicense)
+                transaction = service_.GetTransaction
+                recData = New RecordData(transaction, service_.GetLicense)
 
-                t1 = service_.TableFetch(rec_.Table, True)
+                table = service_.TableFetch(rec_.Table, True)
 
                 ' The row is read back from storage with the record's filter, through the
                 ' service's transaction, so the logged values come from stored data. If no row
                 ' matches, Item(0) throws and the outer handler logs it, so no entries are
                 ' written.
-                tVariable = rResource.GetRecFilter(rec_.Record, t1)
+                recFilter = recData.GetRecFilter(rec_.Record, table)
 
-                t2 = New RecordSetInfo(rec_.Table)
-                rResource.Init(t2)
+                storedRec = New RecordSetInfo(rec_.Table)
+                recData.Init(storedRec)
 
-                t2.View = tVariable
-                l = rResource.FindSet(t2, t1, Nothing, False)
-                m = l.Item(0)
+                storedRec.View = recFilter
+                storedRecords = recData.FindSet(storedRec, table, Nothing, False)
+                storedRecord = storedRecords.Item(0)
 
-                For Each f As RecordFieldInfo In m.Fields
+                For Each f As RecordFieldInfo In storedRecord.Fields
                     If fAllFields = False And FieldExists(service_, rec_.Table, f.Name) = False Then
                         Continue For
                     End If
@@ -112,31 +112,31 @@ Public Class ChangeLogHelper
     ''' setting. If no row tracks type_, allFields_ keeps the last matching row's setting.
     ''' </summary>
     Private Shared Function EventExists(ByRef service_ As WebService, ByVal table_ As String, ByVal type_ As String, ByRef allFields_ As Boolean) As Boolean
-        Dim l As List(Of RecordInfo)
-        Dim m As RecordInfo
+        Dim setupLines As List(Of RecordInfo)
+        Dim setupLine As RecordInfo
 
-        l = service_.WebSession(S_OBJECTS.CHANGELOGSETUP)
+        setupLines = service_.WebSession(S_OBJECTS.CHANGELOGSETUP)
 
-        For Each m In l
-            If m.GetValue("Table Name") <> table_ Then Continue For
+        For Each setupLine In setupLines
+            If setupLine.GetValue("Table Name") <> table_ Then Continue For
 
-            allFields_ = CType(m.GetValue("Track All Fields"), Boolean)
-            If type_ = "INS" And m.GetValue("Track Insert") = True Then Return True
-            If type_ = "MOD" And m.GetValue("Track Modify") = True Then Return True
-            If type_ = "DEL" And m.GetValue("Track Delete") = True Then Return True
+            allFields_ = CType(setupLine.GetValue("Track All Fields"), Boolean)
+            If type_ = "INS" And setupLine.GetValue("Track Insert") = True Then Return True
+            If type_ = "MOD" And setupLine.GetValue("Track Modify") = True Then Return True
+            If type_ = "DEL" And setupLine.GetValue("Track Delete") = True Then Return True
         Next
 
         Return False
     End Function
 
     Private Shared Function FieldExists(ByRef service_ As WebService, ByVal table_ As String, ByVal field_ As String) As Boolean
-        Dim l As List(Of RecordInfo)
-        Dim m As RecordInfo
+        Dim fieldLines As List(Of RecordInfo)
+        Dim fieldLine As RecordInfo
 
-        l = service_.WebSession(S_OBJECTS.CHANGELOGFIELDS)
-        For Each m In l
+        fieldLines = service_.WebSession(S_OBJECTS.CHANGELOGFIELDS)
+        For Each fieldLine In fieldLines
             ' A column entry counts only when both its table and column name match.
-            If m.GetValue("Table Name") <> table_ Or m.GetValue("Column Name") <> field_ Then Continue For
+            If fieldLine.GetValue("Table Name") <> table_ Or fieldLine.GetValue("Column Name") <> field_ Then Continue For
             Return True
         Next
 
@@ -144,7 +144,7 @@ Public Class ChangeLogHelper
     End Function
 
     Private Shared Sub InsertEvent(ByRef service_ As WebService, ByVal table_ As String, ByVal type_ As String, ByVal field_ As String, ByVal recid_ As String, ByVal fieldType_ As String, ByVal old_ As Object, ByVal new_ As Object)
-        Dim r As RecordSetInfo
+        Dim logRec As RecordSetInfo
 
         If field_ IsNot Nothing Then
             If field_.StartsWith("FF$") Then    ' NOT LOGGING FAST FIELDS
@@ -157,19 +157,19 @@ Public Class ChangeLogHelper
             If old_ Is Nothing And new_ Is Nothing Then Exit Sub
         End If
 
-        r = service_.RecordInit("Xpress Change Log", "")
+        logRec = service_.RecordInit("Xpress Change Log", "")
 
-        r.SetValue("Table Name", table_)
-        r.SetValue("Column Name", field_)
-        r.SetValue("Log Date", Now)
-        r.SetValue("Log Time", Now)
-        r.SetValue("Action", type_)
-        r.SetValue("Username", service_.Auth.Username)
-        r.SetValue("Old Value", ConvertValue(fieldType_, old_))
-        r.SetValue("New Value", ConvertValue(fieldType_, new_))
-        r.SetValue("Record ID", recid_)
+        logRec.SetValue("Table Name", table_)
+        logRec.SetValue("Column Name", field_)
+        logRec.SetValue("Log Date", Now)
+        logRec.SetValue("Log Time", Now)
+        logRec.SetValue("Action", type_)
+        logRec.SetValue("Username", service_.Auth.Username)
+        logRec.SetValue("Old Value", ConvertValue(fieldType_, old_))
+        logRec.SetValue("New Value", ConvertValue(fieldType_, new_))
+        logRec.SetValue("Record ID", recid_)
 
-        service_.RecordInsert(r, False)
+        service_.RecordInsert(logRec, False)
     End Sub
 
     Private Shared Function ConvertValue(ByVal fieldType_ As String, ByVal value_ As Object) As String
