@@ -172,19 +172,19 @@ Public Class OfflineHelper
 
             'Insert into tables
             For Each l_RecordObj As Object In l_SerialObj(0)
-                Dim l_Record As New InfoLayer.RecordInfo(DirectCast(l_RecordObj, Object))
+                Dim l_Record As New InfoLayer.RecordInfo(l_RecordObj)
                 l_Record.NewRecord = True
                 processes.Add(New InfoLayer.RecordProcessInfo(l_Record, "INS", l_Record.Timestamp))
 
             Next
 
             For Each l_RecordObj As Object In l_SerialObj(1)
-                Dim l_Record As New InfoLayer.RecordInfo(DirectCast(l_RecordObj, Object))
+                Dim l_Record As New InfoLayer.RecordInfo(l_RecordObj)
                 processes.Add(New InfoLayer.RecordProcessInfo(l_Record, "MOD", l_Record.Timestamp))
             Next
 
             For Each l_RecordObj As Object In l_SerialObj(2)
-                Dim l_Record As New InfoLayer.RecordInfo(DirectCast(l_RecordObj, Object))
+                Dim l_Record As New InfoLayer.RecordInfo(l_RecordObj)
                 processes.Add(New InfoLayer.RecordProcessInfo(l_Record, "DEL", l_Record.Timestamp))
             Next
 
