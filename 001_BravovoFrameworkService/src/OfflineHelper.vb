@@ -12,8 +12,8 @@ Public Class OfflineHelper
 #Region "Data Pocket Methods"
 
     Public Shared Function DownloadDataPack(auth_ As InfoLayer.AuthInfo, pack_ As Integer) As String()
-        Dim e = LoadExtension(auth_)
-        Dim l_RecordData As New DataLayer.RecordData(e.GetTransaction, e.GetLicense)
+        Dim l_Service = LoadExtension(auth_)
+        Dim l_RecordData As New DataLayer.RecordData(l_Service.GetTransaction, l_Service.GetLicense)
 
         Dim l_FromRecordSet As New InfoLayer.RecordSetInfo("Xpress Offline Object")
         Dim l_FromRecords As List(Of InfoLayer.RecordInfo)
@@ -23,7 +23,7 @@ Public Class OfflineHelper
         Dim l_OfflineCodeModules As New List(Of Bravovo.Framework.InfoLayer.CodeModuleInfo)
         Dim l_OfflineRecords As New List(Of List(Of OfflineRecord))
 
-        e.MyMessage = "Generating Data"
+        l_Service.MyMessage = "Generating Data"
         ' Pack 0 is the full download with pages, code modules and table definitions. Higher packs
         ' carry only the records of tables assigned to that pack.
         If pack_ = 0 Then
@@ -32,7 +32,7 @@ Public Class OfflineHelper
             l_FromRecordSet.View = "WHERE(Type=CONST(PAGE))"
             l_FromRecords = l_RecordData.FindSet(l_FromRecordSet)
             For Each l_Record In l_FromRecords
-                Dim l_Page = e.PageFetch(l_Record.GetValue("Name"), True)
+                Dim l_Page = l_Service.PageFetch(l_Record.GetValue("Name"), True)
                 l_OfflinePages.Add(l_Page)
             Next
 
@@ -40,7 +40,7 @@ Public Class OfflineHelper
             l_FromRecordSet.View = "WHERE(Type=CONST(CODE))"
             l_FromRecords = l_RecordData.FindSet(l_FromRecordSet)
             For Each l_Record In l_FromRecords
-                Dim l_CodeModule = e.CodeModuleFetch(l_Record.GetValue("Name"), False)
+                Dim l_CodeModule = l_Service.CodeModuleFetch(l_Record.GetValue("Name"), False)
                 l_OfflineCodeModules.Add(l_CodeModule)
             Next
 
@@ -53,14 +53,14 @@ Public Class OfflineHelper
         Dim l_Counter As Integer = 1
         For Each l_Record In l_FromRecords
             If pack_ > 0 Then
-                e.MyMessage = "Fetching Additional Data - Pack " & pack_.ToString
+                l_Service.MyMessage = "Fetching Additional Data - Pack " & pack_.ToString
             Else
-                e.MyMessage = "Fetching Data - " + l_Record.GetValue("Name") + " (" + l_Counter.ToString + " of " + l_FromRecords.Count.ToString + ")"
+                l_Service.MyMessage = "Fetching Data - " + l_Record.GetValue("Name") + " (" + l_Counter.ToString + " of " + l_FromRecords.Count.ToString + ")"
             End If
 
             l_Counter += 1
 
-            Dim l_Table = e.TableFetch(l_Record.GetValue("Name"), True)
+            Dim l_Table = l_Service.TableFetch(l_Record.GetValue("Name"), True)
             If pack_ = 0 Then l_OfflineTables.Add(l_Table)
 
             ' Tables outside the requested pack add no records. In a full pack (0) they still get
@@ -90,7 +90,7 @@ Public Class OfflineHelper
                 Next
 
                 Dim l_List As New List(Of OfflineRecord)
-                Dim l_Records = e.RecordSet(l_Record.GetValue("Name"), l_View, False, l_CalculatedColumns, New ArrayList, New ArrayList, False)
+                Dim l_Records = l_Service.RecordSet(l_Record.GetValue("Name"), l_View, False, l_CalculatedColumns, New ArrayList, New ArrayList, False)
 
                 For Each l_TableRecord As InfoLayer.RecordInfo In l_Records
                     Dim l_OfflineRecord = New OfflineRecord
@@ -109,7 +109,7 @@ Public Class OfflineHelper
 
         Next
 
-        e.MyMessage = "Downloading Data Pack..."
+        l_Service.MyMessage = "Downloading Data Pack..."
 
         ' Positions matter: pages, tables, code modules, records, then the encrypted username.
         Dim l_SerialObj As New ArrayList
@@ -121,7 +121,7 @@ Public Class OfflineHelper
         Dim l_UserName As String = auth_.Username
         ' The username is encrypted with the session's user hash, the same hash GetOfflineCookie
         ' hands out.
-        Dim l_UserCredentials As String = (New InfoLayer.Crypto(e.WebSession(Globals.S_OBJECTS.USERHASH))).Encrypt(l_UserName)
+        Dim l_UserCredentials As String = (New InfoLayer.Crypto(l_Service.WebSession(Globals.S_OBJECTS.USERHASH))).Encrypt(l_UserName)
         l_SerialObj.Add(l_UserCredentials)
 
         Dim l_Result As String = ToJSON(l_SerialObj)
@@ -137,7 +137,7 @@ Public Class OfflineHelper
         l_NewRecordSet.SetValue("Size", 0)
         l_RecordData.Insert(l_NewRecordSet)
 
-        e.MyMessage = ""
+        l_Service.MyMessage = ""
 
         ' The ID in this file name is what UpdateDataPackStatus later parses to find the pack
         ' record.
@@ -145,25 +145,25 @@ Public Class OfflineHelper
     End Function
 
     Public Shared Function GetOfflineCookie(auth_ As InfoLayer.AuthInfo) As String
-        Dim e = LoadExtension(auth_)
+        Dim l_Service = LoadExtension(auth_)
         ' Cookie format is "username|userhash".
-        Return auth_.Username + "|" + e.WebSession(Globals.S_OBJECTS.USERHASH)
+        Return auth_.Username + "|" + l_Service.WebSession(Globals.S_OBJECTS.USERHASH)
     End Function
 
     Public Shared Function UploadDataPack(auth_ As Bravovo.Framework.InfoLayer.AuthInfo, name_ As String) As List(Of String)
-        Dim e = LoadExtension(auth_)
-        Dim r As List(Of String)
+        Dim l_Service = LoadExtension(auth_)
+        Dim l_Messages As List(Of String)
 
         ' The status is set before parsing. "Applied" is set only once BatchProcess returns.
-        UpdateDataPackStatus(name_, e, "Uploaded")
-        e.MyMessage = ""
-        e.WebSession(Globals.S_OBJECTS.PROCESSING) = True
+        UpdateDataPackStatus(name_, l_Service, "Uploaded")
+        l_Service.MyMessage = ""
+        l_Service.WebSession(Globals.S_OBJECTS.PROCESSING) = True
 
         Try
-            Dim l_Name As String() = GetFile(name_)(1)
+            Dim l_Chunks As String() = GetFile(name_)(1)
             ' The file's lines are joined with no separator, so the JSON must not depend on line
             ' breaks.
-            Dim l_Result As String = String.Join("", l_Name)
+            Dim l_Result As String = String.Join("", l_Chunks)
             LoggingHelper.LogDebug("Uploading data pack: " & l_Result, 0)
 
             Dim l_SerialObj As Object() = FromJSON(Of Object())(l_Result)
@@ -188,19 +188,19 @@ Public Class OfflineHelper
                 processes.Add(New InfoLayer.RecordProcessInfo(l_Record, "DEL", l_Record.Timestamp))
             Next
 
-            r = BatchProcess(processes, e, True, (Not e.TransactionStarted)) 'Checks to see if the transaction is started if not it will start it and commit it.
+            l_Messages = BatchProcess(processes, l_Service, True, (Not l_Service.TransactionStarted)) 'Checks to see if the transaction is started if not it will start it and commit it.
             LoggingHelper.LogDebug("Upload done", 0)
-            UpdateDataPackStatus(name_, e, "Applied")
+            UpdateDataPackStatus(name_, l_Service, "Applied")
         Finally
-            e.WebSession(Globals.S_OBJECTS.PROCESSING) = False
+            l_Service.WebSession(Globals.S_OBJECTS.PROCESSING) = False
             ' A disconnect requested during processing is carried out only now that processing has
             ' ended.
-            If e.WebSession(Globals.S_OBJECTS.DELAYDISCONNECT) = True Then
-                e.Disconnect(False)
+            If l_Service.WebSession(Globals.S_OBJECTS.DELAYDISCONNECT) = True Then
+                l_Service.Disconnect(False)
             End If
         End Try
 
-        Return r
+        Return l_Messages
 
     End Function
 
