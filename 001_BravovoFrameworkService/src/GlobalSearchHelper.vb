@@ -14,9 +14,9 @@ Public Class GlobalSearchHelper
     ''' Sort order. Records keep the order RecordSet returns within each setup.
     ''' </summary>
     Public Shared Function Search(ByVal auth_ As AuthInfo, ByVal search_ As String) As List(Of Object)
-        Dim l = ApplicationHelper.LoadExtension(auth_)
+        Dim service = ApplicationHelper.LoadExtension(auth_)
 
-        Dim data As New DataLayer.RecordData(l.GetTransaction, l.GetLicense)
+        Dim data As New DataLayer.RecordData(service.GetTransaction, service.GetLicense)
         Dim recset As New RecordSetInfo("Xpress Global Search Setup")
 
         Dim results As New List(Of Object)
@@ -33,8 +33,8 @@ Public Class GlobalSearchHelper
             ' rest of that setup silently. Matches already added stay in the results, and the
             ' next setup is still searched.
             Try
-                Dim table As TableInfo = l.TableFetch(rec.GetValue("Table Name"), True)
-                Dim page As PageInfo = l.PageFetch(rec.GetValue("Page Name"), True)
+                Dim table As TableInfo = service.TableFetch(rec.GetValue("Table Name"), True)
+                Dim page As PageInfo = service.PageFetch(rec.GetValue("Page Name"), True)
                 Dim strView As String
                 Dim parts As String() = Nothing
 
@@ -77,7 +77,7 @@ Public Class GlobalSearchHelper
                 End If
 
 
-                Dim recs2 As List(Of RecordInfo) = l.RecordSet(rec.GetValue("Table Name"), strView, False, New ArrayList, New ArrayList, list_fields, False)
+                Dim recs2 As List(Of RecordInfo) = service.RecordSet(rec.GetValue("Table Name"), strView, False, New ArrayList, New ArrayList, list_fields, False)
 
                 For Each rec2 In recs2
                     Dim bMatch As Boolean = False
