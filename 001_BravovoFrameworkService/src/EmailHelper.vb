@@ -16,8 +16,8 @@ Public Class EmailHelper
         ' Each "|"-separated group becomes its own message, sent and logged on its own, while
         ' ";" separates addresses within one message. CC, BCC and the attachment are repeated
         ' on every message.
-        Dim ms() As String = to_.Split("|"c)
-        For Each message In ms
+        Dim toGroups() As String = to_.Split("|"c)
+        For Each message In toGroups
             Dim emailMessage As New System.Net.Mail.MailMessage
 
             emailMessage.To.Clear()
