@@ -108,7 +108,7 @@ Public Class SolutionHelper
             recInst4_.Fields.Add(New RecordFieldInfo("Host", "Text", host_, "", True))
             sol_.Records.Add(recInst4_)
 
-            AddSoluionRecordData(sol_, trans_, conn_, lic_, cache_, Nothing)
+            AddSolutionRecordData(sol_, trans_, conn_, lic_, cache_, Nothing)
             LoggingHelper.LogDebug("SetupDatabase: Added solution records", 0)
 
             DataHelper.CommitTransaction(trans_, conn_, False)
@@ -176,7 +176,7 @@ Public Class SolutionHelper
         Try
             service_.MyMessage = "Adding solution records..."
             service_.BeginTransaction()
-            AddSoluionRecordData(sol_, service_.GetTransaction, service_.MyConnection, service_.GetLicense(), cache_, service_)
+            AddSolutionRecordData(sol_, service_.GetTransaction, service_.MyConnection, service_.GetLicense(), cache_, service_)
             service_.CommitTransaction()
         Catch ex As Exception
             service_.RollbackTransaction()
@@ -248,10 +248,10 @@ Public Class SolutionHelper
             Return ""
         End If
 
-        Dim objects_ob As ObjectsInfo = DataHelper.ExportObjects(view_, src_, service_.GetTransaction, service_.GetLicense)
+        Dim exported_ As ObjectsInfo = DataHelper.ExportObjects(view_, src_, service_.GetTransaction, service_.GetLicense)
         Dim sw2_ As Utf8StringWriter = New Utf8StringWriter()
         Dim xs2_ As System.Xml.Serialization.XmlSerializer = New System.Xml.Serialization.XmlSerializer(GetType(ObjectsInfo))
-        xs2_.Serialize(sw2_, objects_ob)
+        xs2_.Serialize(sw2_, exported_)
         Return SaveFile(sw2_.ToString, "", 30, True)
 
     End Function
@@ -277,8 +277,8 @@ Public Class SolutionHelper
         Dim objects_ As ObjectsInfo
         Try
             Dim bits_() As String = file_(1)
-            Dim x = String.Join("", bits_)
-            Dim bytes_ As Byte() = Convert.FromBase64String(x.Substring(x.IndexOf("base64,") + 7))
+            Dim dataUrl_ = String.Join("", bits_)
+            Dim bytes_ As Byte() = Convert.FromBase64String(dataUrl_.Substring(dataUrl_.IndexOf("base64,") + 7))
             Dim xml_ As String = System.Text.Encoding.UTF8.GetString(bytes_)
             Dim ser_ As System.Xml.Serialization.XmlSerializer = New System.Xml.Serialization.XmlSerializer(GetType(ObjectsInfo))
             Dim rdr_ As New System.IO.StringReader(xml_)
@@ -353,8 +353,8 @@ Public Class SolutionHelper
         Dim obj_ As ObjectsInfo = New ObjectsInfo()
         Try
             Dim bits_() As String = file_(1)
-            Dim x = String.Join("", bits_)
-            Dim bytes_ As Byte() = Convert.FromBase64String(x.Substring(x.IndexOf("base64,") + 7))
+            Dim dataUrl_ = String.Join("", bits_)
+            Dim bytes_ As Byte() = Convert.FromBase64String(dataUrl_.Substring(dataUrl_.IndexOf("base64,") + 7))
             ' Merge.zip in the application root is overwritten on each call.
             Dim fs_ As System.IO.FileStream = New System.IO.FileStream(HttpContext.Current.Server.MapPath("~/") + "Merge.zip", System.IO.FileMode.Create)
             fs_.Write(bytes_, 0, bytes_.Length)
@@ -400,8 +400,8 @@ Public Class SolutionHelper
         Dim obj_ As ObjectsInfo
         Try
             Dim bits_() As String = file_(1)
-            Dim x = String.Join("", bits_)
-            Dim bytes_ As Byte() = Convert.FromBase64String(x.Substring(x.IndexOf("base64,") + 7))
+            Dim dataUrl_ = String.Join("", bits_)
+            Dim bytes_ As Byte() = Convert.FromBase64String(dataUrl_.Substring(dataUrl_.IndexOf("base64,") + 7))
             Dim xml_ As String = System.Text.Encoding.UTF8.GetString(bytes_)
             Dim ser_ As System.Xml.Serialization.XmlSerializer = New System.Xml.Serialization.XmlSerializer(GetType(ObjectsInfo))
             Dim rdr_ As New System.IO.StringReader(xml_)
@@ -417,28 +417,28 @@ Public Class SolutionHelper
         For Each tbl_ As TableInfo In obj_.Tables
             Dim sw_ As Utf8StringWriter = New Utf8StringWriter()
             Dim xs_ As System.Xml.Serialization.XmlSerializer = New System.Xml.Serialization.XmlSerializer(GetType(ObjectsInfo))
-            Dim x_ As ObjectsInfo = New ObjectsInfo()
-            x_.Objects.Add(obj_.GetObjectByName("TABL", tbl_.Name))
-            x_.Tables.Add(tbl_)
-            xs_.Serialize(sw_, x_)
+            Dim split_ As ObjectsInfo = New ObjectsInfo()
+            split_.Objects.Add(obj_.GetObjectByName("TABL", tbl_.Name))
+            split_.Tables.Add(tbl_)
+            xs_.Serialize(sw_, split_)
             SaveFile(sw_.ToString, "TABL " + tbl_.Name, 30, False)
         Next
         For Each page_ As PageInfo In obj_.Pages
             Dim sw_ As Utf8StringWriter = New Utf8StringWriter()
             Dim xs_ As System.Xml.Serialization.XmlSerializer = New System.Xml.Serialization.XmlSerializer(GetType(ObjectsInfo))
-            Dim x_ As ObjectsInfo = New ObjectsInfo()
-            x_.Objects.Add(obj_.GetObjectByName("PAGE", page_.Name))
-            x_.Pages.Add(page_)
-            xs_.Serialize(sw_, x_)
+            Dim split_ As ObjectsInfo = New ObjectsInfo()
+            split_.Objects.Add(obj_.GetObjectByName("PAGE", page_.Name))
+            split_.Pages.Add(page_)
+            xs_.Serialize(sw_, split_)
             SaveFile(sw_.ToString, "PAGE " + page_.Name, 30, False)
         Next
         For Each code_ As CodeModuleInfo In obj_.CodeModules
             Dim sw_ As Utf8StringWriter = New Utf8StringWriter()
             Dim xs_ As System.Xml.Serialization.XmlSerializer = New System.Xml.Serialization.XmlSerializer(GetType(ObjectsInfo))
-            Dim x_ As ObjectsInfo = New ObjectsInfo()
-            x_.Objects.Add(obj_.GetObjectByName("CODE", code_.Name))
-            x_.CodeModules.Add(code_)
-            xs_.Serialize(sw_, x_)
+            Dim split_ As ObjectsInfo = New ObjectsInfo()
+            split_.Objects.Add(obj_.GetObjectByName("CODE", code_.Name))
+            split_.CodeModules.Add(code_)
+            xs_.Serialize(sw_, split_)
             SaveFile(sw_.ToString, "CODE " + code_.Name, 30, False)
         Next
 
@@ -565,7 +565,7 @@ Public Class SolutionHelper
             For Each obj_ As Object In tables_
                 If obj_.Virtual = False Then
                     Dim tbl_ As TableInfo = CompilationHelper.UnCompileTableInfo(obj_.MetaData, lic_)
-                    ' Keys are table names, and a duplicate name throws. AddSoluionRecordData
+                    ' Keys are table names, and a duplicate name throws. AddSolutionRecordData
                     ' reads this cache by record table name so it need not reload definitions.
                     If cache_ IsNot Nothing Then cache_.Add(tbl_, tbl_.Name)
                     If tbl_.LinkedView <> "" Then
@@ -614,8 +614,8 @@ Public Class SolutionHelper
             data_.AddFlowFields = True
             Dim completed2_ As Collection = New Collection()
             ' Uses an empty processed collection and a base count of 1.
-            Dim stage1_b = OrderByDependency(links_, completed2_, 1)
-            For Each tbl2_ As TableInfo In stage1_b
+            Dim flowStage_ = OrderByDependency(links_, completed2_, 1)
+            For Each tbl2_ As TableInfo In flowStage_
                 If serv_ IsNot Nothing Then serv_.MyMessage = "Adding Table: " + tbl2_.Name
                 data_.UpdateTable(tbl2_, False)
             Next
@@ -669,17 +669,17 @@ Public Class SolutionHelper
             Dim count_ As Integer = 1
             While count_ <= unordered_.Count
                 Dim tbl_ As TableInfo = unordered_.Item(count_)
-                Dim all_ = False
+                Dim waiting_ = False
                 For Each dep_ As String In tbl_.Depends
                     ' A dependency holds the table back only while it is itself still waiting
                     ' here. A self-reference, a name already ordered, a name in processed, or a
                     ' name outside this list does not hold it back.
                     If dep_ <> tbl_.FriendlyName AndAlso (ordered_.Contains(dep_) = False And processed.Contains(dep_) = False And unordered_.Contains(dep_) = True) Then
-                        all_ = True
+                        waiting_ = True
                         Exit For
                     End If
                 Next
-                If all_ = False Then
+                If waiting_ = False Then
                     ordered_.Add(tbl_, tbl_.FriendlyName)
                     ' VB Collection indices start at 1. Stepping count_ back keeps the item that
                     ' slid into this slot from being skipped.
@@ -757,7 +757,7 @@ Public Class SolutionHelper
     ''' offline objects and its global search setup. These are then reinserted from the records.
     ''' cache_ must not be Nothing.
     ''' </summary>
-    Private Shared Sub AddSoluionRecordData(ByVal solution_ As SolutionInfo, ByRef transaction_ As Object, ByRef conn_ As Object, ByVal lic_ As LicenseInfo, ByRef cache_ As Collection, ByRef serv_ As WebService)
+    Private Shared Sub AddSolutionRecordData(ByVal solution_ As SolutionInfo, ByRef transaction_ As Object, ByRef conn_ As Object, ByVal lic_ As LicenseInfo, ByRef cache_ As Collection, ByRef serv_ As WebService)
 
         Try
             Dim data_ As RecordData = New RecordData(transaction_, lic_)
@@ -941,14 +941,14 @@ Public Class SolutionHelper
             End If
         Next
 
-        Dim eng_ As Boolean = False
+        Dim single_ As Boolean = False
         ' A view containing ">-1" runs AddTables in single mode, which touches only the tables
         ' without a LinkedView and adds no flow fields.
         If view_.Contains(">-1") Then
-            eng_ = True
+            single_ = True
         End If
-        Dim oldc_ As Collection = New Collection()
-        AddTables(objs_, service_.GetTransaction, service_.GetLicense, oldc_, service_, eng_)
+        Dim cache_ As Collection = New Collection()
+        AddTables(objs_, service_.GetTransaction, service_.GetLicense, cache_, service_, single_)
 
     End Sub
 
