@@ -405,8 +405,7 @@ Public Class SolutionHelper
             Dim xml_ As String = System.Text.Encoding.UTF8.GetString(bytes_)
             Dim ser_ As System.Xml.Serialization.XmlSerializer = New System.Xml.Serialization.XmlSerializer(GetType(ObjectsInfo))
             Dim rdr_ As New System.IO.StringReader(xml_)
-            Dim objects_ As ObjectsInfo = ser_.Deserialize(rdr_)
-            obj_ = objects_
+            obj_ = ser_.Deserialize(rdr_)
         Catch ex As Exception
             Throw New Exception("Unable to import XML. Error: " + ex.Message)
         End Try
