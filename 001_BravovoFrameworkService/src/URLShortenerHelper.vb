@@ -39,8 +39,7 @@ Public Class URLShortenerHelper
             ' An unknown code gives Nothing rather than an error.
             Return Nothing
         End If
-        Dim URL As String = GlobalWebSession(S_OBJECTS.G_SHORTENEDURLS)(URLToken)
-        Return URL
+        Return GlobalWebSession(S_OBJECTS.G_SHORTENEDURLS)(URLToken)
     End Function
 
     Public Shared Function GetURLFolder() As IO.DirectoryInfo
