@@ -1687,10 +1687,10 @@ Public Class WebService
             Throw New Exception("Invalid Request")
         End If
 
-        Dim dta As String() = DirectCast(ApplicationHelper.GetFile(name_)(1), String())
-        Dim CSV As String = String.Join("", dta)
-        CSV = CSV.Substring(CSV.IndexOf("base64,") + 7)
-        Dim bytes() As Byte = Convert.FromBase64String(CSV)
+        Dim chunks As String() = DirectCast(ApplicationHelper.GetFile(name_)(1), String())
+        Dim fileData As String = String.Join("", chunks)
+        fileData = fileData.Substring(fileData.IndexOf("base64,") + 7)
+        Dim bytes() As Byte = Convert.FromBase64String(fileData)
 
 
         Dim fileInfo As New FileInfo(filePath)
