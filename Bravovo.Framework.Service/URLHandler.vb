@@ -48,7 +48,7 @@ Public Class URLHandler
 
             'LANGUAGE IS NOT LOADED
             If InfoLayer.Globals.Language Is Nothing And Not path.Contains(".png") Then
-                Call ApplicationHelper.OuputPage(context_, 1275, "", "")
+                Call ApplicationHelper.OuputPage(context_, S_PAGES.ERR_LANGUAGE, "", "")
                 Exit Sub
             End If
 
@@ -109,7 +109,7 @@ Public Class URLHandler
                 Dim split = path.Split("/")
                 Dim userName As String = HttpUtility.UrlEncode(SecurityHelper.SanitizeString(split(split.Length - 1)))
                 Dim instanceName As String = SecurityHelper.SanitizeString(split(split.Length - 3))
-                Dim result As String() = CType(ApplicationHelper.ExecuteEndpoint(Of String())(url & "q/?e=Server&m=ProfileImage&p={instance_: '" & instanceName & "',user_: '" & userName.Replace("'", "SINGLEQUOTE") & "'}", 10000), String())
+                Dim result As String() = ApplicationHelper.ExecuteEndpoint(Of String())(url & "q/?e=Server&m=ProfileImage&p={instance_: '" & instanceName & "',user_: '" & userName.Replace("'", "SINGLEQUOTE") & "'}", 10000)
                 context_.Response.ContentType = result(1)
                 context_.Response.Cache.SetCacheability(HttpCacheability.NoCache)
                 context_.Response.BinaryWrite(Convert.FromBase64String(result(0)))
@@ -122,7 +122,7 @@ Public Class URLHandler
                 Dim id As String = SecurityHelper.SanitizeString(split(split.Length - 1)).ToLower.Replace(".ics", "")
                 Dim calendarMethod As String = SecurityHelper.SanitizeString(split(split.Length - 2))
                 Dim instance As String = SecurityHelper.SanitizeString(split(split.Length - 4))
-                Dim calendar As String = CStr(ApplicationHelper.ExecuteEndpoint(Of String)(url.Replace("http:", "https:") & My.Settings.CALENDAR_URL & "&m=" & calendarMethod & "Calendar&p={id: " & id & ",instance: '" & instance & "'}", 10000))
+                Dim calendar As String = ApplicationHelper.ExecuteEndpoint(Of String)(url.Replace("http:", "https:") & My.Settings.CALENDAR_URL & "&m=" & calendarMethod & "Calendar&p={id: " & id & ",instance: '" & instance & "'}", 10000)
                 context_.Response.AddHeader("Content-Type", "text/Calendar")
                 context_.Response.AddHeader("Content-Disposition", "inline; filename=my_ical.ics")
                 context_.Response.AddHeader("Cache-Control", "no-cache, must-revalidate")
@@ -135,12 +135,12 @@ Public Class URLHandler
             'DOWNLOAD FILE AND INLINE FILE
             If path.StartsWith("File/") Or path.StartsWith("InlineFile/") Then
                 Dim name As String = SecurityHelper.SanitizeString(file_info.Name)
-                Dim response_ As Object() = ApplicationHelper.DownloadFile(name)
+                Dim downloadedFile As Object() = ApplicationHelper.DownloadFile(name)
                 Dim res As String = ""
-                If response_(1).GetType() Is (New String() {"test"}).GetType() Then
-                    res = String.Join("", CType(response_(1), String()))
+                If downloadedFile(1).GetType() Is GetType(String()) Then
+                    res = String.Join("", CType(downloadedFile(1), String()))
                 Else
-                    res = CStr(response_(1))
+                    res = CStr(downloadedFile(1))
                 End If
                 Dim file As Byte() = Convert.FromBase64String(res)
                 context_.Response.Cache.SetCacheability(HttpCacheability.NoCache)
@@ -148,7 +148,7 @@ Public Class URLHandler
                     context_.Response.AppendHeader("Content-Disposition", "attachment; filename=" & name)
                 End If
                 context_.Response.AppendHeader("Content-Length", file.Length.ToString)
-                context_.Response.ContentType = CStr(response_(0).MimeType)
+                context_.Response.ContentType = CStr(downloadedFile(0).MimeType)
                 context_.Response.BinaryWrite(file)
                 context_.Response.Flush()
                 Exit Sub
@@ -156,7 +156,7 @@ Public Class URLHandler
 
             'STATIC FILES SINGLETON
             If (file_info.Exists And (path.StartsWith("Images/") Or path.StartsWith("Skins/") Or path.StartsWith("Updates/") Or path.StartsWith("Custom/") Or path.StartsWith("Assets/") Or path.Contains("favicon") Or path.Contains("manifest.json") Or path.Contains("service-worker.js") Or path.Contains("service-worker-mobile.js"))) Then
-                context_.Response.ContentType = GetContextTypeFromExt(file_info.Extension)
+                context_.Response.ContentType = GetContentTypeFromExt(file_info.Extension)
                 If file_info.Extension = ".js" Or file_info.Extension = ".css" Or file_info.Extension = ".json" Then
                     Dim instance As String = SecurityHelper.SanitizeString(CStr(InfoHelper.DefaultValue(query.Item("instance"), "")))
                     If instance <> "" Then
@@ -282,7 +282,7 @@ Public Class URLHandler
                     'CHECK EXTERNAL ACCESS
                     If query.Item("external") IsNot Nothing Then
                         Dim externalId As String = HttpUtility.UrlEncode(SecurityHelper.SanitizeString(query.Item("external")))
-                        Dim accessToken As String() = CType(ApplicationHelper.ExecuteEndpoint(Of String())(url & "q/?e=Server&m=ExternalAccess&p={instance_: '" & instance & "',id_: '" & externalId & "'}", 10000), String())
+                        Dim accessToken As String() = ApplicationHelper.ExecuteEndpoint(Of String())(url & "q/?e=Server&m=ExternalAccess&p={instance_: '" & instance & "',id_: '" & externalId & "'}", 10000)
                         extraParams = "&pageid=" & accessToken(0) & "&token=" & accessToken(1)
                     End If
 
@@ -326,7 +326,7 @@ Public Class URLHandler
         Return False
     End Function
 
-    Private Function GetContextTypeFromExt(ByVal ext_ As String) As String
+    Private Function GetContentTypeFromExt(ByVal ext_ As String) As String
         Select Case ext_
             Case ".png"
                 Return "image/png"

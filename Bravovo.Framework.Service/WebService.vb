@@ -91,8 +91,7 @@ Public Class WebService
             If app Is Nothing Then app = HttpContext.Current.Application
             Try
                 app(Auth.SessionID)((S_OBJECTS.LASTACCESSED)) = Now
-                Dim myWebSession As Object() = CType(app(Auth.SessionID), Object())
-                Return myWebSession
+                Return CType(app(Auth.SessionID), Object())
             Catch ex As Exception
                 Throw New Exception(ApplicationHelper.SessionExpiredMessage() & ". Session Not Found")
             End Try
@@ -577,14 +576,14 @@ Public Class WebService
             'Add cookie or not.
             If Auth.Type = 2 Or Auth.Remember Then
                 DebugInfo("Login via secure cookie")
-                Dim rand = Auth.Username & "|" & Auth.Password & "|" & host.ToLower()
-                rand = CompileCookie(rand)
+                Dim cookieValue = Auth.Username & "|" & Auth.Password & "|" & host.ToLower()
+                cookieValue = CompileCookie(cookieValue)
                 Auth.Remember = True
-                CreateLoginCookie(Auth.Instance & Auth.Type.ToString(), rand)
+                CreateLoginCookie(Auth.Instance & Auth.Type.ToString(), cookieValue)
             ElseIf Auth.Type = 3 Then
-                Dim rand = "TOKEN|" & Auth.Username & "|" & host.ToLower()
-                rand = CompileCookie(rand)
-                CreateLoginCookie(Auth.Instance & Auth.Type.ToString(), rand)
+                Dim cookieValue = "TOKEN|" & Auth.Username & "|" & host.ToLower()
+                cookieValue = CompileCookie(cookieValue)
+                CreateLoginCookie(Auth.Instance & Auth.Type.ToString(), cookieValue)
             Else
                 DebugInfo("Remove secure cookie")
                 RemoveLoginCookie(Auth.Instance & Auth.Type.ToString())
@@ -1413,12 +1412,12 @@ Public Class WebService
     Public Function ExportUserLayout(ByVal user_ As String) As String
         Dim userLayoutInfo As UserLayoutInfo = New UserLayoutInfo()
         Dim layouts As ArrayList = New ArrayList()
-        Dim instances = DataHelper.FindSet("Xpress User Layout", "WHERE(Username=CONST(" & SanitizeSQL(user_) & "))", GetTransaction(), GetLicense(), Nothing)
+        Dim layoutRecords = DataHelper.FindSet("Xpress User Layout", "WHERE(Username=CONST(" & SanitizeSQL(user_) & "))", GetTransaction(), GetLicense(), Nothing)
 
-        For Each instance As RecordInfo In instances
+        For Each layoutRecord As RecordInfo In layoutRecords
             Dim pageLayoutInfo As PageLayoutInfo = New PageLayoutInfo()
-            pageLayoutInfo.PageName = CType(instance.GetValue("Page Name"), String)
-            pageLayoutInfo.Layout = CType(instance.GetValue("Layout"), String)
+            pageLayoutInfo.PageName = CType(layoutRecord.GetValue("Page Name"), String)
+            pageLayoutInfo.Layout = CType(layoutRecord.GetValue("Layout"), String)
             layouts.Add(pageLayoutInfo)
         Next
 
@@ -1608,8 +1607,6 @@ Public Class WebService
     End Sub
 
     Public Sub PublishVersion(ByVal solution_ As String, ByVal version_ As String, ByVal notes_ As String)
-        Dim sol As SolutionInfo = New SolutionInfo()
-
         Dim json As String = ToJSON(DataHelper.GenerateSolutionForPublish(solution_, version_, notes_, GetTransaction(), CType(GetLicense(), LicenseInfo)))
 
         'Create solution table
@@ -1690,10 +1687,10 @@ Public Class WebService
             Throw New Exception("Invalid Request")
         End If
 
-        Dim dta As String() = DirectCast(ApplicationHelper.GetFile(name_)(1), String())
-        Dim CSV As String = String.Join("", dta)
-        CSV = CSV.Substring(CSV.IndexOf("base64,") + 7)
-        Dim bytes() As Byte = Convert.FromBase64String(CSV)
+        Dim chunks As String() = DirectCast(ApplicationHelper.GetFile(name_)(1), String())
+        Dim fileData As String = String.Join("", chunks)
+        fileData = fileData.Substring(fileData.IndexOf("base64,") + 7)
+        Dim bytes() As Byte = Convert.FromBase64String(fileData)
 
 
         Dim fileInfo As New FileInfo(filePath)
@@ -2176,9 +2173,9 @@ Public Class WebService
         'Security Permission Check
         If Not IsDBOwner Then Throw New Exception("You do not have permission to insert Table " & table_.Name)
 
-        Dim temp As TableData = New TableData(GetTransaction(), GetLicense())
-        temp.RowVersions = MyInstance.RowVersionEnabledValue()
-        Dim rtnVal As Boolean = temp.CreateTable(CType(table_, TableInfo))
+        Dim td As TableData = New TableData(GetTransaction(), GetLicense())
+        td.RowVersions = MyInstance.RowVersionEnabledValue()
+        Dim rtnVal As Boolean = td.CreateTable(table_)
 
         'Clear the cache
         RemoveTableFromCache(Auth.Instance, table_.Name, GlobalTableCache)
@@ -2194,9 +2191,9 @@ Public Class WebService
         'Security Permission Check
         If Not IsDBOwner Then Throw New Exception("You do not have permission to modify Table " & table_.Name)
 
-        Dim temp As TableData = New TableData(GetTransaction(), GetLicense())
-        temp.RowVersions = MyInstance.RowVersionEnabledValue()
-        Dim rtnVal As Boolean = temp.UpdateTable(CType(table_, TableInfo), False)
+        Dim td As TableData = New TableData(GetTransaction(), GetLicense())
+        td.RowVersions = MyInstance.RowVersionEnabledValue()
+        Dim rtnVal As Boolean = td.UpdateTable(table_, False)
 
         'Clear the cache
         RemoveTableFromCache(Auth.Instance, table_.Name, GlobalTableCache)
@@ -2212,9 +2209,9 @@ Public Class WebService
         'Security Permission Check
         If Not IsDBOwner Then Throw New Exception("You do not have permission to delete Table " & table_.Name)
 
-        Dim temp As TableData = New TableData(GetTransaction(), GetLicense())
-        temp.RowVersions = MyInstance.RowVersionEnabledValue()
-        Dim rtnVal As Boolean = temp.DeleteTable(CType(table_, TableInfo))
+        Dim td As TableData = New TableData(GetTransaction(), GetLicense())
+        td.RowVersions = MyInstance.RowVersionEnabledValue()
+        Dim rtnVal As Boolean = td.DeleteTable(table_)
 
         'Clear the cache
         RemoveTableFromCache(Auth.Instance, table_.Name, GlobalTableCache)
@@ -2226,9 +2223,9 @@ Public Class WebService
         'Security Permission Check
         If Not IsDBOwner Then Throw New Exception("You do not have permission to rename Table " & table_.Name)
 
-        Dim temp As TableData = New TableData(GetTransaction(), GetLicense())
-        temp.RowVersions = MyInstance.RowVersionEnabledValue()
-        Dim rtnVal As Boolean = temp.RenameTable(CType(table_, TableInfo), oldName_)
+        Dim td As TableData = New TableData(GetTransaction(), GetLicense())
+        td.RowVersions = MyInstance.RowVersionEnabledValue()
+        Dim rtnVal As Boolean = td.RenameTable(table_, oldName_)
 
         'Clear the cache
         RemoveTableFromCache(Auth.Instance, oldName_, GlobalTableCache)
@@ -2395,8 +2392,7 @@ Public Class WebService
     End Function
     Public Function PageRunAction(ByVal rec_ As RecordInfo, ByVal page_ As PageInfo, ByVal action_ As PageActionInfo)
         'RETURN DEFAULT VALUE OF BUILT IN LIBRARY
-        Dim builtin As Object = HandleBuiltIn(page_.Name, "PageRunAction", rec_, action_)
-        Return builtin
+        Return HandleBuiltIn(page_.Name, "PageRunAction", rec_, action_)
 
 
     End Function
@@ -2643,7 +2639,6 @@ Public Class WebService
 
     'Checks if the user has any security role.
     Private Function UserHasSecurity(ByVal user_ As String) As Boolean
-        CreateCache()
         Dim tinfo As TableInfo = GetTableOverride("Xpress User Security Role", "User Security Role View")
         Dim rd As New RecordData(CType(GetTransaction(), SqlTransaction), CType(GetLicense(), LicenseInfo))
         Dim rec As New RecordSetInfo(tinfo.Name)
@@ -2660,8 +2655,8 @@ Public Class WebService
     End Function
 
     Public Sub SyncSecurity(ByVal user_ As String)
-        Dim dataTemp As TableData = New TableData(GetTransaction(), GetLicense())
-        dataTemp.SyncSecurity(user_)
+        Dim td As TableData = New TableData(GetTransaction(), GetLicense())
+        td.SyncSecurity(user_)
     End Sub
 
 #End Region
@@ -2912,7 +2907,7 @@ Public Class WebService
 
     Public Function LoadMainMenu() As ArrayList
 
-        Dim itms As ArrayList = New ArrayList()
+        Dim menuGroups As ArrayList = New ArrayList()
 
         Dim tbl As TableInfo = GetTableOverride("Xpress User Menu View", "User Menu View")
 
@@ -2921,11 +2916,11 @@ Public Class WebService
         rec.View = "SORTING(Group,Sort) WHERE(Username=CONST(" & SanitizeSQL(Auth.Username) & "))"
         Dim infos As List(Of RecordInfo) = rd.FindSet(rec, tbl, Nothing, False)
 
-        Dim groupObj As MenuGroupInfo
+        Dim menuGroup As MenuGroupInfo
         For Each info As RecordInfo In infos
-            For Each group As MenuGroupInfo In itms
+            For Each group As MenuGroupInfo In menuGroups
                 If group.Name = info.GetValue("Group") Then
-                    groupObj = group
+                    menuGroup = group
                     Exit For
                 End If
             Next
@@ -2939,21 +2934,21 @@ Public Class WebService
 
             If InfoHelper.CanSelect(MyUserSecurity, mi.Type, mi.ID) And CheckObjectLicense(mi.ID, "PAGE") Then
 
-                If groupObj Is Nothing Then
-                    groupObj = New MenuGroupInfo()
-                    groupObj.Name = CType(info.GetValue("Group"), String)
-                    itms.Add(groupObj)
+                If menuGroup Is Nothing Then
+                    menuGroup = New MenuGroupInfo()
+                    menuGroup.Name = CType(info.GetValue("Group"), String)
+                    menuGroups.Add(menuGroup)
                 End If
 
-                groupObj.AddItem(mi)
+                menuGroup.AddItem(mi)
 
             End If
 
-            groupObj = Nothing
+            menuGroup = Nothing
 
         Next
 
-        Return itms
+        Return menuGroups
     End Function
 
 

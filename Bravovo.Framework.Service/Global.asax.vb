@@ -8,7 +8,6 @@ Imports Bravovo.Framework.InfoLayer
 Imports Bravovo.Framework.InfoLayer.InfoHelper
 Imports Bravovo.Framework.DataLayer
 Imports Bravovo.Framework.DataLayer.DataHelper
-Imports Bravovo.Framework.DataLayer.DatabaseLayer
 Imports Bravovo.Framework.LoggingLayer.LoggingHelper
 
 Public Class Global_asax
@@ -18,7 +17,7 @@ Public Class Global_asax
 
     LogMessage("Starting application...")
 
-    Dim _amount As Integer = GlobalWebSession(WebSessionItem.MAX_CACHE_OBJECTS)
+    Dim _globalSession As Object() = GlobalWebSession
     LogMessage("Created global web session.")
 
     'read from system-resources the displaylanguage
@@ -55,9 +54,6 @@ Public Class Global_asax
 
     Dim _directoryInfo As DirectoryInfo
     Dim _fileInfo As FileInfo
-
-    _directoryInfo = New DirectoryInfo(Server.MapPath("~/") & "bin")
-
 
     Dim _list As ArrayList = New ArrayList()
 
