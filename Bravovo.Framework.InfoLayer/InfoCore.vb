@@ -341,7 +341,7 @@ Public Class TextConstants
     Private m_textConstants As TextConstant()
 
     <System.Xml.Serialization.XmlElementAttribute("TextConstant")> _
-    Public Property j() As TextConstant()
+    Public Property Items() As TextConstant()
         Get
             Return m_textConstants
         End Get

@@ -212,7 +212,7 @@ Public Module ApplicationHelper
                 info_ = CType(New XmlSerializer(GetType(LanguageInfo)).Deserialize(rdr_), LanguageInfo)
             End Using
             Dim col_ As New Collection
-            For Each tc_ As TextConstant In info_.TextConstants.j
+            For Each tc_ As TextConstant In info_.TextConstants.Items
                 If Not col_.Contains(tc_.ID) Then col_.Add(tc_, tc_.ID)
             Next
             Return col_
