@@ -3,10 +3,7 @@ Imports System.Data.SqlClient
 
 Imports Bravovo.Framework.InfoLayer
 Imports Bravovo.Framework.DataLayer
-Imports Bravovo.Framework.Minifier
 Imports Ionic.Zip
-Imports NReco.PdfGenerator
-Imports Bravovo.Framework.BrandingLayer
 Imports Bravovo.Framework.Service.Virtual.Tables
 
 Namespace Virtual.Pages

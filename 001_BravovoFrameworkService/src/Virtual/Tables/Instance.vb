@@ -3,7 +3,6 @@ Imports System.Text.RegularExpressions
 Imports System.Web
 
 Imports Bravovo.Framework.InfoLayer
-Imports Bravovo.Framework.Service.Tenant
 Imports Bravovo.Framework.DataLayer
 Imports Bravovo.Framework.LoggingLayer
 Imports Bravovo.Framework.Branding

@@ -1,6 +1,5 @@
 Imports System.Data.SqlClient
 Imports Bravovo.Framework.InfoLayer
-Imports Bravovo.Framework.IAppExtension.IAppExtensionInfo
 Imports Bravovo.Framework.DataLayer
 Imports Bravovo.Framework.LoggingLayer
 Namespace Virtual.Tables
