@@ -54,9 +54,9 @@ Public Class UserReports
         l_designAction.OnDoubleClick = True
         l_designAction.Options = "lineaction"
 
-        Dim l_DryAssignRoleAction = BuiltinHelper.AddCustomAction(l_page, "Run", "mdi-play", True, False, "")
+        Dim l_runAction = BuiltinHelper.AddCustomAction(l_page, "Run", "mdi-play", True, False, "")
         ' Opens the report by its Name in a PageViewer, queued through Application.RunNext.
-        l_DryAssignRoleAction.ActionCode = "Application.RunNext(function(){ var pge = new PageViewer({ id: rec.Name }); return pge.Open();});"
+        l_runAction.ActionCode = "Application.RunNext(function(){ var pge = new PageViewer({ id: rec.Name }); return pge.Open();});"
 
         BuiltinHelper.AddIntegerField(l_page, "ID", "ID", True, 100, "", False).Options = "secondary"
         BuiltinHelper.AddTextField(l_page, "Name", "Name", True, 300, "", "", False).Options = "primary"
@@ -256,17 +256,17 @@ Public Class PageTabsDesigner
         Dim l_page_service As New Bravovo.Framework.Service.Virtual.Tables.Page(m_auth)
         ' The tab list is changed on the page returned for the row's PageName. The row itself only
         ' supplies the page name and the tab name.
-        Dim pag As PageInfo = l_page_service.GetRecord(l_rec.GetValue("PageName"))
+        Dim l_page As PageInfo = l_page_service.GetRecord(l_rec.GetValue("PageName"))
 
         If (l_act.Name = "Move Up") Then
             Dim l_pos = 0
-            For Each l_action As PageTabInfo In pag.TabList
+            For Each l_tab As PageTabInfo In l_page.TabList
                 ' Because the position test is part of the match, a tab already at the start is
                 ' passed over and the loop goes on to any later tab with the same name. Example:
                 ' moving C in [A,B,C,D] removes index 2 and inserts at 1, giving [A,C,B,D].
-                If (l_action.Name = l_rec.GetValue("Name") And l_pos <> 0) Then
-                    pag.TabList.RemoveAt(l_pos)
-                    pag.TabList.Insert(l_pos - 1, l_action)
+                If (l_tab.Name = l_rec.GetValue("Name") And l_pos <> 0) Then
+                    l_page.TabList.RemoveAt(l_pos)
+                    l_page.TabList.Insert(l_pos - 1, l_tab)
                     ' Returning right after the change keeps the For Each from stepping on over
                     ' the list it has just modified. Only the first matching tab is moved.
                     Return ""
@@ -277,12 +277,12 @@ Public Class PageTabsDesigner
 
         If (l_act.Name = "Move Down") Then
             Dim l_pos = 0
-            For Each l_action As PageTabInfo In pag.TabList
+            For Each l_tab As PageTabInfo In l_page.TabList
                 ' The last tab is never moved down. Example: moving B in [A,B,C,D] removes index 1
                 ' and inserts at 2, giving [A,C,B,D].
-                If (l_action.Name = l_rec.GetValue("Name") And l_pos < pag.TabList.Count - 1) Then
-                    pag.TabList.RemoveAt(l_pos)
-                    pag.TabList.Insert(l_pos + 1, l_action)
+                If (l_tab.Name = l_rec.GetValue("Name") And l_pos < l_page.TabList.Count - 1) Then
+                    l_page.TabList.RemoveAt(l_pos)
+                    l_page.TabList.Insert(l_pos + 1, l_tab)
                     Return ""
                 End If
                 l_pos += 1
@@ -291,10 +291,10 @@ Public Class PageTabsDesigner
 
         If (l_act.Name = "Move to Start") Then
             Dim l_pos = 0
-            For Each l_action As PageTabInfo In pag.TabList
-                If (l_action.Name = l_rec.GetValue("Name") And l_pos <> 0) Then
-                    pag.TabList.RemoveAt(l_pos)
-                    pag.TabList.Insert(0, l_action)
+            For Each l_tab As PageTabInfo In l_page.TabList
+                If (l_tab.Name = l_rec.GetValue("Name") And l_pos <> 0) Then
+                    l_page.TabList.RemoveAt(l_pos)
+                    l_page.TabList.Insert(0, l_tab)
                     Return ""
                 End If
                 l_pos += 1
@@ -303,12 +303,12 @@ Public Class PageTabsDesigner
 
         If (l_act.Name = "Move to End") Then
             Dim l_pos = 0
-            For Each l_action As PageTabInfo In pag.TabList
-                If (l_action.Name = l_rec.GetValue("Name") And l_pos < pag.TabList.Count - 1) Then
-                    pag.TabList.RemoveAt(l_pos)
+            For Each l_tab As PageTabInfo In l_page.TabList
+                If (l_tab.Name = l_rec.GetValue("Name") And l_pos < l_page.TabList.Count - 1) Then
+                    l_page.TabList.RemoveAt(l_pos)
                     ' After RemoveAt the list is one shorter, so Add puts the tab at the new end.
                     ' Example: moving B in [A,B,C,D] gives [A,C,D,B].
-                    pag.TabList.Add(l_action)
+                    l_page.TabList.Add(l_tab)
                     Return ""
                 End If
                 l_pos += 1
@@ -460,14 +460,14 @@ Public Class PageActionsDesigner
         Dim l_act As PageActionInfo = DirectCast(arg2_, PageActionInfo)
 
         Dim l_page_service As New Bravovo.Framework.Service.Virtual.Tables.Page(m_auth)
-        Dim pag As PageInfo = l_page_service.GetRecord(l_rec.GetValue("PageName"))
+        Dim l_page As PageInfo = l_page_service.GetRecord(l_rec.GetValue("PageName"))
 
         If (l_act.Name = "Move Up") Then
             Dim l_pos = 0
-            For Each l_action As PageActionInfo In pag.Actions
+            For Each l_action As PageActionInfo In l_page.Actions
                 If (l_action.Name = l_rec.GetValue("Name") And l_pos <> 0) Then
-                    pag.Actions.RemoveAt(l_pos)
-                    pag.Actions.Insert(l_pos - 1, l_action)
+                    l_page.Actions.RemoveAt(l_pos)
+                    l_page.Actions.Insert(l_pos - 1, l_action)
                     ' Returning right after the change keeps the For Each from stepping on over
                     ' the list it has just modified.
                     Return ""
@@ -478,10 +478,10 @@ Public Class PageActionsDesigner
 
         If (l_act.Name = "Move Down") Then
             Dim l_pos = 0
-            For Each l_action As PageActionInfo In pag.Actions
-                If (l_action.Name = l_rec.GetValue("Name") And l_pos < pag.Actions.Count - 1) Then
-                    pag.Actions.RemoveAt(l_pos)
-                    pag.Actions.Insert(l_pos + 1, l_action)
+            For Each l_action As PageActionInfo In l_page.Actions
+                If (l_action.Name = l_rec.GetValue("Name") And l_pos < l_page.Actions.Count - 1) Then
+                    l_page.Actions.RemoveAt(l_pos)
+                    l_page.Actions.Insert(l_pos + 1, l_action)
                     Return ""
                 End If
                 l_pos += 1
@@ -490,10 +490,10 @@ Public Class PageActionsDesigner
 
         If (l_act.Name = "Move to Start") Then
             Dim l_pos = 0
-            For Each l_action As PageActionInfo In pag.Actions
+            For Each l_action As PageActionInfo In l_page.Actions
                 If (l_action.Name = l_rec.GetValue("Name") And l_pos <> 0) Then
-                    pag.Actions.RemoveAt(l_pos)
-                    pag.Actions.Insert(0, l_action)
+                    l_page.Actions.RemoveAt(l_pos)
+                    l_page.Actions.Insert(0, l_action)
                     Return ""
                 End If
                 l_pos += 1
@@ -502,10 +502,10 @@ Public Class PageActionsDesigner
 
         If (l_act.Name = "Move to End") Then
             Dim l_pos = 0
-            For Each l_action As PageActionInfo In pag.Actions
-                If (l_action.Name = l_rec.GetValue("Name") And l_pos < pag.Actions.Count - 1) Then
-                    pag.Actions.RemoveAt(l_pos)
-                    pag.Actions.Add(l_action)
+            For Each l_action As PageActionInfo In l_page.Actions
+                If (l_action.Name = l_rec.GetValue("Name") And l_pos < l_page.Actions.Count - 1) Then
+                    l_page.Actions.RemoveAt(l_pos)
+                    l_page.Actions.Add(l_action)
                     Return ""
                 End If
                 l_pos += 1

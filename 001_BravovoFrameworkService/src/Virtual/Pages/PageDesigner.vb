@@ -63,10 +63,10 @@ Namespace Virtual.Pages
                 "Application.RunNext(function(){ var code = new CodeViewer({ type: 'PAGE', id: rec.Name, caption: 'Code Viewer: '+rec.Name, icon: 'mdi-language-javascript' }); return code.Open(viewer); }); return '';"
             AddOpenPageAction(page_, "Actions", "mdi-gesture-tap", "VP$PageActionsDesigner", "WHERE(PageName=FIELD(Name))")
             AddOpenPageAction(page_, "Tabs", "mdi-tab", "VP$PageTabsDesigner", "WHERE(PageName=FIELD(Name))")
-            Dim b As PageActionInfo = AddCustomAction(page_, "Run Page", "mdi-play", False, True)
+            Dim run_ As PageActionInfo = AddCustomAction(page_, "Run Page", "mdi-play", False, True)
             ' Running the page opens a separate viewer, so the designer itself is not reloaded.
-            b.Reload = False
-            b.ActionCode =
+            run_.Reload = False
+            run_.ActionCode =
                 "Application.RunNext(function(){ var pge = new PageViewer({ id: rec.Name }); return pge.Open();});"
             AddOpenPageAction(page_, "History", "mdi-history", "Object History", "WHERE(Type=CONST(PAGE), Name=FIELD(Name))")
             ' Opens the table designer for the page's source table, taken from rec.SourceID at
@@ -128,16 +128,16 @@ Namespace Virtual.Pages
                 'clear customized flags
                 DataHelper.UpdateCustomized(Me.m_service.GetTransaction, "PAGE", pginfo_.Name)
                 'export new source to repo
-                Dim object_s As List(Of RecordInfo) = DataHelper.FindSet("Xpress Object", "WHERE(Type=CONST(PAGE),Name=CONST(" & pginfo_.Name & "))", Me.m_service.GetTransaction, Me.m_service.GetLicense)
+                Dim objects_ As List(Of RecordInfo) = DataHelper.FindSet("Xpress Object", "WHERE(Type=CONST(PAGE),Name=CONST(" & pginfo_.Name & "))", Me.m_service.GetTransaction, Me.m_service.GetLicense)
                 ' Export happens only when an Xpress Object row exists for this page; only the
                 ' first match is used.
-                If object_s.Count > 0 Then
-                    Dim solution_s = DataHelper.FindSet("Xpress Solution Setup", "WHERE(Name=CONST(" + object_s(0).GetValue("Solution") + "))", Me.m_service.GetTransaction, Me.m_service.GetLicense)
-                    If solution_s.Count > 0 Then
+                If objects_.Count > 0 Then
+                    Dim solutions_ = DataHelper.FindSet("Xpress Solution Setup", "WHERE(Name=CONST(" + objects_(0).GetValue("Solution") + "))", Me.m_service.GetTransaction, Me.m_service.GetLicense)
+                    If solutions_.Count > 0 Then
                         ' A solution without a Repo Folder skips the export, but the page is still
                         ' saved and its flags cleared.
-                        If InfoHelper.DefaultValue(solution_s(0).GetValue("Repo Folder"), "") <> "" Then
-                            ApplicationHelper.ExportObjectSource(Me.m_service.GetTransaction, Me.m_service.GetLicense, "PAGE", pginfo_.Name, solution_s(0).GetValue("Repo Folder"))
+                        If InfoHelper.DefaultValue(solutions_(0).GetValue("Repo Folder"), "") <> "" Then
+                            ApplicationHelper.ExportObjectSource(Me.m_service.GetTransaction, Me.m_service.GetLicense, "PAGE", pginfo_.Name, solutions_(0).GetValue("Repo Folder"))
                         End If
                     End If
                 End If

@@ -46,14 +46,14 @@ Namespace Virtual.Pages
 
       ' PageRunAction matches the action by these same strings, so renaming an action here means
       ' renaming it there too.
-      Dim l_actmoveup As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move to Start", "mdi-chevron-double-up", True, True, "lineaction")
-      l_actmoveup.ServerAction = True
-      Dim l_actmovedown As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move Up", "mdi-chevron-up", True, True, "lineaction")
-      l_actmovedown.ServerAction = True
-      Dim l_actmoveup2 As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move Down", "mdi-chevron-down", True, True, "lineaction")
-      l_actmoveup2.ServerAction = True
-      Dim l_actmovedown2 As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move to End", "mdi-chevron-double-down", True, True, "lineaction")
-      l_actmovedown2.ServerAction = True
+      Dim l_actMoveToStart As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move to Start", "mdi-chevron-double-up", True, True, "lineaction")
+      l_actMoveToStart.ServerAction = True
+      Dim l_actMoveUp As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move Up", "mdi-chevron-up", True, True, "lineaction")
+      l_actMoveUp.ServerAction = True
+      Dim l_actMoveDown As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move Down", "mdi-chevron-down", True, True, "lineaction")
+      l_actMoveDown.ServerAction = True
+      Dim l_actMoveToEnd As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move to End", "mdi-chevron-double-down", True, True, "lineaction")
+      l_actMoveToEnd.ServerAction = True
 
       'Add fields
       BuiltinHelper.AddTextField(l_page, "Name", "Name", False, 200, "", "", False).Options = "primary"
@@ -75,12 +75,12 @@ Namespace Virtual.Pages
 
       Dim l_rec As RecordInfo = arg1_
       Dim l_action As PageActionInfo = arg2_
-      Dim l_query As PageFieldInfo
+      Dim l_field As PageFieldInfo
       Dim l_table As New Tables.Page(m_auth)
       Dim l_page As PageInfo
       ' Starts at 0 and tracks the index of the current field, so it must advance on every
       ' iteration that does not return.
-      Dim s_pos As Integer
+      Dim l_pos As Integer
 
       'Read subject page
       l_page = l_table.GetRecord(l_rec.GetValue("PageName"))
@@ -88,18 +88,18 @@ Namespace Virtual.Pages
       'Move up
       If l_action.Name = "Move Up" Then
 
-        For Each l_query In l_page.Fields
+        For Each l_field In l_page.Fields
           ' A field already at index 0 is left where it is, and the search goes on.
-          If l_query.Name = l_rec.GetValue("Name") And s_pos <> 0 Then
-            l_page.Fields.RemoveAt(s_pos)
+          If l_field.Name = l_rec.GetValue("Name") And l_pos <> 0 Then
+            l_page.Fields.RemoveAt(l_pos)
             ' Example: the field at index 3 is removed and reinserted at 2, swapping places with
             ' its former predecessor.
-            l_page.Fields.Insert(s_pos - 1, l_query)
+            l_page.Fields.Insert(l_pos - 1, l_field)
             ' Returning right after the change stops the For Each from continuing over the
             ' modified list.
             Return ""
           End If
-          s_pos = s_pos + 1
+          l_pos = l_pos + 1
         Next
 
 
@@ -108,15 +108,15 @@ Namespace Virtual.Pages
       'Move down
       If l_action.Name = "Move Down" Then
 
-        For Each l_query In l_page.Fields
+        For Each l_field In l_page.Fields
           ' Count is read before removal. With 5 fields, the field at index 3 is removed and
           ' reinserted at 4, the end of the 4-item list.
-          If l_query.Name = l_rec.GetValue("Name") And s_pos < l_page.Fields.Count - 1 Then
-            l_page.Fields.RemoveAt(s_pos)
-            l_page.Fields.Insert(s_pos + 1, l_query)
+          If l_field.Name = l_rec.GetValue("Name") And l_pos < l_page.Fields.Count - 1 Then
+            l_page.Fields.RemoveAt(l_pos)
+            l_page.Fields.Insert(l_pos + 1, l_field)
             Return ""
           End If
-          s_pos = s_pos + 1
+          l_pos = l_pos + 1
         Next
 
       End If
@@ -124,13 +124,13 @@ Namespace Virtual.Pages
       'Move to start
       If l_action.Name = "Move to Start" Then
 
-        For Each l_query In l_page.Fields
-          If l_query.Name = l_rec.GetValue("Name") And s_pos <> 0 Then
-            l_page.Fields.RemoveAt(s_pos)
-            l_page.Fields.Insert(0, l_query)
+        For Each l_field In l_page.Fields
+          If l_field.Name = l_rec.GetValue("Name") And l_pos <> 0 Then
+            l_page.Fields.RemoveAt(l_pos)
+            l_page.Fields.Insert(0, l_field)
             Return ""
           End If
-          s_pos = s_pos + 1
+          l_pos = l_pos + 1
         Next
 
       End If
@@ -138,15 +138,15 @@ Namespace Virtual.Pages
       'Move to end
       If l_action.Name = "Move to End" Then
 
-        For Each l_query In l_page.Fields
-          If l_query.Name = l_rec.GetValue("Name") And s_pos < l_page.Fields.Count - 1 Then
-            l_page.Fields.RemoveAt(s_pos)
+        For Each l_field In l_page.Fields
+          If l_field.Name = l_rec.GetValue("Name") And l_pos < l_page.Fields.Count - 1 Then
+            l_page.Fields.RemoveAt(l_pos)
             ' After removal, Add puts the field behind all others. A field already last matches no
             ' branch.
-            l_page.Fields.Add(l_query)
+            l_page.Fields.Add(l_field)
             Return ""
           End If
-          s_pos = s_pos + 1
+          l_pos = l_pos + 1
         Next
 
       End If

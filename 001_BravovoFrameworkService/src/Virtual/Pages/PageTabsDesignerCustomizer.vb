@@ -44,14 +44,14 @@ Namespace Virtual.Pages
       l_page.Options = "rowtemplate"
 
       ' These action names must match the strings PageRunAction compares against.
-      Dim l_actmoveup As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move to Start", "mdi-chevron-double-up", True, True, "lineaction")
-      l_actmoveup.ServerAction = True
-      Dim l_actmovedown As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move Up", "mdi-chevron-up", True, True, "lineaction")
-      l_actmovedown.ServerAction = True
-      Dim l_actmoveup2 As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move Down", "mdi-chevron-down", True, True, "lineaction")
-      l_actmoveup2.ServerAction = True
-      Dim l_actmovedown2 As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move to End", "mdi-chevron-double-down", True, True, "lineaction")
-      l_actmovedown2.ServerAction = True
+      Dim l_actMoveToStart As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move to Start", "mdi-chevron-double-up", True, True, "lineaction")
+      l_actMoveToStart.ServerAction = True
+      Dim l_actMoveUp As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move Up", "mdi-chevron-up", True, True, "lineaction")
+      l_actMoveUp.ServerAction = True
+      Dim l_actMoveDown As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move Down", "mdi-chevron-down", True, True, "lineaction")
+      l_actMoveDown.ServerAction = True
+      Dim l_actMoveToEnd As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move to End", "mdi-chevron-double-down", True, True, "lineaction")
+      l_actMoveToEnd.ServerAction = True
 
 
       'Add fields
@@ -69,12 +69,12 @@ Namespace Virtual.Pages
 
       Dim l_rec As RecordInfo = arg1_
       Dim l_action As PageActionInfo = arg2_
-      Dim l_query As PageTabInfo
+      Dim l_tab As PageTabInfo
       Dim l_table As New Tables.Page(m_auth)
       Dim l_page As PageInfo
       ' Holds the index of the current tab and must be incremented on each iteration that does not
       ' return.
-      Dim s_pos As Integer
+      Dim l_pos As Integer
 
       'Read subject page
       l_page = l_table.GetRecord(l_rec.GetValue("PageName"))
@@ -82,17 +82,17 @@ Namespace Virtual.Pages
       'Move up
       If l_action.Name = "Move Up" Then
 
-        For Each l_query In l_page.TabList
+        For Each l_tab In l_page.TabList
           ' The first tab cannot move up, so a match at index 0 is skipped.
-          If l_query.Name = l_rec.GetValue("Name") And s_pos <> 0 Then
-            l_page.TabList.RemoveAt(s_pos)
+          If l_tab.Name = l_rec.GetValue("Name") And l_pos <> 0 Then
+            l_page.TabList.RemoveAt(l_pos)
             ' Example: the tab at index 2 is removed and reinserted at 1, ahead of its former
             ' predecessor.
-            l_page.TabList.Insert(s_pos - 1, l_query)
+            l_page.TabList.Insert(l_pos - 1, l_tab)
             ' Leaving the loop at once means the For Each never continues over the changed list.
             Return ""
           End If
-          s_pos = s_pos + 1
+          l_pos = l_pos + 1
         Next
 
 
@@ -101,15 +101,15 @@ Namespace Virtual.Pages
       'Move down
       If l_action.Name = "Move Down" Then
 
-        For Each l_query In l_page.TabList
-          ' The last tab cannot move down. Count is taken before RemoveAt, so s_pos + 1 is still a
+        For Each l_tab In l_page.TabList
+          ' The last tab cannot move down. Count is taken before RemoveAt, so l_pos + 1 is still a
           ' valid insert index afterwards.
-          If l_query.Name = l_rec.GetValue("Name") And s_pos < l_page.TabList.Count - 1 Then
-            l_page.TabList.RemoveAt(s_pos)
-            l_page.TabList.Insert(s_pos + 1, l_query)
+          If l_tab.Name = l_rec.GetValue("Name") And l_pos < l_page.TabList.Count - 1 Then
+            l_page.TabList.RemoveAt(l_pos)
+            l_page.TabList.Insert(l_pos + 1, l_tab)
             Return ""
           End If
-          s_pos = s_pos + 1
+          l_pos = l_pos + 1
         Next
 
       End If
@@ -117,13 +117,13 @@ Namespace Virtual.Pages
       'Move to start
       If l_action.Name = "Move to Start" Then
 
-        For Each l_query In l_page.TabList
-          If l_query.Name = l_rec.GetValue("Name") And s_pos <> 0 Then
-            l_page.TabList.RemoveAt(s_pos)
-            l_page.TabList.Insert(0, l_query)
+        For Each l_tab In l_page.TabList
+          If l_tab.Name = l_rec.GetValue("Name") And l_pos <> 0 Then
+            l_page.TabList.RemoveAt(l_pos)
+            l_page.TabList.Insert(0, l_tab)
             Return ""
           End If
-          s_pos = s_pos + 1
+          l_pos = l_pos + 1
         Next
 
       End If
@@ -131,14 +131,14 @@ Namespace Virtual.Pages
       'Move to end
       If l_action.Name = "Move to End" Then
 
-        For Each l_query In l_page.TabList
-          If l_query.Name = l_rec.GetValue("Name") And s_pos < l_page.TabList.Count - 1 Then
-            l_page.TabList.RemoveAt(s_pos)
+        For Each l_tab In l_page.TabList
+          If l_tab.Name = l_rec.GetValue("Name") And l_pos < l_page.TabList.Count - 1 Then
+            l_page.TabList.RemoveAt(l_pos)
             ' Add appends the removed tab behind all the others.
-            l_page.TabList.Add(l_query)
+            l_page.TabList.Add(l_tab)
             Return ""
           End If
-          s_pos = s_pos + 1
+          l_pos = l_pos + 1
         Next
 
       End If

@@ -59,14 +59,14 @@ Namespace Virtual.Pages
       l_page.AddAction(l_delfield)
 
       ' PageRunAction compares l_action.Name to these exact strings.
-      Dim l_actmove1 As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move to Start", "mdi-chevron-double-up", True, True, "lineaction")
-      l_actmove1.ServerAction = True
-      Dim l_actmove2 As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move Up", "mdi-chevron-up", True, True, "lineaction")
-      l_actmove2.ServerAction = True
-      Dim l_actmove3 As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move Down", "mdi-chevron-down", True, True, "lineaction")
-      l_actmove3.ServerAction = True
-      Dim l_actmove4 As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move to End", "mdi-chevron-double-down", True, True, "lineaction")
-      l_actmove4.ServerAction = True
+      Dim l_actMoveToStart As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move to Start", "mdi-chevron-double-up", True, True, "lineaction")
+      l_actMoveToStart.ServerAction = True
+      Dim l_actMoveUp As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move Up", "mdi-chevron-up", True, True, "lineaction")
+      l_actMoveUp.ServerAction = True
+      Dim l_actMoveDown As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move Down", "mdi-chevron-down", True, True, "lineaction")
+      l_actMoveDown.ServerAction = True
+      Dim l_actMoveToEnd As PageActionInfo = BuiltinHelper.AddCustomAction(l_page, "Move to End", "mdi-chevron-double-down", True, True, "lineaction")
+      l_actMoveToEnd.ServerAction = True
 
       'Add fields
       BuiltinHelper.AddTextField(l_page, "Name", "Name", True, 200, "", "", False).Options = "primary"
@@ -87,12 +87,12 @@ Namespace Virtual.Pages
 
       Dim l_rec As RecordInfo = arg1_
       Dim l_action As PageActionInfo = arg2_
-      Dim l_query As PageFieldInfo
+      Dim l_field As PageFieldInfo
       Dim l_table As New Tables.Page(m_auth)
       Dim l_page As PageInfo
       ' Index of the current column. It starts at 0 and advances on every iteration that does not
       ' return.
-      Dim s_pos As Integer
+      Dim l_pos As Integer
 
       'Read subject page
       l_page = l_table.GetRecord(l_rec.GetValue("PageName"))
@@ -100,18 +100,18 @@ Namespace Virtual.Pages
       'Move up
       If l_action.Name = "Move Up" Then
 
-        For Each l_query In l_page.Fields
+        For Each l_field In l_page.Fields
           ' A column already first is not moved by Move Up or Move to Start.
-          If l_query.Name = l_rec.GetValue("Name") And s_pos <> 0 Then
-            l_page.Fields.RemoveAt(s_pos)
+          If l_field.Name = l_rec.GetValue("Name") And l_pos <> 0 Then
+            l_page.Fields.RemoveAt(l_pos)
             ' Example: the column at index 4 is removed and reinserted at 3, ahead of its former
             ' predecessor.
-            l_page.Fields.Insert(s_pos - 1, l_query)
+            l_page.Fields.Insert(l_pos - 1, l_field)
             ' Returning straight after RemoveAt and Insert keeps the For Each from stepping
             ' through the changed list.
             Return ""
           End If
-          s_pos = s_pos + 1
+          l_pos = l_pos + 1
         Next
 
 
@@ -120,15 +120,15 @@ Namespace Virtual.Pages
       'Move down
       If l_action.Name = "Move Down" Then
 
-        For Each l_query In l_page.Fields
+        For Each l_field In l_page.Fields
           ' The bound uses Count before removal. With 6 columns, index 4 is removed and reinserted
           ' at 5, which becomes the last slot of the 5-item list.
-          If l_query.Name = l_rec.GetValue("Name") And s_pos < l_page.Fields.Count - 1 Then
-            l_page.Fields.RemoveAt(s_pos)
-            l_page.Fields.Insert(s_pos + 1, l_query)
+          If l_field.Name = l_rec.GetValue("Name") And l_pos < l_page.Fields.Count - 1 Then
+            l_page.Fields.RemoveAt(l_pos)
+            l_page.Fields.Insert(l_pos + 1, l_field)
             Return ""
           End If
-          s_pos = s_pos + 1
+          l_pos = l_pos + 1
         Next
 
       End If
@@ -136,13 +136,13 @@ Namespace Virtual.Pages
       'Move to start
       If l_action.Name = "Move to Start" Then
 
-        For Each l_query In l_page.Fields
-          If l_query.Name = l_rec.GetValue("Name") And s_pos <> 0 Then
-            l_page.Fields.RemoveAt(s_pos)
-            l_page.Fields.Insert(0, l_query)
+        For Each l_field In l_page.Fields
+          If l_field.Name = l_rec.GetValue("Name") And l_pos <> 0 Then
+            l_page.Fields.RemoveAt(l_pos)
+            l_page.Fields.Insert(0, l_field)
             Return ""
           End If
-          s_pos = s_pos + 1
+          l_pos = l_pos + 1
         Next
 
       End If
@@ -150,15 +150,15 @@ Namespace Virtual.Pages
       'Move to end
       If l_action.Name = "Move to End" Then
 
-        For Each l_query In l_page.Fields
-          If l_query.Name = l_rec.GetValue("Name") And s_pos < l_page.Fields.Count - 1 Then
-            l_page.Fields.RemoveAt(s_pos)
+        For Each l_field In l_page.Fields
+          If l_field.Name = l_rec.GetValue("Name") And l_pos < l_page.Fields.Count - 1 Then
+            l_page.Fields.RemoveAt(l_pos)
             ' Add places the removed column behind the rest. A column already last never reaches
             ' this branch.
-            l_page.Fields.Add(l_query)
+            l_page.Fields.Add(l_field)
             Return ""
           End If
-          s_pos = s_pos + 1
+          l_pos = l_pos + 1
         Next
 
       End If

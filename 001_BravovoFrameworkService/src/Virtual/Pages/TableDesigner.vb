@@ -54,8 +54,8 @@ Private Function PageFetch() As PageInfo
   xActionSC.ServerAction = True
   ' This runs after the server save, so the card closes only once saving has returned.
   xActionSC.ActionCode = "Application.RunNext(viewer.Close);"
-  Dim xAction4 As PageActionInfo = BuiltinHelper.AddCustomAction(xPage, "Save Table (no keys)", "mdi-content-save", False, True, "")
-  xAction4.ServerAction = True
+  Dim xActionNoKeys As PageActionInfo = BuiltinHelper.AddCustomAction(xPage, "Save Table (no keys)", "mdi-content-save", False, True, "")
+  xActionNoKeys.ServerAction = True
   ' Client-only action: it has no ServerAction, and Reload is off so the open card is not fetched
   ' again.
   Dim xActionCode As PageActionInfo = BuiltinHelper.AddCustomAction(xPage, "Edit Code", "mdi-language-javascript", False, True, "")
