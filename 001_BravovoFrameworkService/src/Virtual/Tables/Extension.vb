@@ -43,7 +43,7 @@ Public Class Extension
         Dim filter_ As String = arg1_
         Dim ret_ As New List(Of RecordInfo)
         Try
-            Dim loaded_list_ As Collection = Globals.GlobalWebSession(9)
+            Dim loaded_list_ As Collection = Globals.GlobalWebSession(S_OBJECTS.G_EXTEND)
             Dim full_ = Me.TableFetch
 
             ' Collection items are indexed from 1, so the loop runs from 1 to Count.

@@ -43,7 +43,7 @@ Public Class FailedLogin
     Private Function RecordSet() As List(Of RecordInfo)
         Dim ret_ As New List(Of RecordInfo)
         Dim full_ = Me.TableFetch
-        Dim list_ As Collection = Globals.GlobalWebSession(5)
+        Dim list_ As Collection = Globals.GlobalWebSession(G_OBJECTS.FAILEDLOGIN)
         ' Every item in the collection must be a FailedLoginInfo, or the loop fails.
         For Each failed_ As FailedLoginInfo In list_
             Dim r_ As New RecordInfo("VT$FailedLogin: " & failed_.Username)
@@ -64,7 +64,7 @@ Public Class FailedLogin
     Private Function RecordDelete(ByVal arg1_ As Object) As Boolean
         Dim changes_ As RecordSetInfo = CType(arg1_, RecordSetInfo)
         Dim username_ As String = changes_.GetValue("Username")
-        Dim list_ As Collection = Globals.GlobalWebSession(5)
+        Dim list_ As Collection = Globals.GlobalWebSession(G_OBJECTS.FAILEDLOGIN)
         ' Contains and Remove on a Collection look up by key, so entries must be stored with the
         ' username as their key. An unknown username is ignored, and the delete still returns
         ' True.

@@ -53,7 +53,7 @@ Public Class FileInfo
 
         ' Every entry in this session collection becomes one record. Each entry is an object array
         ' whose first element is an ApplicationFileInfo.
-        Dim col As Collection = Globals.GlobalWebSession(6)
+        Dim col As Collection = Globals.GlobalWebSession(G_OBJECTS.DOWNLOADS)
         For Each item As Object() In col
             Dim d As ApplicationFileInfo = item(0)
             Dim rec As New RecordInfo("VT$FileInfo: " & d.Name)

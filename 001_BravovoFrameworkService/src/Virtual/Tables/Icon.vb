@@ -60,7 +60,7 @@ Public Class Icon
         searchFilter = searchFilter.Replace("*", "")
 
         Dim imgName As String
-        For Each value As String In GlobalWebSession(7)
+        For Each value As String In GlobalWebSession(WebSessionItem.ACTION_ICON_NAMES)
             imgName = value
             ' The filter must be at least three characters and appear in the image name. An empty
             ' or short search therefore returns no rows, which stops the full image set being
