@@ -100,88 +100,88 @@ Public Class Columns
         'Creo la collection x il set record
         Dim records As New List(Of RecordInfo)
 
-        Dim fn As String = InfoHelper.GetFilter("Name", sfilter)
-        Dim fc As String = InfoHelper.GetFilter("Caption", sfilter)
+        Dim nameFilter As String = InfoHelper.GetFilter("Name", sfilter)
+        Dim captionFilter As String = InfoHelper.GetFilter("Caption", sfilter)
 
         Dim t As New Table(m_auth)
         ' Every record comes from the single table named by the TableName filter.
-        Dim rec As TableInfo = t.GetRecord(InfoHelper.GetFilter("TableName", sfilter))
+        Dim sourceTable As TableInfo = t.GetRecord(InfoHelper.GetFilter("TableName", sfilter))
         Dim col As ColumnInfo
-        For Each col In rec.Columns
+        For Each col In sourceTable.Columns
             'Primo filtro x Name
-            If fn <> "" And col.Name <> fn Then Continue For
+            If nameFilter <> "" And col.Name <> nameFilter Then Continue For
             ' Only the exact filter "<>DO NOT USE" on Caption is honoured. Any other Caption
             ' filter is ignored.
-            If fc = "<>DO NOT USE" And col.Caption = "DO NOT USE" Then Continue For
+            If captionFilter = "<>DO NOT USE" And col.Caption = "DO NOT USE" Then Continue For
             'Creo il record
-            Dim rr As New RecordInfo("VT$Columns: " & rec.Name & "," & col.Name)
-            rr.NewRecord = False
-            BuiltinHelper.AddValue(rr, tbl, "Name", col.Name)
+            Dim record As New RecordInfo("VT$Columns: " & sourceTable.Name & "," & col.Name)
+            record.NewRecord = False
+            BuiltinHelper.AddValue(record, tbl, "Name", col.Name)
             'Tipo
-            BuiltinHelper.AddValue(rr, tbl, "Type", col.Type)
+            BuiltinHelper.AddValue(record, tbl, "Type", col.Type)
             'Size (mette il size solo sul tipo x cui ha senso)
-            Dim SS As String = ""
+            Dim size As String = ""
             ' Size is shown only for the sized types and is blank for the rest. Integer.Parse
             ' throws if a sized column's Size is not integer text.
             If InfoHelper.TextIn("Blob,Char,Code,Text", col.Type, ",", False) Then
-                SS = Integer.Parse(col.Size)
+                size = Integer.Parse(col.Size)
             End If
-            BuiltinHelper.AddValue(rr, tbl, "Size", SS)
+            BuiltinHelper.AddValue(record, tbl, "Size", size)
 
 
-            BuiltinHelper.AddValue(rr, tbl, "DecimalPlaces", col.DecimalPlaces)
-            BuiltinHelper.AddValue(rr, tbl, "PrimaryKey", col.PrimaryKey)
-            BuiltinHelper.AddValue(rr, tbl, "Modified", col.Modified)
-            BuiltinHelper.AddValue(rr, tbl, "XName", col.XName)
+            BuiltinHelper.AddValue(record, tbl, "DecimalPlaces", col.DecimalPlaces)
+            BuiltinHelper.AddValue(record, tbl, "PrimaryKey", col.PrimaryKey)
+            BuiltinHelper.AddValue(record, tbl, "Modified", col.Modified)
+            BuiltinHelper.AddValue(record, tbl, "XName", col.XName)
 
-            BuiltinHelper.AddValue(rr, tbl, "Caption", col.Caption)
-            BuiltinHelper.AddValue(rr, tbl, "OptionString", col.OptionString)
-            BuiltinHelper.AddValue(rr, tbl, "OptionCaption", col.OptionCaption)
-            BuiltinHelper.AddValue(rr, tbl, "LookupTable", col.LookupTable)
-            BuiltinHelper.AddValue(rr, tbl, "LookupField", col.LookupField)
-            BuiltinHelper.AddValue(rr, tbl, "LookupCategoryField", col.LookupCategoryField)
-            BuiltinHelper.AddValue(rr, tbl, "LookupDisplayField", col.LookupDisplayField)
-            BuiltinHelper.AddValue(rr, tbl, "LookupFilters", col.LookupFilters)
-            BuiltinHelper.AddValue(rr, tbl, "LookupColumns", col.LookupColumns)
-            BuiltinHelper.AddValue(rr, tbl, "LookupColumnCaptions", col.LookupColumnCaptions)
-            BuiltinHelper.AddValue(rr, tbl, "LookupAdvanced", col.LookupAdvanced)
+            BuiltinHelper.AddValue(record, tbl, "Caption", col.Caption)
+            BuiltinHelper.AddValue(record, tbl, "OptionString", col.OptionString)
+            BuiltinHelper.AddValue(record, tbl, "OptionCaption", col.OptionCaption)
+            BuiltinHelper.AddValue(record, tbl, "LookupTable", col.LookupTable)
+            BuiltinHelper.AddValue(record, tbl, "LookupField", col.LookupField)
+            BuiltinHelper.AddValue(record, tbl, "LookupCategoryField", col.LookupCategoryField)
+            BuiltinHelper.AddValue(record, tbl, "LookupDisplayField", col.LookupDisplayField)
+            BuiltinHelper.AddValue(record, tbl, "LookupFilters", col.LookupFilters)
+            BuiltinHelper.AddValue(record, tbl, "LookupColumns", col.LookupColumns)
+            BuiltinHelper.AddValue(record, tbl, "LookupColumnCaptions", col.LookupColumnCaptions)
+            BuiltinHelper.AddValue(record, tbl, "LookupAdvanced", col.LookupAdvanced)
 
-            BuiltinHelper.AddValue(rr, tbl, "Encrypt", col.Encrypt)
+            BuiltinHelper.AddValue(record, tbl, "Encrypt", col.Encrypt)
 
 
-            BuiltinHelper.AddValue(rr, tbl, "ValidateCode", col.ValidateCode)
-            BuiltinHelper.AddValue(rr, tbl, "FlowField", col.FlowField)
+            BuiltinHelper.AddValue(record, tbl, "ValidateCode", col.ValidateCode)
+            BuiltinHelper.AddValue(record, tbl, "FlowField", col.FlowField)
 
-            BuiltinHelper.AddValue(rr, tbl, "Identity", col.Identity)
+            BuiltinHelper.AddValue(record, tbl, "Identity", col.Identity)
 
-            BuiltinHelper.AddValue(rr, tbl, "Formula", col.Formula)
-            BuiltinHelper.AddValue(rr, tbl, "Small", col.Small)
-            BuiltinHelper.AddValue(rr, tbl, "Calculated", col.Calculated)
-            BuiltinHelper.AddValue(rr, tbl, "FlowFilter", col.FlowFilter)
-            BuiltinHelper.AddValue(rr, tbl, "Options", col.Options)
-            BuiltinHelper.AddValue(rr, tbl, "InitValue", col.InitValue)
+            BuiltinHelper.AddValue(record, tbl, "Formula", col.Formula)
+            BuiltinHelper.AddValue(record, tbl, "Small", col.Small)
+            BuiltinHelper.AddValue(record, tbl, "Calculated", col.Calculated)
+            BuiltinHelper.AddValue(record, tbl, "FlowFilter", col.FlowFilter)
+            BuiltinHelper.AddValue(record, tbl, "Options", col.Options)
+            BuiltinHelper.AddValue(record, tbl, "InitValue", col.InitValue)
             'Composizione del campo Key
-            Dim KK As String = ""
+            Dim keyIcon As String = ""
             ' Only the first table key counts as the primary key. A primary-key column gets the
             ' key icon even when it also has a lookup.
-            If rec IsNot Nothing AndAlso rec.TableKeys.Count > 0 Then
+            If sourceTable IsNot Nothing AndAlso sourceTable.TableKeys.Count > 0 Then
                 ' Commas on both ends keep partial names from matching. Key "No,CodeX" becomes
                 ' ",No,CodeX,", which does not contain ",Code,".
-                If ("," & rec.TableKeys(0).Columns & ",").ToString.Contains("," & col.Name & ",") Then
+                If ("," & sourceTable.TableKeys(0).Columns & ",").ToString.Contains("," & col.Name & ",") Then
                     'è un campo della chiave primaria
-                    KK = "<i class='mdi mdi-key' style='font-size: 15px'></i>"
+                    keyIcon = "<i class='mdi mdi-key' style='font-size: 15px'></i>"
                 ElseIf col.LookupTable <> "" Then
                     'Lookup Field
-                    KK = "<i class='mdi mdi-key-change' style='font-size: 15px'></i>"
+                    keyIcon = "<i class='mdi mdi-key-change' style='font-size: 15px'></i>"
                 End If
 
             End If
-            BuiltinHelper.AddValue(rr, tbl, "TableName", rec.Name)
-            BuiltinHelper.AddValue(rr, tbl, "Key", KK)
+            BuiltinHelper.AddValue(record, tbl, "TableName", sourceTable.Name)
+            BuiltinHelper.AddValue(record, tbl, "Key", keyIcon)
             ' True whenever LookupTable is not empty, the same test that picks the lookup icon.
-            BuiltinHelper.AddValue(rr, tbl, "Lookup", col.LookupTable <> "")
+            BuiltinHelper.AddValue(record, tbl, "Lookup", col.LookupTable <> "")
             'Add to List
-            records.Add(rr)
+            records.Add(record)
         Next
         Return records
     End Function
@@ -195,12 +195,12 @@ Public Class Columns
         InfoHelper.CheckProtected(rec.GetValue("Name"))
         col.Name = rec.GetValue("Name")
         col.Type = rec.GetValue("Type")
-        Dim S As String = rec.GetValue("Size")
+        Dim size As String = rec.GetValue("Size")
         ' An empty Size is stored as 0.
-        If S = "" Then S = "0"
+        If size = "" Then size = "0"
         ' Columns(2) picks a field definition by position, so reordering the fields in TableFetch
         ' changes which definition is used here.
-        col.Size = BuiltinHelper.ProcessValue(TableColumns.Columns(2), S)
+        col.Size = BuiltinHelper.ProcessValue(TableColumns.Columns(2), size)
         col.DecimalPlaces = rec.GetValue("DecimalPlaces")
         col.PrimaryKey = rec.GetValue("PrimaryKey")
         col.Modified = rec.GetValue("Modified")
@@ -260,13 +260,13 @@ Public Class Columns
         Dim t As New Table(m_auth)
         Dim tbl As TableInfo = t.GetRecord(InfoHelper.GetFilter("TableName", rec.View))
         Dim col As ColumnInfo
-        Dim ncol As String = InfoHelper.GetFilter("Name", rec.View)
-        If ncol = "" Then
+        Dim nameFilter As String = InfoHelper.GetFilter("Name", rec.View)
+        If nameFilter = "" Then
             ' The Caption filter leaves the unused columns out of the list that Position counts in.
-            Dim fc As String = InfoHelper.GetFilter("Caption", rec.View)
-            col = tbl.Columns.Where(Function(c) Not (fc = "<>DO NOT USE" And c.Caption = "DO NOT USE")).ElementAt(rec.Position)
+            Dim captionFilter As String = InfoHelper.GetFilter("Caption", rec.View)
+            col = tbl.Columns.Where(Function(c) Not (captionFilter = "<>DO NOT USE" And c.Caption = "DO NOT USE")).ElementAt(rec.Position)
         Else
-            col = tbl.Column(ncol)
+            col = tbl.Column(nameFilter)
         End If
         UpdateColumn(col, rec)
         Return True
@@ -280,9 +280,9 @@ Public Class Columns
         Dim t As New Table(m_auth)
         Dim tbl As TableInfo = t.GetRecord(InfoHelper.GetFilter("TableName", rec.View))
 
-        Dim fn As String = InfoHelper.GetFilter("Name", rec.View)
-        Dim fc As String = InfoHelper.GetFilter("Caption", rec.View)
-        Dim col As ColumnInfo = tbl.Columns.Where(Function(c) Not (fn <> "" And c.Name <> fn) And Not (fc = "<>DO NOT USE" And c.Caption = "DO NOT USE")).ElementAt(rec.Position)
+        Dim nameFilter As String = InfoHelper.GetFilter("Name", rec.View)
+        Dim captionFilter As String = InfoHelper.GetFilter("Caption", rec.View)
+        Dim col As ColumnInfo = tbl.Columns.Where(Function(c) Not (nameFilter <> "" And c.Name <> nameFilter) And Not (captionFilter = "<>DO NOT USE" And c.Caption = "DO NOT USE")).ElementAt(rec.Position)
         InfoHelper.DeleteElementAt(Of ColumnInfo)(tbl.Columns, Array.IndexOf(tbl.Columns, col))
         Return True
     End Function

@@ -53,17 +53,17 @@ Public Class FileInfo
 
         ' Every entry in this session collection becomes one record. Each entry is an object array
         ' whose first element is an ApplicationFileInfo.
-        Dim col As Collection = Globals.GlobalWebSession(G_OBJECTS.DOWNLOADS)
-        For Each item As Object() In col
-            Dim d As ApplicationFileInfo = item(0)
-            Dim rec As New RecordInfo("VT$FileInfo: " & d.Name)
+        Dim files As Collection = Globals.GlobalWebSession(G_OBJECTS.DOWNLOADS)
+        For Each item As Object() In files
+            Dim appFile As ApplicationFileInfo = item(0)
+            Dim rec As New RecordInfo("VT$FileInfo: " & appFile.Name)
             rec.NewRecord = False
-            BuiltinHelper.AddValue(rec, tbl, "Name", d.Name)
+            BuiltinHelper.AddValue(rec, tbl, "Name", appFile.Name)
             ' Size is the file's Length.
-            BuiltinHelper.AddValue(rec, tbl, "Size", d.Length)
-            BuiltinHelper.AddValue(rec, tbl, "Expires", d.Expires)
+            BuiltinHelper.AddValue(rec, tbl, "Size", appFile.Length)
+            BuiltinHelper.AddValue(rec, tbl, "Expires", appFile.Expires)
             ' Type carries the file's MIME type as stored.
-            BuiltinHelper.AddValue(rec, tbl, "Type", d.MimeType)
+            BuiltinHelper.AddValue(rec, tbl, "Type", appFile.MimeType)
             records.Add(rec)
         Next
         Return records

@@ -36,43 +36,43 @@ Namespace Virtual.Tables
 
 
         Private Function TableFetch() As TableInfo
-            Dim tab_ As New TableInfo
+            Dim tbl_ As New TableInfo
 
-            tab_.Name = "VT$Page"
-            tab_.LicensePart = "00002"
-            tab_.TableKeys.Add(New TableKeyInfo("Name"))
+            tbl_.Name = "VT$Page"
+            tbl_.LicensePart = "00002"
+            tbl_.TableKeys.Add(New TableKeyInfo("Name"))
 
-            AddTextField(tab_, "Name", "Name")
-            AddTextField(tab_, "Caption", "Caption")
-            AddTextField(tab_, "SourceID", "Source ID", "", "ID,Name", "ID,Name", "Name", "SORTING(Name) WHERE(Type=CONST(TABL))", "Xpress Object")
-            AddTextField(tab_, "LicensePart", "License Part", "", "Name", "Name", "ID", "", "VT$DevLicensePartInfo", "Name")
-            AddOptionField(tab_, "Type", "Type", "List,Card")
-            AddTextField(tab_, "PageView", "View").Options = "SkipSanitze"
+            AddTextField(tbl_, "Name", "Name")
+            AddTextField(tbl_, "Caption", "Caption")
+            AddTextField(tbl_, "SourceID", "Source ID", "", "ID,Name", "ID,Name", "Name", "SORTING(Name) WHERE(Type=CONST(TABL))", "Xpress Object")
+            AddTextField(tbl_, "LicensePart", "License Part", "", "Name", "Name", "ID", "", "VT$DevLicensePartInfo", "Name")
+            AddOptionField(tbl_, "Type", "Type", "List,Card")
+            AddTextField(tbl_, "PageView", "View").Options = "SkipSanitze"
 
-            AddBooleanField(tab_, "InsertAllowed", "Insert allowed")
-            AddBooleanField(tab_, "DeleteAllowed", "Delete allowed")
-            AddBooleanField(tab_, "ShowFilters", "Show Filters")
-            AddBooleanField(tab_, "ShowSorting", "Show Sorting")
-            AddBooleanField(tab_, "RunFunctionOnCancel", "Run Function on Cancel")
-            AddBooleanField(tab_, "RunDblClickOnNew", "Run Double Click on New")
-            AddBooleanField(tab_, "SkipRecordLoad", "Skip Record Load")
-            AddBooleanField(tab_, "AllowExternal", "Allow External")
-            AddBooleanField(tab_, "NoCache", "No Cache")
-            AddBooleanField(tab_, "GlobalCache", "Global Cache")
+            AddBooleanField(tbl_, "InsertAllowed", "Insert allowed")
+            AddBooleanField(tbl_, "DeleteAllowed", "Delete allowed")
+            AddBooleanField(tbl_, "ShowFilters", "Show Filters")
+            AddBooleanField(tbl_, "ShowSorting", "Show Sorting")
+            AddBooleanField(tbl_, "RunFunctionOnCancel", "Run Function on Cancel")
+            AddBooleanField(tbl_, "RunDblClickOnNew", "Run Double Click on New")
+            AddBooleanField(tbl_, "SkipRecordLoad", "Skip Record Load")
+            AddBooleanField(tbl_, "AllowExternal", "Allow External")
+            AddBooleanField(tbl_, "NoCache", "No Cache")
+            AddBooleanField(tbl_, "GlobalCache", "Global Cache")
 
-            AddTextField(tab_, "Icon", "Icon", "", "Image,Name", "Image,Name", "Name", "WHERE(Name=FILTER(*%term*))", ApplicationHelper.IconTableName)
-            AddBooleanField(tab_, "AvailableOffline", "Available Offline")
-            AddTextField(tab_, "CustomControl", "Custom Control", "", "Name", "Name", "Name", "", "VT$CustomControl").Options = "anyvalue"
-            AddTextField(tab_, "Options", "Options").Options = "SkipSanitze"
+            AddTextField(tbl_, "Icon", "Icon", "", "Image,Name", "Image,Name", "Name", "WHERE(Name=FILTER(*%term*))", ApplicationHelper.IconTableName)
+            AddBooleanField(tbl_, "AvailableOffline", "Available Offline")
+            AddTextField(tbl_, "CustomControl", "Custom Control", "", "Name", "Name", "Name", "", "VT$CustomControl").Options = "anyvalue"
+            AddTextField(tbl_, "Options", "Options").Options = "SkipSanitze"
 
-            AddTextField(tab_, "FF$LicensePart", "FF$LicensePart")
-            AddBigTextField(tab_, "FilterFields", "Filter Fields", "", "Caption", "Caption", "Name", "WHERE(TableName=FIELD(SourceID))", "VT$Columns").Options = "anyvalue"
-            AddBigTextField(tab_, "GroupFields", "Group Fields", "", "Caption", "Caption", "Name", "WHERE(TableName=FIELD(SourceID))", "VT$Columns").Options = "anyvalue"
-            AddBigTextField(tab_, "SortFields", "Sorting Fields", "", "Caption", "Caption", "Name", "WHERE(TableName=FIELD(SourceID))", "VT$Columns").Options = "anyvalue"
-            AddBooleanField(tab_, "OnOpen", "On Open")
-            AddBooleanField(tab_, "OnClose", "On Close")
+            AddTextField(tbl_, "FF$LicensePart", "FF$LicensePart")
+            AddBigTextField(tbl_, "FilterFields", "Filter Fields", "", "Caption", "Caption", "Name", "WHERE(TableName=FIELD(SourceID))", "VT$Columns").Options = "anyvalue"
+            AddBigTextField(tbl_, "GroupFields", "Group Fields", "", "Caption", "Caption", "Name", "WHERE(TableName=FIELD(SourceID))", "VT$Columns").Options = "anyvalue"
+            AddBigTextField(tbl_, "SortFields", "Sorting Fields", "", "Caption", "Caption", "Name", "WHERE(TableName=FIELD(SourceID))", "VT$Columns").Options = "anyvalue"
+            AddBooleanField(tbl_, "OnOpen", "On Open")
+            AddBooleanField(tbl_, "OnClose", "On Close")
 
-            Return tab_
+            Return tbl_
 
         End Function
 
@@ -88,7 +88,7 @@ Namespace Virtual.Tables
             Dim vp_ As PageInfo
             Dim rec_ As RecordInfo
             Dim lic_ As LicenseInfo
-            Dim tab_ As TableInfo
+            Dim tbl_ As TableInfo
             Dim partstr_ As String
 
             '// Run RecordSet for this record
@@ -103,43 +103,43 @@ Namespace Virtual.Tables
 
             '// Add Values to Record
             lic_ = m_service.GetLicense
-            tab_ = TableFetch()
-            BuiltinHelper.AddValue(rec_, tab_, "Name", vp_.Name)
-            BuiltinHelper.AddValue(rec_, tab_, "Caption", vp_.Caption)
-            BuiltinHelper.AddValue(rec_, tab_, "SourceID", vp_.SourceID)
-            BuiltinHelper.AddValue(rec_, tab_, "LicensePart", vp_.LicensePart)
-            BuiltinHelper.AddValue(rec_, tab_, "Type", vp_.Type)
-            BuiltinHelper.AddValue(rec_, tab_, "PageView", vp_.View)
-            BuiltinHelper.AddValue(rec_, tab_, "InsertAllowed", vp_.InsertAllowed)
-            BuiltinHelper.AddValue(rec_, tab_, "DeleteAllowed", vp_.DeleteAllowed)
-            BuiltinHelper.AddValue(rec_, tab_, "ShowFilters", vp_.ShowFilters)
-            BuiltinHelper.AddValue(rec_, tab_, "ShowSorting", vp_.ShowSorting)
-            BuiltinHelper.AddValue(rec_, tab_, "RunFunctionOnCancel", vp_.RunFunctionOnCancel)
-            BuiltinHelper.AddValue(rec_, tab_, "RunDblClickOnNew", vp_.RunDblClickOnNew)
-            BuiltinHelper.AddValue(rec_, tab_, "SkipRecordLoad", vp_.SkipRecordLoad)
-            BuiltinHelper.AddValue(rec_, tab_, "AllowExternal", vp_.AllowExternal)
-            BuiltinHelper.AddValue(rec_, tab_, "NoCache", vp_.NoCache)
-            BuiltinHelper.AddValue(rec_, tab_, "GlobalCache", vp_.GlobalCache)
-            BuiltinHelper.AddValue(rec_, tab_, "Icon", vp_.Icon)
-            BuiltinHelper.AddValue(rec_, tab_, "AvailableOffline", vp_.AvailableOffline)
-            BuiltinHelper.AddValue(rec_, tab_, "CustomControl", vp_.CustomControl)
+            tbl_ = TableFetch()
+            BuiltinHelper.AddValue(rec_, tbl_, "Name", vp_.Name)
+            BuiltinHelper.AddValue(rec_, tbl_, "Caption", vp_.Caption)
+            BuiltinHelper.AddValue(rec_, tbl_, "SourceID", vp_.SourceID)
+            BuiltinHelper.AddValue(rec_, tbl_, "LicensePart", vp_.LicensePart)
+            BuiltinHelper.AddValue(rec_, tbl_, "Type", vp_.Type)
+            BuiltinHelper.AddValue(rec_, tbl_, "PageView", vp_.View)
+            BuiltinHelper.AddValue(rec_, tbl_, "InsertAllowed", vp_.InsertAllowed)
+            BuiltinHelper.AddValue(rec_, tbl_, "DeleteAllowed", vp_.DeleteAllowed)
+            BuiltinHelper.AddValue(rec_, tbl_, "ShowFilters", vp_.ShowFilters)
+            BuiltinHelper.AddValue(rec_, tbl_, "ShowSorting", vp_.ShowSorting)
+            BuiltinHelper.AddValue(rec_, tbl_, "RunFunctionOnCancel", vp_.RunFunctionOnCancel)
+            BuiltinHelper.AddValue(rec_, tbl_, "RunDblClickOnNew", vp_.RunDblClickOnNew)
+            BuiltinHelper.AddValue(rec_, tbl_, "SkipRecordLoad", vp_.SkipRecordLoad)
+            BuiltinHelper.AddValue(rec_, tbl_, "AllowExternal", vp_.AllowExternal)
+            BuiltinHelper.AddValue(rec_, tbl_, "NoCache", vp_.NoCache)
+            BuiltinHelper.AddValue(rec_, tbl_, "GlobalCache", vp_.GlobalCache)
+            BuiltinHelper.AddValue(rec_, tbl_, "Icon", vp_.Icon)
+            BuiltinHelper.AddValue(rec_, tbl_, "AvailableOffline", vp_.AvailableOffline)
+            BuiltinHelper.AddValue(rec_, tbl_, "CustomControl", vp_.CustomControl)
 
             '// Options Field - get back the raw options
-            BuiltinHelper.AddValue(rec_, tab_, "Options", vp_.Options)
+            BuiltinHelper.AddValue(rec_, tbl_, "Options", vp_.Options)
 
             '// FLOWFIELDS
             partstr_ = ""
             If Not lic_.GetPart(vp_.LicensePart, False) Is Nothing Then partstr_ = lic_.GetPart(vp_.LicensePart, False).Name
-            BuiltinHelper.AddValue(rec_, tab_, "FF$LicensePart", partstr_)
+            BuiltinHelper.AddValue(rec_, tbl_, "FF$LicensePart", partstr_)
 
             '// Custom Code
-            BuiltinHelper.AddValue(rec_, tab_, "OnOpen", Not vp_.OpenAction Is Nothing)
-            BuiltinHelper.AddValue(rec_, tab_, "OnClose", Not vp_.CloseAction Is Nothing)
+            BuiltinHelper.AddValue(rec_, tbl_, "OnOpen", Not vp_.OpenAction Is Nothing)
+            BuiltinHelper.AddValue(rec_, tbl_, "OnClose", Not vp_.CloseAction Is Nothing)
 
             '// Get the filter, group, and sorting fields
-            BuiltinHelper.AddValue(rec_, tab_, "FilterFields", vp_.GetOption("filtercolumns"))
-            BuiltinHelper.AddValue(rec_, tab_, "GroupFields", vp_.GetOption("groupfields"))
-            BuiltinHelper.AddValue(rec_, tab_, "SortFields", vp_.GetOption("sortingfields"))
+            BuiltinHelper.AddValue(rec_, tbl_, "FilterFields", vp_.GetOption("filtercolumns"))
+            BuiltinHelper.AddValue(rec_, tbl_, "GroupFields", vp_.GetOption("groupfields"))
+            BuiltinHelper.AddValue(rec_, tbl_, "SortFields", vp_.GetOption("sortingfields"))
 
             '// Add the record to the recordset
             rs_.Add(rec_)
@@ -154,7 +154,7 @@ Namespace Virtual.Tables
             Dim rsinfo_ As RecordSetInfo
             Dim vp_ As PageInfo
             Dim paramstr_ As String
-            Dim tab_ As TableInfo
+            Dim tbl_ As TableInfo
             Dim fields_() As String
             Dim fieldname_ As String
             Dim col_ As ColumnInfo
@@ -223,9 +223,9 @@ Namespace Virtual.Tables
                 '// Build the captions string and the view string
                 paramstr_ = ""
                 fields_ = rsinfo_.GetValue("GroupFields").split(",")
-                tab_ = m_service.TableFetch(vp_.SourceID, True)
+                tbl_ = m_service.TableFetch(vp_.SourceID, True)
                 For Each field_ As String In fields_
-                    col_ = tab_.Column(field_)
+                    col_ = tbl_.Column(field_)
                     If col_ Is Nothing Then
                         col_ = New ColumnInfo
                         col_.Caption = "Undefined"
@@ -268,9 +268,9 @@ Namespace Virtual.Tables
 
                 '// Build the view string
                 fields_ = rsinfo_.GetValue("SortFields").split(",")
-                tab_ = m_service.TableFetch(vp_.SourceID, True)
+                tbl_ = m_service.TableFetch(vp_.SourceID, True)
                 For Each field_ As String In fields_
-                    col_ = tab_.Column(field_)
+                    col_ = tbl_.Column(field_)
                     If col_ Is Nothing Then
                         col_ = New ColumnInfo
                         col_.Caption = "Undefined"

@@ -105,16 +105,16 @@ Public Class PageFields
   Private Function RecordSet(ByRef arg1_ As Object) As List(Of InfoLayer.RecordInfo)
 
     ' The view string carries both the PageName filter and an optional Name filter.
-    Dim tablename_ As String = arg1_
+    Dim view_ As String = arg1_
     Dim table_ As TableInfo = TableFetch()
     Dim ret_ As New List(Of InfoLayer.RecordInfo)
 
     'filter field name
-    Dim fieldfilter_ As String = InfoHelper.GetFilter("Name", tablename_)
+    Dim fieldfilter_ As String = InfoHelper.GetFilter("Name", view_)
 
     'filter on the relevant table
     Dim pagemgr_ As New Page(m_auth)
-    Dim page_ As PageInfo = pagemgr_.GetRecord(InfoHelper.GetFilter("PageName", tablename_))
+    Dim page_ As PageInfo = pagemgr_.GetRecord(InfoHelper.GetFilter("PageName", view_))
     For Each pagefield_ As PageFieldInfo In page_.Fields
       'apply filter
       If fieldfilter_ <> "" And pagefield_.Name <> fieldfilter_ Then Continue For
@@ -171,8 +171,8 @@ Public Class PageFields
     field_.Importance = rec_.GetValue("Importance")
     field_.Options = rec_.GetValue("Options")
 
-    Dim page_ As New Page(m_auth)
-    Dim pagedef_ As PageInfo = page_.GetRecord(InfoHelper.GetFilter("PageName", rec_.View))
+    Dim pagemgr_ As New Page(m_auth)
+    Dim pagedef_ As PageInfo = pagemgr_.GetRecord(InfoHelper.GetFilter("PageName", rec_.View))
     ' For pages with this license part, the Options column from the record is discarded rather
     ' than merged.
     If pagedef_.LicensePart = "00050" Then field_.Options = ""

@@ -37,9 +37,9 @@ Public Class Table
         ret_.AddTextField("Name", "Name")
         ret_.AddTextField("LicensePart", "License Part", "", "Name", "Name", "ID", "", "VT$DevLicensePartInfo", "Name")
 
-        Dim linekdView_ As ColumnInfo = ret_.AddTextField("LinkedView", "Linked View")
-        linekdView_.Size = 100000
-        linekdView_.Options = "skipsanitize"
+        Dim linkedView_ As ColumnInfo = ret_.AddTextField("LinkedView", "Linked View")
+        linkedView_.Size = 100000
+        linkedView_.Options = "skipsanitize"
 
         ' This field is display-only. RecordSet fills it from the license part's name, and
         ' RecordModify never writes it back.
@@ -104,9 +104,9 @@ Public Class Table
         Try
             ret_ = CacheHelper.CheckCacheForTable(Me.m_auth.Instance, name_, ext_.GetTableCache())
             If ret_ Is Nothing Then
-                Dim o As TableInfo = ext_.HandleBuiltIn(name_, "TableFetch")
-                If o IsNot Nothing Then
-                    ret_ = o
+                Dim builtIn_ As TableInfo = ext_.HandleBuiltIn(name_, "TableFetch")
+                If builtIn_ IsNot Nothing Then
+                    ret_ = builtIn_
                 Else
                     ret_ = DataHelper.GetTable(name_, ext_.GetLicense, ext_.GetTransaction, False)
                     CacheHelper.AddTableToCache(Me.m_auth.Instance, ret_, ext_.GetTableCache)
