@@ -167,7 +167,7 @@ Public Class Columns
             If sourceTable IsNot Nothing AndAlso sourceTable.TableKeys.Count > 0 Then
                 ' Commas on both ends keep partial names from matching. Key "No,CodeX" becomes
                 ' ",No,CodeX,", which does not contain ",Code,".
-                If ("," & sourceTable.TableKeys(0).Columns & ",").ToString.Contains("," & col.Name & ",") Then
+                If ("," & sourceTable.TableKeys(0).Columns & ",").Contains("," & col.Name & ",") Then
                     'è un campo della chiave primaria
                     keyIcon = "<i class='mdi mdi-key' style='font-size: 15px'></i>"
                 ElseIf col.LookupTable <> "" Then

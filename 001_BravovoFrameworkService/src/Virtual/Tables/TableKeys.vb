@@ -73,7 +73,6 @@ Public Class TableKeys
     Private Function RecordInsert(ByRef arg1_ As Object)
         Dim changes_ As RecordSetInfo = CType(arg1_, RecordSetInfo)
         Dim record_ As TableInfo = Me.GetRecord(changes_.View)
-        Dim full_ = Me.TableFetch
         ' Only Columns is set on insert. The other key values keep whatever TableKeyInfo starts
         ' with until a later modify.
         record_.TableKeys.Add(New TableKeyInfo(changes_.GetValue("Columns")))
@@ -82,7 +81,6 @@ Public Class TableKeys
     Private Function RecordModify(ByRef arg1_ As Object)
         Dim changes_ As RecordSetInfo = CType(arg1_, RecordSetInfo)
         Dim record_ As TableInfo = Me.GetRecord(changes_.View)
-        Dim full_ = Me.TableFetch
         ' Position must match the order in which RecordSet listed the keys.
         record_.TableKeys(changes_.Position).Columns = changes_.GetValue("Columns")
         record_.TableKeys(changes_.Position).Included = changes_.GetValue("Included")
